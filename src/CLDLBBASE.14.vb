@@ -317,7 +317,7 @@ Partial Public Class CLDLBBASE
             If strRuolo <> "" Then
                 ' When multiple roles are enabled (default "0", i.e. off), an entry matches either
                 ' on its main role or on any role listed for its og_progr in orgaruoli.
-                If CType(GetSettingBus("OPZIONI", ".", ".", "AttivaRuoliMultipli", "0"), Boolean) Then
+                If CType(GetSettingBus("OPZIONI", ".", ".", "AttivaRuoliMultipli", "0", " ", "0"), Boolean) Then
 
                     strSQL &= " AND (organig.og_codruaz = " & strRuolo.CStrSQL & " OR og_progr IN (SELECT og_progr FROM orgaruoli " & _
                                                                                 " WHERE codditt = " & strDitta.CStrSQL & _
@@ -369,7 +369,7 @@ Partial Public Class CLDLBBASE
             End If
 
             If strRuolo <> "" Then
-                If CType(GetSettingBus("OPZIONI", ".", ".", "AttivaRuoliMultipli", "0"), Boolean) Then
+                If CType(GetSettingBus("OPZIONI", ".", ".", "AttivaRuoliMultipli", "0", " ", "0"), Boolean) Then
 
                     strSQL &= " AND (organig.og_codruaz = " & strRuolo.CStrSQL & " OR og_progr IN (SELECT og_progr FROM orgaruoli " & _
                                                                                 " WHERE codditt = " & strDitta.CStrSQL & _

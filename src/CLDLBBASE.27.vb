@@ -219,9 +219,9 @@ Partial Public Class CLDLBBASE
             Call LegTaskGr(strDitta,
                               CLN__STD.NTSCStr(drMovord(strMovPrefix & "commeca")),
                               CLN__STD.NTSCStr(drMovord(strMovPrefix & "pmtaskid")),
-                              "TASKS", , ,
+                              "TASKS", 0, False,
                               strLegataTask,
-                              pmlavaz, pmollavgr, pmpartfl, pmopflag, pmunmis)
+                              pmlavaz, pmollavgr, pmpartfl, pmopflag, pmunmis, dbConn)
 
             'devo considerare la visibilità del task perchè se é interna 2 non va riportato
             If pmpartfl = "2" Then
@@ -385,8 +385,8 @@ Partial Public Class CLDLBBASE
             End If
 
             'vedo che task associare alla riga di impegno da cui è stato aggiornato il lavoro svolto e segnalo l'id di chiamata
-            Call LegTaskGr(strDitta, CLN__STD.NTSCStr(drMovord(strMoPrefix & "commeca")), CLN__STD.NTSCStr(drMovord(strMoPrefix & "pmtaskid")), "TASKS", , , strLegataTask,
-                              pmlavaz, pmollavgr, pmpartfl, pmopflag, pmunmis)
+            Call LegTaskGr(strDitta, CLN__STD.NTSCStr(drMovord(strMoPrefix & "commeca")), CLN__STD.NTSCStr(drMovord(strMoPrefix & "pmtaskid")), "TASKS", 0, False, strLegataTask,
+                              pmlavaz, pmollavgr, pmpartfl, pmopflag, pmunmis, dbConn)
 
 
             'devo considerare la visibilità del task perchè se é interna 2 non va riportato

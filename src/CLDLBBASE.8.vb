@@ -270,7 +270,7 @@ Partial Public Class CLDLBBASE
     End Sub
 
     Public Overridable Function ConvImpValuta(ByVal strDitta As String, ByVal bPrzun As Boolean, ByVal dImpval As Decimal, _
-                                 ByVal nCodVal As Integer, ByVal dtDataValidita As Date, ByVal dCambiout As Decimal, _
+                                 ByVal nCodVal As Integer, ByVal dtDataValidita As Date, ByVal dCambioOut As Decimal, _
                                  Optional ByRef bCancel As Boolean = False) As Decimal
         '------------------------------------------------------------------------------------
         'Funzione che converte un importo in Euro nella valuta specificata da nCodVal.
@@ -328,8 +328,8 @@ Partial Public Class CLDLBBASE
                         dPerqtav = NTSCDec(oRow("tb_perqtav"))
                         Err.Clear()
 
-                        ' dCambioOut is the dCambiout parameter, since Visual Basic names ignore
-                        ' case. A zero rate yields 0 instead of a division by zero. For example,
+                        ' dCambioOut is the rate the caller passes. A zero rate yields 0 instead
+                        ' of a division by zero. For example,
                         ' 100 at rate 1.1 with tb_moltdiv "D" gives 100 / 1.1 = 90.909..., which
                         ' is 90.91 at 2 decimals; any other tb_moltdiv multiplies.
                         If dCambioOut <> 0 Then
@@ -364,7 +364,7 @@ Partial Public Class CLDLBBASE
     End Function
 
     Public Overridable Function ConvImpEur(ByVal bPrzun As Boolean, ByVal dImportoin As Decimal, _
-                                    ByVal nCodVal As Integer, ByVal dtDataValidita As Date, ByRef dCambiout As Decimal, _
+                                    ByVal nCodVal As Integer, ByVal dtDataValidita As Date, ByRef dCambioOut As Decimal, _
                                     Optional ByVal bCancel As Boolean = False) As Decimal
         '------------------------------------------------------------------------------------
         'Ho preso spunto da questa funzione e la ho trasformata in multivaluta

@@ -43,6 +43,28 @@ Partial Public Class CLDLBBASE
     Private Shared Function NPClose() As Integer
     End Function
 
+    ''' <summary>
+    ''' True when a column's database default is one of strEsclusioniDefaultDB (such as newid()):
+    ''' the database fills such a column, so INSERT and UPDATE leave it out.
+    ''' </summary>
+    Public Overridable Function EsclusioneDefault(strDefault As String) As Boolean
+        For Each strEscl As String In strEsclusioniDefaultDB
+            If strDefault.Trim.ToLower = strEscl.ToLower Then Return True
+        Next
+        Return False
+    End Function
+
+    ''' <summary>
+    ''' After a table was written, reloads its copy in the shared cache (DSShared) from the company
+    ''' database and stamps the date of the reload in the copy's DBCacheDate property.
+    ''' </summary>
+    Public Overridable Sub DBCacheAggDBCacheDate(strNomeTabella As String)
+        If Not oApp.DSShared.Tables.Contains(strNomeTabella) Then Exit Sub
+        oApp.DSShared.Tables(strNomeTabella).Clear()
+        oCldBase.OpenRecordset("SELECT * FROM " & strNomeTabella, CLE__APP.DBTIPO.DBAZI, strNomeTabella, oApp.DSShared)
+        oApp.DSShared.Tables(strNomeTabella).ExtendedProperties("DBCacheDate") = Now
+    End Sub
+
     Public ReadOnly Property oApp() As CLE__APP
         Get
             Return oApp_P
@@ -384,6 +406,39 @@ Partial Public Class CLDLBBASE
             GetSettingBus = GetSettingBusDitt(oApp.Ditta, strLiv1, strLiv2, strLiv3, strTipoDoc, dttOut)
         Catch ex As Exception
             Throw New NTSException(CLN__STD.GestError(ex, Me, "", oApp.InfoError, "", False))
+        End Try
+    End Function
+
+    ''' <summary>
+    ''' Reads every property under one key (rp_nomprop, rp_valprop) for the given company, the
+    ''' current user and the document type, each taken into account where the directory marks the
+    ''' key as dependent on it. True when at least one property is found.
+    ''' </summary>
+    Public Overridable Function GetSettingBusDitt(strDitta As String, strLiv1 As String, strLiv2 As String, strLiv3 As String, strTipoDoc As String, ByRef dttOut As DataTable) As Boolean
+        Dim strSql As String = "SELECT rp_nomprop, rp_valprop FROM REGDIR INNER JOIN REGPROP ON rd_liv1 = rp_liv1 AND rd_liv2 = rp_liv2 AND rd_liv3 = rp_liv3 " &
+                               " WHERE upper(rp_liv1) = @liv1 AND upper(rp_liv2) = @liv2 AND upper(rp_liv3) = @liv3 " &
+                               " AND rp_idut = CASE WHEN rd_diput = 'S' THEN @idut ELSE ' ' END " &
+                               " AND rp_idaz = CASE WHEN rd_dipaz = 'S' THEN @idaz ELSE ' ' END " &
+                               " AND rp_idtdoc = CASE WHEN rd_diptdoc = 'S' THEN @idtdoc ELSE ' ' END ORDER BY rp_nomprop"
+        Try
+            Dim dbCmd As Common.DbCommand = oCldBase.GetConnection(CLE__APP.DBTIPO.DBPRC).CreateCommand()
+            dbCmd.CommandText = strSql
+            If oCldBase.IsInTrans AndAlso oCldBase.traDb.Connection Is dbCmd.Connection Then dbCmd.Transaction = oCldBase.traDb
+            Dim strValori As String() = {strLiv1.ToUpper, strLiv2.ToUpper, strLiv3.ToUpper, oApp.User.Nome, strDitta, strTipoDoc}
+            Dim strNomi As String() = {"@liv1", "@liv2", "@liv3", "@idut", "@idaz", "@idtdoc"}
+            For i As Integer = 0 To strNomi.Length - 1
+                Dim dbPar As Common.DbParameter = dbCmd.CreateParameter()
+                dbPar.ParameterName = strNomi(i)
+                dbPar.Value = strValori(i)
+                dbCmd.Parameters.Add(dbPar)
+            Next
+            dttOut = New DataTable("REGPROP")
+            Using dbReader As Common.DbDataReader = dbCmd.ExecuteReader()
+                dttOut.Load(dbReader)
+            End Using
+            Return dttOut.Rows.Count > 0
+        Catch ex As Exception
+            Throw New NTSException(CLN__STD.GestError(ex, Me, strSql, oApp.InfoError, "", False))
         End Try
     End Function
 End Class
