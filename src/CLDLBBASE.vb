@@ -421,20 +421,21 @@ Partial Public Class CLDLBBASE
                                " AND rp_idaz = CASE WHEN rd_dipaz = 'S' THEN @idaz ELSE ' ' END " &
                                " AND rp_idtdoc = CASE WHEN rd_diptdoc = 'S' THEN @idtdoc ELSE ' ' END ORDER BY rp_nomprop"
         Try
-            Dim dbCmd As Common.DbCommand = oCldBase.GetConnection(CLE__APP.DBTIPO.DBPRC).CreateCommand()
-            dbCmd.CommandText = strSql
-            If oCldBase.IsInTrans AndAlso oCldBase.traDb.Connection Is dbCmd.Connection Then dbCmd.Transaction = oCldBase.traDb
-            Dim strValori As String() = {strLiv1.ToUpper, strLiv2.ToUpper, strLiv3.ToUpper, oApp.User.Nome, strDitta, strTipoDoc}
-            Dim strNomi As String() = {"@liv1", "@liv2", "@liv3", "@idut", "@idaz", "@idtdoc"}
-            For i As Integer = 0 To strNomi.Length - 1
-                Dim dbPar As Common.DbParameter = dbCmd.CreateParameter()
-                dbPar.ParameterName = strNomi(i)
-                dbPar.Value = strValori(i)
-                dbCmd.Parameters.Add(dbPar)
-            Next
-            dttOut = New DataTable("REGPROP")
-            Using dbReader As Common.DbDataReader = dbCmd.ExecuteReader()
-                dttOut.Load(dbReader)
+            Using dbCmd As Common.DbCommand = oCldBase.GetConnection(CLE__APP.DBTIPO.DBPRC).CreateCommand()
+                dbCmd.CommandText = strSql
+                If oCldBase.IsInTrans AndAlso oCldBase.traDb.Connection Is dbCmd.Connection Then dbCmd.Transaction = oCldBase.traDb
+                Dim strValori As String() = {strLiv1.ToUpper, strLiv2.ToUpper, strLiv3.ToUpper, oApp.User.Nome, strDitta, strTipoDoc}
+                Dim strNomi As String() = {"@liv1", "@liv2", "@liv3", "@idut", "@idaz", "@idtdoc"}
+                For i As Integer = 0 To strNomi.Length - 1
+                    Dim dbPar As Common.DbParameter = dbCmd.CreateParameter()
+                    dbPar.ParameterName = strNomi(i)
+                    dbPar.Value = strValori(i)
+                    dbCmd.Parameters.Add(dbPar)
+                Next
+                dttOut = New DataTable("REGPROP")
+                Using dbReader As Common.DbDataReader = dbCmd.ExecuteReader()
+                    dttOut.Load(dbReader)
+                End Using
             End Using
             Return dttOut.Rows.Count > 0
         Catch ex As Exception
