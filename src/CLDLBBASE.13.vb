@@ -31,7 +31,7 @@ Partial Public Class CLDLBBASE
 
       dtRS = oCldBase.OpenRecordset(strSQL, CLE__APP.DBTIPO.DBAZI, Nothing)
       If dtRS.Rows.Count > 0 Then
-        strDescrCliDes = NTSCStr(dtRS.Rows(0)("an_descr1"))
+        strNomBanc = NTSCStr(dtRS.Rows(0)("an_descr1"))
       End If
       dtRS.Clear() : dtRS.Dispose()
 
@@ -40,7 +40,7 @@ Partial Public Class CLDLBBASE
 
       dtRS = oCldBase.OpenRecordset(strSQL, CLE__APP.DBTIPO.DBAZI, Nothing)
       If dtRS.Rows.Count > 0 Then
-        strNomBanc = NTSCStr(dtRS.Rows(0)("dd_nomdest"))
+        strDescrCliDes = NTSCStr(dtRS.Rows(0)("dd_nomdest"))
       End If
       dtRS.Clear() : dtRS.Dispose()
       ' -------------------------------------------------------------------------------------------------------

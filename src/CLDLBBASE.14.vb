@@ -120,7 +120,7 @@ Partial Public Class CLDLBBASE
                     ' verifico che l'articolo non sia presente in proposte d'ordine senza commessa
                     strSQL = " SELECT TOP 1 ol_codart" & _
                              " FROM ordlist " & _
-                             " WHERE ol_codart = " & dr.Item("ar_codart").CStrSQL & _
+                             " WHERE ol_codart = " & CStrSQL(dr.Item("ar_codart")) & _
                              " AND ol_commeca = 0 " & _
                              " AND codditt = " & strDitta.CStrSQL
 
@@ -130,7 +130,7 @@ Partial Public Class CLDLBBASE
                         ' Clears the result before returning. A passing check leaves its table in
                         ' dsT until the next query overwrites it.
                         dsT.Tables.Clear()
-                        strMsgOut = oApp.Tr(Me, 128310605165850000, "Per l'articolo '" & dr.Item("ar_codart").NTSCStr & "'," & vbCrLf & _
+                        strMsgOut = oApp.Tr(Me, 128310605165850000, "Per l'articolo '" & NTSCStr(dr.Item("ar_codart")) & "'," & vbCrLf & _
                                       "non è possibile cambiare la 'Gestione per commessa', " & vbCrLf & _
                                       "in quanto esso è presente nell'archivio delle 'Proposte d'Ordine'," & vbCrLf & _
                                       "senza indicazione del numero di commessa.")
@@ -141,14 +141,14 @@ Partial Public Class CLDLBBASE
                     ' verifico che l'articolo non sia presente in liste produzione senza commessa
                     strSQL = " SELECT TOP 1 lp_codart" & _
                              " FROM listprod " & _
-                             " WHERE lp_codart = " & dr.Item("ar_codart").CStrSQL & _
+                             " WHERE lp_codart = " & CStrSQL(dr.Item("ar_codart")) & _
                              " AND lp_commeca = 0" & _
                              " AND codditt = " & strDitta.CStrSQL
 
                     dsT = oCldBase.OpenRecordset(strSQL, , "TMP")
                     If dsT.Tables("TMP").Rows.Count > 0 Then
                         dsT.Tables.Clear()
-                        strMsgOut = oApp.Tr(Me, 128310605899986000, "Per l'articolo '" & dr.Item("ar_codart").NTSCStr & "'," & vbCrLf & _
+                        strMsgOut = oApp.Tr(Me, 128310605899986000, "Per l'articolo '" & NTSCStr(dr.Item("ar_codart")) & "'," & vbCrLf & _
                                       "non è possibile cambiare la 'Gestione per commessa', " & vbCrLf & _
                                       "in quanto esso è presente nell'archivio delle 'Liste di Produzione'," & vbCrLf & _
                                       "senza indicazione del numero di commessa.")
@@ -160,7 +160,7 @@ Partial Public Class CLDLBBASE
                     'verifico che l'articolo non sia presente gli ordini senza commessa
                     strSQL = " SELECT TOP 1 mo_codart" & _
                              " FROM movord " & _
-                             " WHERE mo_codart = " & dr.Item("ar_codart").CStrSQL & _
+                             " WHERE mo_codart = " & CStrSQL(dr.Item("ar_codart")) & _
                              " AND codditt = " & strDitta.CStrSQL
 
                     ' Only the N to O move tolerates order rows that already carry a commessa. In
@@ -175,13 +175,13 @@ Partial Public Class CLDLBBASE
                         ' The message has to match the query just run. Only N to O adds the
                         ' "without commessa" wording.
                         If strOldValue = "N" And strNewValue = "O" Then
-                            strMsgOut = oApp.Tr(Me, 128310606546762000, "Per l'articolo '" & dr.Item("ar_codart").NTSCStr & "'," & vbCrLf & _
+                            strMsgOut = oApp.Tr(Me, 128310606546762000, "Per l'articolo '" & NTSCStr(dr.Item("ar_codart")) & "'," & vbCrLf & _
                                          "non è possibile cambiare la 'Gestione per commessa', " & vbCrLf & _
                                          "in quanto esso è presente nell'archivio degli 'Ordini/Impegni'," & vbCrLf & _
                                          "senza indicazione del numero di commessa.")
 
                         Else
-                            strMsgOut = oApp.Tr(Me, 128310606546762001, "Per l'articolo '" & dr.Item("ar_codart").NTSCStr & "'," & vbCrLf & _
+                            strMsgOut = oApp.Tr(Me, 128310606546762001, "Per l'articolo '" & NTSCStr(dr.Item("ar_codart")) & "'," & vbCrLf & _
                                          "non è possibile cambiare la 'Gestione per commessa', " & vbCrLf & _
                                          "in quanto esso è presente nell'archivio degli 'Ordini/Impegni'.")
                         End If
@@ -196,13 +196,13 @@ Partial Public Class CLDLBBASE
                     'verifico che l'articolo non sia presente nelle note di prelievo
                     strSQL = " SELECT TOP 1 mm_codart" & _
                              " FROM movprb " & _
-                             " WHERE mm_codart = " & dr.Item("ar_codart").CStrSQL & _
+                             " WHERE mm_codart = " & CStrSQL(dr.Item("ar_codart")) & _
                              " AND codditt = " & strDitta.CStrSQL
 
                     dsT = oCldBase.OpenRecordset(strSQL, , "TMP")
                     If dsT.Tables("TMP").Rows.Count > 0 Then
                         dsT.Tables.Clear()
-                        strMsgOut = oApp.Tr(Me, 128310606862506000, "Per l'articolo '" & dr.Item("ar_codart").NTSCStr & "'," & vbCrLf & _
+                        strMsgOut = oApp.Tr(Me, 128310606862506000, "Per l'articolo '" & NTSCStr(dr.Item("ar_codart")) & "'," & vbCrLf & _
                                      "non è possibile cambiare la 'Gestione per commessa', " & vbCrLf & _
                                      "in quanto esso è presente nell'archivio delle 'Note di Prelievo'.")
                         Return False
@@ -214,13 +214,13 @@ Partial Public Class CLDLBBASE
                     'verifico che l'articolo non sia presente nei documenti di magazzino
                     strSQL = " SELECT TOP 1 mm_codart" & _
                              " FROM movmag " & _
-                             " WHERE mm_codart = " & dr.Item("ar_codart").CStrSQL & _
+                             " WHERE mm_codart = " & CStrSQL(dr.Item("ar_codart")) & _
                              " AND codditt = " & strDitta.CStrSQL
 
                     dsT = oCldBase.OpenRecordset(strSQL, , "TMP")
                     If dsT.Tables("TMP").Rows.Count > 0 Then
                         dsT.Tables.Clear()
-                        strMsgOut = oApp.Tr(Me, 128310606862506002, "Per l'articolo '" & dr.Item("ar_codart").NTSCStr & "'," & vbCrLf & _
+                        strMsgOut = oApp.Tr(Me, 128310606862506002, "Per l'articolo '" & NTSCStr(dr.Item("ar_codart")) & "'," & vbCrLf & _
                                      "non è possibile cambiare la 'Gestione per commessa', " & vbCrLf & _
                                      "in quanto esso è presente nell'archivio dei 'Documenti di Magazzino'.")
                         Return False
@@ -231,13 +231,13 @@ Partial Public Class CLDLBBASE
                     'verifico che l'articolo non sia presente nell'archivio dei progressivi
                     strSQL = " SELECT TOP 1 ld_codart" & _
                              " FROM lotcdef " & _
-                             " WHERE ld_codart = " & dr.Item("ar_codart").CStrSQL & _
+                             " WHERE ld_codart = " & CStrSQL(dr.Item("ar_codart")) & _
                              " AND codditt = " & strDitta.CStrSQL
 
                     dsT = oCldBase.OpenRecordset(strSQL, , "TMP")
                     If dsT.Tables("TMP").Rows.Count > 0 Then
                         dsT.Tables.Clear()
-                        strMsgOut = oApp.Tr(Me, 128310606862506001, "Per l'articolo '" & dr.Item("ar_codart").NTSCStr & "'," & vbCrLf & _
+                        strMsgOut = oApp.Tr(Me, 128310606862506001, "Per l'articolo '" & NTSCStr(dr.Item("ar_codart")) & "'," & vbCrLf & _
                                      "non è possibile cambiare la 'Gestione per commessa', " & vbCrLf & _
                                      "in quanto esso è presente nell'archivio dei 'Progressivi Definitivi'.")
                         Return False
