@@ -349,15 +349,22 @@ Partial Public Class CLDLBBASE
                     bPerAzi = (dtrows(0)("dl_db").ToString = "A")
 
                     ' The filter literal is built by the declared key type: N numeric, S string, D
-                    ' date.
-                    Select Case strTipoCod.ToUpper
-                        Case "N"
-                            strFiltroCondSql = strCampoChiave & " = " & CDblSQL(strCodice)
-                        Case "S"
-                            strFiltroCondSql = strCampoChiave & " = " & CStrSQL(strCodice)
-                        Case "D"
-                            strFiltroCondSql = strCampoChiave & " = " & CDataSQL(strCodice)
-                    End Select
+                    ' date. A key list "a;b" with types "N;S" pairs its keys, in order, with the
+                    ' code and strFilter1..3.
+                    Dim strChiavi() As String = strCampoChiave.Split(";"c)
+                    Dim strTipi() As String = strTipoCod.Split(";"c)
+                    Dim strValori() As String = {strCodice, strFilter1, strFilter2, strFilter3}
+                    For i As Integer = 0 To strChiavi.Length - 1
+                        If i > 0 Then strFiltroCondSql &= " AND "
+                        Select Case strTipi(i).ToUpper
+                            Case "N"
+                                strFiltroCondSql &= strChiavi(i) & " = " & CDblSQL(strValori(i))
+                            Case "S"
+                                strFiltroCondSql &= strChiavi(i) & " = " & CStrSQL(strValori(i))
+                            Case "D"
+                                strFiltroCondSql &= strChiavi(i) & " = " & CDataSQL(strValori(i))
+                        End Select
+                    Next
 
 
                     ' A per-company table cannot be validated without a company code.
@@ -375,8 +382,9 @@ Partial Public Class CLDLBBASE
             If strNomeTab = "" Then Throw New NTSException(oApp.Tr(Me, 127791221373906250, "La funzione ValCodiceDb non è stata in grado di determinare il tipo di campo da trattare: parametri " & vbCrLf & "Codice: |" & strCodice & "|, strNomeTabella: |" & strNomeTabella & "|"))
 
             ' dttTable doubles as a request flag. Nothing means only the description column is
-            ' read. Any table, even an empty one, means the whole record is returned in it.
-            If dttTable Is Nothing Then
+            ' read (the whole row when there is none). Any table, even an empty one, means the
+            ' whole record is returned in it.
+            If dttTable Is Nothing AndAlso strCampoDesc <> "" Then
                 strQuery = "SELECT " & strCampoDesc & " FROM " & strNomeTab & " WHERE " & strFiltroCondSql
             Else
                 strQuery = "SELECT * FROM " & strNomeTab & " WHERE " & strFiltroCondSql

@@ -236,11 +236,11 @@ Partial Public Class CLDLBBASE
                             "LEFT JOIN tabstab ON tabmaga.codditt = tabstab.codditt AND tabmaga.tb_codstab = tabstab.tb_codstab " & _
                             "WHERE tabmaga.codditt = " & CStrSQL(strDitta) & " "
                         If strWhere.Trim <> "" Then strSQL = strSQL & " AND " & strWhere.Replace("tb_", "tabmaga.tb_")
-                        strSQL = strSQL & "ORDER BY tabmaga.tb_codmaga "
+                        strSQL = strSQL & " ORDER BY tabmaga.tb_codmaga "
                     Case "TABPAGA"
                         strSQL = "SELECT tabpaga.*, tb_descovg as xx_concassp FROM tabpaga LEFT JOIN tabcovg ON tabpaga.tb_concassp = tabcovg.tb_codcovg "
                         If strWhere.Trim() <> "" Then strSQL = strSQL & " WHERE " & strWhere
-                        strSQL = strSQL & "ORDER BY tabpaga.tb_codpaga "
+                        strSQL = strSQL & " ORDER BY tabpaga.tb_codpaga "
 
                     Case Else
                         'se la tabella non ha campo per ditta, il dataset sarà non per ditta

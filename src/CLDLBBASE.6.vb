@@ -268,8 +268,8 @@ Partial Public Class CLDLBBASE
             Next
 
             ' The shared cache date is refreshed only after all three phases succeed, keyed by the
-            ' upper-case table name.
-            If oApp.bDSShared Then DBCacheAggDBCacheDate(strNomeTabella.ToUpper)
+            ' upper-case physical table name, the name ValCodiceDb reads the cache under.
+            If oApp.bDSShared Then DBCacheAggDBCacheDate(strNomeTab.ToUpper)
 
             Return True
 

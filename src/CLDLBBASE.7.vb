@@ -323,8 +323,13 @@ Partial Public Class CLDLBBASE
                         If Mid(strSqlwhere, j, 1) = "" Then
                             Exit For
                         ElseIf Mid(strSqlwhere, j, 1) = "'" Then
-                            xArWhere(nKey) = Mid(strSqlwhere, j, InStr(j + 1, strSqlwhere, "'") - (j - 1))
-                            j = InStr(j + 1, strSqlwhere, "'") + 2
+                            ' A doubled quote stays inside the value, as in the two parsers above.
+                            nPos2 = InStr(j + 1, strSqlwhere, "'")
+                            Do While Mid(strSqlwhere, nPos2, 2) = "''"
+                                nPos2 = InStr(nPos2 + 2, strSqlwhere, "'")
+                            Loop
+                            xArWhere(nKey) = Mid(strSqlwhere, j, nPos2 - (j - 1))
+                            j = nPos2 + 2
                         Else
                             If InStr(j, strSqlwhere, ",") <> 0 Then
                                 xArWhere(nKey) = Mid(strSqlwhere, j, InStr(j, strSqlwhere, ",") - j)
