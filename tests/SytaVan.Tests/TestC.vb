@@ -128,7 +128,7 @@ Public Class TestC
     End Sub
 
     <Fact>
-    Public Sub ValCodiceDb_CodiceVuotoChiaviMultipleEErrori()
+    Public Sub ValCodiceDb_CodiceVuotoOZeroEErrori()
         Dim amb As Ambiente = AmbienteTabcove()
         Dim strDes As String = "x"
         ' An empty code, or a numeric code equal to 0, is valid with no lookup, for any name.
@@ -141,12 +141,31 @@ Public Class TestC
         ' Any other code needs a known or declared name, and a per-company table a company.
         Assert.Throws(Of NTSException)(Function() amb.oLB.ValCodiceDb("1", "PROVA", "NESSUNA", "N", strDes))
         Assert.Throws(Of NTSException)(Function() amb.oLB.ValCodiceDb("1", "", "TABCOVE", "N", strDes))
-        ' A declaration with several keys pairs them, in order, with the code and strFilter1.
+    End Sub
+
+    <Fact>
+    Public Sub TabellaDichiarataConPiuChiavi()
+        Dim amb As New Ambiente
+        Setting(amb, "BSTBCOVP", "-1")
         Dichiara(amb, "'TABCOVP', 'tabcovp', 'tb_codcovp;tb_codpcon', 'tb_descovp', 'N;S', 'N', 'D', 'tb_'")
-        amb.Esegui("INSERT INTO tabcovp (tb_codcovp, tb_codpcon, tb_descovp) VALUES (7, 'Standard-AZ', 'Cassa AZ'), (7, 'Standard-PR', 'Cassa PR'), (8, 'Standard-AZ', 'Banca AZ')")
+        amb.Esegui("INSERT INTO tabcovp (tb_codcovp, tb_codpcon, tb_descovp) VALUES (8, 'Standard-AZ', 'Banca AZ'), (7, 'Standard-PR', 'Cassa PR'), (7, 'Standard-AZ', 'Cassa AZ')")
+        ' ValCodiceDb pairs the keys, in order, with the code and strFilter1.
+        Dim strDes As String = ""
         Assert.True(amb.oLB.ValCodiceDb("7", "", "TABCOVP", "N", strDes, Nothing, "Standard-PR"))
         Assert.Equal("Cassa PR", strDes)
         Assert.False(amb.oLB.ValCodiceDb("8", "", "TABCOVP", "N", strDes, Nothing, "Standard-PR"))
+        ' LeggiTabellaSemplice orders by every key.
+        Dim ds As DataSet = Nothing
+        Assert.True(amb.oLB.LeggiTabellaSemplice("PROVA", "TABCOVP", ds, True, ""))
+        Dim dtt As DataTable = ds.Tables("TABCOVP")
+        Assert.Equal("7|Standard-AZ|Cassa AZ;7|Standard-PR|Cassa PR;8|Standard-AZ|Banca AZ", Righe(dtt))
+        ' ScriviTabellaSemplice finds each row by all its keys, and the log keeps them all.
+        dtt.Rows(1)("tb_descovp") = "Cassa PR bis"
+        dtt.Rows(2).Delete()
+        Assert.True(amb.oLB.ScriviTabellaSemplice("PROVA", "TABCOVP", dtt, "BSTBCOVP", "BSTBCOVP", "Contropartite"))
+        Assert.Equal("7|Standard-AZ|Cassa AZ;7|Standard-PR|Cassa PR bis", Righe(amb.Leggi("SELECT * FROM tabcovp ORDER BY tb_codcovp, tb_codpcon")))
+        Assert.Equal("8,'Standard-AZ'|tb_codcovp = 8§tb_codpcon = Standard-AZ§tb_descovp = Banca AZ§;7,'Standard-PR'|tb_codcovp = 7§tb_codpcon = Standard-PR§tb_descovp = Cassa PR§",
+                     Righe(amb.Leggi("SELECT al_key, al_dati FROM actlog ORDER BY al_progr")))
     End Sub
 
     <Fact>
