@@ -78,7 +78,7 @@ CREATE TABLE prevent (codditt varchar(12), pre_commeca int);
 
 CREATE TABLE comop (codditt varchar(12), cop_commeca int);
 
-CREATE TABLE anagra (codditt varchar(12), an_conto int, an_descr1 varchar(50));
+CREATE TABLE anagra (codditt varchar(12), an_conto int, an_descr1 varchar(50), an_tipo varchar(1));
 
 CREATE TABLE destdiv (codditt varchar(12), dd_conto int, dd_coddest int, dd_nomdest varchar(50));
 
@@ -93,7 +93,8 @@ CREATE TABLE organig (codditt varchar(12), og_progr int, og_conto int, og_coddes
 
 CREATE TABLE orgaruoli (codditt varchar(12), og_progr int, og_codruaz varchar(10));
 
-CREATE TABLE tabmaga (codditt varchar(12), tb_codmaga int, tb_magconto int, tb_coddest int);
+CREATE TABLE tabmaga (codditt varchar(12), tb_codmaga int, tb_magconto int, tb_coddest int, tb_desmaga varchar(30),
+  tb_magass int, tb_codstab int);
 
 CREATE TABLE testmag (codditt varchar(12), tm_tipork varchar(1), tm_anno smallint, tm_serie varchar(3), tm_numdoc int,
   tm_conto int, tm_coddest int, tm_coddest2 int);
@@ -129,12 +130,8 @@ CREATE TABLE ttkeys (codditt varchar(12), instid int, ke_codart varchar(50), ke_
 CREATE TABLE tabtpbf (codditt varchar(12), tb_codtpbf int, tb_codcauc int);
 
 CREATE TABLE tabcauc (tb_codcauc int, tb_tipmov varchar(1));
--- C
+
 CREATE TABLE tabanaz (codditt varchar(12));
-
-CREATE TABLE anagra (codditt varchar(12), an_conto int, an_tipo varchar(1), an_descr1 varchar(50));
-
-CREATE TABLE destdiv (codditt varchar(12), dd_conto int, dd_coddest int, dd_nomdest varchar(50));
 
 CREATE TABLE attprevc (codditt varchar(12), ap_codattp int);
 
@@ -144,13 +141,12 @@ CREATE TABLE tabcovp (tb_codcovp int, tb_codpcon varchar(20), tb_descovp varchar
 
 CREATE TABLE tabling (tb_codling varchar(3), tb_desling varchar(30));
 
-CREATE TABLE tabmaga (codditt varchar(12), tb_codmaga int, tb_desmaga varchar(30), tb_magass int, tb_magconto int, tb_coddest int, tb_codstab int);
-
 CREATE TABLE tabstab (codditt varchar(12), tb_codstab int, tb_desstab varchar(30));
 
 CREATE TABLE tabpaga (tb_codpaga int, tb_despaga varchar(30), tb_concassp int);
 
 CREATE TABLE tabcovg (tb_codcovg int, tb_descovg varchar(30));
 
-CREATE TABLE actlog (al_progr int IDENTITY(1,1), codditt varchar(12), al_nomogglog varchar(30), al_nomtab varchar(30), al_tipoogglog varchar(1), al_tabprim varchar(1),
-  al_desogglog varchar(255), al_data datetime, al_opnome varchar(20), al_nomprog varchar(30), al_tipoop varchar(1), al_key varchar(255), al_dati varchar(4000), al_progrpadr int);
+CREATE TABLE actlog (al_progr int IDENTITY(1,1), codditt varchar(12), al_nomogglog varchar(30), al_nomtab varchar(30),
+  al_tipoogglog varchar(1), al_tabprim varchar(1), al_desogglog varchar(255), al_data datetime, al_opnome varchar(20),
+  al_nomprog varchar(30), al_tipoop varchar(1), al_key varchar(255), al_dati varchar(4000), al_progrpadr int);

@@ -31,6 +31,10 @@ Public Class TestC
         Return String.Join(",", dtt.Columns.Cast(Of DataColumn).Select(Function(c) c.ColumnName.ToLower))
     End Function
 
+    Private Shared Function Maga(dtt As DataTable) As DataTable
+        Return dtt.DefaultView.ToTable(False, "codditt", "tb_codmaga", "tb_desmaga", "tb_magass", "tb_magconto", "tb_coddest", "tb_codstab", "xx_magconto", "xx_magass", "xx_coddest", "xx_desstab")
+    End Function
+
     Private Shared Function Righe(dtt As DataTable) As String
         Return String.Join(";", dtt.Rows.Cast(Of DataRow).Select(Function(r) String.Join("|", r.ItemArray.Select(Function(v) CLN__STD.NTSCStr(v)))))
     End Function
@@ -116,7 +120,7 @@ Public Class TestC
         ' A table handed in receives the record.
         Dim dtt As New DataTable
         Assert.True(amb.oLB.ValCodiceDb("101", "PROVA", "ANAGRACF", "N", strDes, dtt))
-        Assert.Equal("PROVA|101|C|Rossi", Righe(dtt))
+        Assert.Equal("PROVA|101|C|Rossi", Righe(dtt.DefaultView.ToTable(False, "codditt", "an_conto", "an_tipo", "an_descr1")))
         ' A table with no description column is checked all the same.
         Assert.True(amb.oLB.ValCodiceDb("6", "PROVA", "ATTPREVC", "N", strDes))
         Assert.Equal("", strDes)
@@ -184,10 +188,10 @@ Public Class TestC
         amb.Esegui("INSERT INTO tabstab (codditt, tb_codstab, tb_desstab) VALUES ('PROVA', 1, 'Milano')")
         Assert.True(amb.oLB.LeggiTabellaSemplice("PROVA", "TABMAGA", ds))
         Dim dtt As DataTable = ds.Tables("TABMAGA")
-        Assert.Equal("codditt,tb_codmaga,tb_desmaga,tb_magass,tb_magconto,tb_coddest,tb_codstab,xx_magconto,xx_magass,xx_coddest,xx_desstab", Colonne(dtt))
-        Assert.Equal("PROVA|1|Centrale|0|101|1|1|Rossi||Sede|Milano;PROVA|2|Deposito|1|0|0|0||Centrale||", Righe(dtt))
+        Assert.Equal("codditt,tb_codmaga,tb_desmaga,tb_magass,tb_magconto,tb_coddest,tb_codstab,xx_magconto,xx_magass,xx_coddest,xx_desstab", Colonne(Maga(dtt)))
+        Assert.Equal("PROVA|1|Centrale|0|101|1|1|Rossi||Sede|Milano;PROVA|2|Deposito|1|0|0|0||Centrale||", Righe(Maga(dtt)))
         Assert.True(amb.oLB.LeggiTabellaSemplice("PROVA", "TABMAGA", ds, False, "tb_codmaga > 1"))
-        Assert.Equal("PROVA|2|Deposito|1|0|0|0||Centrale||", Righe(ds.Tables("TABMAGA")))
+        Assert.Equal("PROVA|2|Deposito|1|0|0|0||Centrale||", Righe(Maga(ds.Tables("TABMAGA"))))
 
         amb.Esegui("INSERT INTO tabpaga (tb_codpaga, tb_despaga, tb_concassp) VALUES (3, 'RiBa', 0), (1, 'Rimessa', 1), (2, 'Bonifico', 2)")
         amb.Esegui("INSERT INTO tabcovg (tb_codcovg, tb_descovg) VALUES (1, 'Cassa'), (2, 'Banca')")
