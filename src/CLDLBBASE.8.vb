@@ -365,7 +365,7 @@ Partial Public Class CLDLBBASE
 
     Public Overridable Function ConvImpEur(ByVal bPrzun As Boolean, ByVal dImportoin As Decimal, _
                                     ByVal nCodVal As Integer, ByVal dtDataValidita As Date, ByRef dCambioOut As Decimal, _
-                                    Optional ByVal bCancel As Boolean = False) As Decimal
+                                    Optional ByRef bCancel As Boolean = False) As Decimal
         '------------------------------------------------------------------------------------
         'Ho preso spunto da questa funzione e la ho trasformata in multivaluta
         'Dovrebbe essere identica a 'valuta_euro'.
@@ -407,7 +407,8 @@ Partial Public Class CLDLBBASE
                         oRow = Dset.Tables("TABVALU").Rows(0)
 
                         If oRow("tb_ue").ToString = "S" Then
-                            If NTSCInt(oRow("tb_cambeuro")) > 0 Then
+                            If NTSCDec(oRow("tb_cambeuro")) > 0 Then
+                                dCambioApp = NTSCDec(oRow("tb_cambeuro"))
                                 If bPrzun Then
                                     ' Decimals follow the currency passed in, through
                                     ' TrovaNdecSuPrzUn for unit prices and TrovaNdec otherwise.
@@ -454,6 +455,7 @@ Partial Public Class CLDLBBASE
                                 dImporto = 0
                             End If
                         End If
+                        dCambioOut = dCambioApp
                     End If
 
                     Dset.Tables.Clear()

@@ -262,16 +262,13 @@ Partial Public Class CLDLBBASE
             'Se non devo controllare allora ritorno True
             If bTestBudget = False Then Return True
 
-            'Se si è richiesto di non controllare la sottocommessa e sono sulla commessa allora non faccio più un controllo a livello di budget
-            If bTestBudget = True And strTipork = "C" Then Return True
-
             'Genero la query per ottenere il raggruppamento commessa statistica ed il relativo raggruppamento per comporre il budget in base al tipork
             Select Case strTipork
                 Case "C"
                     bTestSottocommeca = CBool(GetSettingBus("OPZIONI", ".", ".", "TestBudgetSottocommesse", "-1", " ", "-1"))
                     sSQL = "select bu_conto from budget where  bu_tipork = '" & strTipork _
                             & "' and bu_escomp = 0 and  bu_commeca = " & lCommeca.ToString _
-                            & " and bu_subcommeca = '" & IIf(bTestSottocommeca = False, " ", bTestSottocommeca).ToString _
+                            & " and bu_subcommeca = '" & IIf(bTestSottocommeca = False, " ", strSubcommeca).ToString _
                             & "' and  bu_codcena = 0 and bu_codcfam = ' ' and bu_conto = " & lConto.ToString
 
                 Case "L"

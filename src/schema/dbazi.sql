@@ -6,3 +6,98 @@ CREATE TABLE tabnuma (codditt varchar(12), tb_numtipo varchar(2), tb_numserie va
   tb_numdata datetime, tb_numdata2 datetime, tb_numflag varchar(1), tb_numflag2 varchar(1), tb_numval decimal(18,6), tb_numval2 decimal(18,6));
 
 CREATE TABLE tabnumg (tb_numtipog varchar(2), tb_numserieg varchar(3), tb_numcodlg int, tb_numprogg int);
+
+-- D
+CREATE TABLE tabvalu (tb_codvalu smallint, tb_ue varchar(1), tb_cambmens varchar(1), tb_cambeuro float, tb_moltdiv varchar(1), tb_perqtav decimal(18,6), tb_ndec smallint);
+
+CREATE TABLE cambi (wx_codvalu smallint, wx_dtvalid datetime, wx_cambio float);
+
+CREATE TABLE tabciva (tb_codciva int, tb_aliq decimal(18,6));
+
+CREATE TABLE organig (codditt varchar(12), og_tipork varchar(1), og_coperat varchar(20), og_email varchar(100));
+
+CREATE TABLE anagra (codditt varchar(12), an_conto int, an_tipo varchar(1), an_descr1 varchar(50), an_descr2 varchar(50), an_pariva varchar(20), an_codfis varchar(20),
+  an_codanag int, an_codmast int, an_codpcon varchar(20), an_cksegno varchar(1), an_funzion int, an_opzgest varchar(20), an_ultagg datetime, an_opnome varchar(20),
+  an_indir varchar(50), an_cap varchar(10), an_citta varchar(50), an_prov varchar(2), an_stato varchar(3), an_telef varchar(20), an_faxtlx varchar(20),
+  an_valuta smallint, an_codling smallint, an_destin int, an_destpag int, an_note varchar(255), an_note2 varchar(255), an_email varchar(100), an_website varchar(100),
+  an_usaem varchar(1), an_webuid varchar(50), an_webpwd varchar(50), an_sesso varchar(1), an_datnasc datetime, an_citnasc varchar(50), an_pronasc varchar(2),
+  an_stanasc varchar(3), an_codfisest varchar(30), an_cell varchar(20), an_titolo varchar(20), an_persfg varchar(1), an_profes varchar(50), an_condom varchar(1),
+  an_tpsogiva varchar(1), an_codcomu varchar(10), an_destcorr int, an_destsedel int, an_destdomf int, an_destresan int, an_siglaric varchar(10),
+  an_cognome varchar(50), an_nome varchar(50), an_codcomn varchar(10), an_nazion1 varchar(3), an_nazion2 varchar(3), an_statofed varchar(50),
+  an_soggresi varchar(1), an_omocodice varchar(1), an_estcodiso varchar(3), an_estpariva varchar(30), an_codrtac varchar(20), an_latitud float, an_longitud float,
+  an_voceirap int, an_varirap int, an_pervari decimal(18,6), an_indirap varchar(1), an_indiidd varchar(1), an_indiiddsit varchar(1), an_azcom varchar(1),
+  an_ricmimp decimal(18,6), an_ricmpro decimal(18,6), an_stseimp varchar(1), an_stsepro varchar(1));
+
+CREATE TABLE anagen (ag_codanag int, ag_descr1 varchar(50), ag_descr2 varchar(50), ag_codfis varchar(20), ag_pariva varchar(20),
+  ag_indir varchar(50), ag_cap varchar(10), ag_citta varchar(50), ag_prov varchar(2), ag_stato varchar(3), ag_telef varchar(20), ag_faxtlx varchar(20),
+  ag_valuta smallint, ag_codling smallint, ag_destin int, ag_destpag int, ag_note varchar(255), ag_note2 varchar(255), ag_email varchar(100), ag_website varchar(100),
+  ag_usaem varchar(1), ag_webuid varchar(50), ag_webpwd varchar(50), ag_sesso varchar(1), ag_datnasc datetime, ag_citnasc varchar(50), ag_pronasc varchar(2),
+  ag_stanasc varchar(3), ag_codfisest varchar(30), ag_cell varchar(20), ag_titolo varchar(20), ag_persfg varchar(1), ag_profes varchar(50), ag_condom varchar(1),
+  ag_tpsogiva varchar(1), ag_codcomu varchar(10), ag_destcorr int, ag_destsedel int, ag_destdomf int, ag_destresan int, ag_siglaric varchar(10),
+  ag_cognome varchar(50), ag_nome varchar(50), ag_codcomn varchar(10), ag_nazion1 varchar(3), ag_nazion2 varchar(3), ag_statofed varchar(50),
+  ag_soggresi varchar(1), ag_omocodice varchar(1), ag_estcodiso varchar(3), ag_estpariva varchar(30), ag_codrtac varchar(20), ag_latitud float, ag_longitud float);
+
+CREATE TABLE anasto (as_codanag int, as_datini datetime, as_datfin datetime);
+
+CREATE TABLE destdiv (codditt varchar(12), dd_conto int, dd_coddest int, dd_codlead int, dd_codzona int, dd_agente int, dd_agente2 int, dd_vett int, dd_vett2 int,
+  dd_nomdest varchar(50), dd_nomdest2 varchar(50), dd_inddest varchar(50), dd_capdest varchar(10), dd_locdest varchar(50), dd_prodest varchar(2), dd_turno varchar(50),
+  dd_telef varchar(20), dd_codfis varchar(20), dd_pariva varchar(20), dd_faxtlx varchar(20), dd_email varchar(100), dd_usaem varchar(1), dd_stato varchar(3),
+  dd_codcomu varchar(10), dd_codfisest varchar(30), dd_statofed varchar(50), dd_latitud float, dd_longitud float);
+
+CREATE TABLE destgen (dd_codanag int, dd_coddest int,
+  dd_nomdest varchar(50), dd_nomdest2 varchar(50), dd_inddest varchar(50), dd_capdest varchar(10), dd_locdest varchar(50), dd_prodest varchar(2), dd_turno varchar(50),
+  dd_telef varchar(20), dd_codfis varchar(20), dd_pariva varchar(20), dd_faxtlx varchar(20), dd_email varchar(100), dd_usaem varchar(1), dd_stato varchar(3),
+  dd_codcomu varchar(10), dd_codfisest varchar(30), dd_statofed varchar(50), dd_latitud float, dd_longitud float);
+
+CREATE TABLE tabanaz (codditt varchar(12), tb_azcodpcon varchar(20), tb_escomp int, tb_azcodanag int, tb_azultagg datetime, tb_azopnome varchar(20), tb_struttura varchar(1),
+  tb_azrags1 varchar(50), tb_azrags2 varchar(50), tb_azindir varchar(50), tb_azcap varchar(10), tb_azcitta varchar(50), tb_azprov varchar(2), tb_azstato varchar(3),
+  tb_azcodf varchar(20), tb_azpiva varchar(20), tb_aztelef varchar(20), tb_azfaxtlx varchar(20), tb_azemail varchar(100), tb_azwebsite varchar(100), tb_azusaem varchar(1),
+  tb_azwebuid varchar(50), tb_azwebpwd varchar(50), tb_sesso varchar(1), tb_datnasc datetime, tb_locnasc varchar(50), tb_pronasc varchar(2), tb_azstanasc varchar(3),
+  tb_azcodfisest varchar(30), tb_azcell varchar(20), tb_aztitolo varchar(20), tb_azpersfg varchar(1), tb_azprofes varchar(50), tb_azcondom varchar(1),
+  tb_azcodcomu varchar(10), tb_uldestcorr int, tb_uldestsedel int, tb_uldestdomf int, tb_uldestresan int, tb_azsiglaric varchar(10), tb_azcognome varchar(50),
+  tb_aznome varchar(50), tb_azcodcomn varchar(10), tb_aznazion1 varchar(3), tb_aznazion2 varchar(3), tb_azstatofed varchar(50), tb_azsoggresi varchar(1),
+  tb_azomocodice varchar(1), tb_azestcodiso varchar(3), tb_azestpariva varchar(30), tb_azcodrtac varchar(20), tb_latitud float, tb_longitud float);
+
+CREATE TABLE anazul (codditt varchar(12), ul_coddest int,
+  ul_nomdest varchar(50), ul_nomdest2 varchar(50), ul_inddest varchar(50), ul_capdest varchar(10), ul_locdest varchar(50), ul_prodest varchar(2), ul_turno varchar(50),
+  ul_telef varchar(20), ul_codfis varchar(20), ul_pariva varchar(20), ul_faxtlx varchar(20), ul_email varchar(100), ul_usaem varchar(1), ul_stato varchar(3),
+  ul_codcomu varchar(10), ul_codfisest varchar(30), ul_statofed varchar(50), ul_latitud float, ul_longitud float);
+
+CREATE TABLE leads (codditt varchar(12), le_codlead int, le_conto int, le_coddest int, le_opinc int, le_descr1 varchar(50), le_descr2 varchar(30),
+  le_indir varchar(50), le_cap varchar(10), le_citta varchar(50), le_prov varchar(2), le_codfis varchar(20), le_pariva varchar(20), le_telef varchar(20),
+  le_faxtlx varchar(20), le_note varchar(255), le_stato varchar(3), le_note2 varchar(255), le_email varchar(100), le_website varchar(100), le_usaem varchar(1),
+  le_codling smallint, le_webuid varchar(50), le_webpwd varchar(50), le_siglaric varchar(10), le_cell varchar(20), le_titolo varchar(20), le_latitud float,
+  le_longitud float, le_ultagg datetime, le_servdtua datetime, le_opnome varchar(20));
+
+CREATE TABLE anaext (codditt varchar(12), ax_conto int, ax_coddest int, ax_codlead int, ax_tipork varchar(1), ax_codart varchar(50), ax_matric varchar(50),
+  ax_ultagg datetime, ax_opnome varchar(20));
+
+CREATE TABLE acclead (codditt varchar(12), opcr_codlead int, opcr_opnome varchar(20), opcr_crmmod varchar(1), opcr_crmvis varchar(1));
+
+CREATE TABLE ttanconf (instid int, codditt varchar(12), an_codpcon varchar(20), an_pdcbase varchar(20), an_conto int, an_funzion int,
+  an_voceirap int, an_varirap int, an_pervari decimal(18,6), an_indirap varchar(1), an_indiidd varchar(1), an_indiiddsit varchar(1), an_azcom varchar(1),
+  an_ricmimp decimal(18,6), an_ricmpro decimal(18,6), an_stseimp varchar(1), an_stsepro varchar(1));
+
+CREATE TABLE anagpc (pc_conto int, pc_codpcon varchar(20),
+  pc_voceirap int, pc_varirap int, pc_pervari decimal(18,6), pc_indirap varchar(1), pc_indiidd varchar(1), pc_indiiddsit varchar(1), pc_azcom varchar(1),
+  pc_ricmimp decimal(18,6), pc_ricmpro decimal(18,6), pc_stseimp varchar(1), pc_stsepro varchar(1));
+
+CREATE TABLE tabpcon (tb_codpcon varchar(20), tb_pcprof varchar(1));
+
+CREATE TABLE tabgruc (tb_codpcon varchar(20), tb_codgruc int, tb_sezbil smallint);
+
+CREATE TABLE tabclas (tb_codpcon varchar(20), tb_gruclas int, tb_codclas int, tb_darave varchar(1));
+
+CREATE TABLE tabmast (tb_codpcon varchar(20), tb_clasmast int, tb_codmast int, tb_tipomast varchar(1), tb_sezbilm smallint);
+
+CREATE TABLE tabesco (codditt varchar(12), tb_codesco int, tb_dtineser datetime, tb_dtfieser datetime);
+
+CREATE TABLE tabcove (codditt varchar(12), tb_codcove int, tb_concove int);
+
+CREATE TABLE tabcovp (tb_codpcon varchar(20), tb_codcovp int, tb_concove int);
+
+CREATE TABLE tabregb (codditt varchar(12), tb_regbdata datetime, tb_regbnum int);
+
+CREATE TABLE tablipe (codditt varchar(12), tb_lipeanno int, tb_lipemese int, tb_lipecodatti int, tb_prodef varchar(1), tb_darielab varchar(1));
+
+CREATE TABLE budget (bu_tipork varchar(1), bu_escomp int, bu_conto int, bu_commeca int, bu_subcommeca varchar(20), bu_codcena int, bu_codcfam varchar(20));
