@@ -5,13 +5,13 @@ Partial Public Class CLDLBBASE
 
     ''' <summary>
     ''' Recomputes one estimate (lPrev, nRev, nVar) of job lComm from its task rows and writes the
-    ''' totals to the estimate record. The decimal arguments are the starting values of the sums.
-    ''' They are passed ByVal, so the caller's variables never change, and the UPDATE is the only
-    ''' output. Returns True after the UPDATE runs; on any exception the error goes to GestError and
+    ''' totals to the estimate record. The decimal arguments after dPrezzoconcordato are the starting
+    ''' values of the sums. They are passed ByRef, so the caller gets the totals back as well as the
+    ''' UPDATE. Returns True after the UPDATE runs; on any exception the error goes to GestError and
     ''' the function returns the Boolean default, False.
     ''' </summary>
-    Public Overridable Function EseguiRicalcolo(ByVal lPrev As Integer, ByVal nRev As Integer, ByVal nVar As Integer, ByVal lInstidTTTasks0 As Integer, ByVal lComm As Integer, ByVal lInstidTTprevent As Integer, ByVal dPrezzoconcordato As Decimal, ByVal dCostototale As Decimal, ByVal dPrezzototale As Decimal, ByVal dCostoeffettivo As Decimal, ByVal dCostorimanente As Decimal, ByVal dCostoprogrammato As Decimal, ByVal dDifferenzecosto As Decimal, ByVal dTotalecostoeffettivo As Decimal,
-                                                                ByVal dTotalecostorimanente As Decimal, ByVal dTotalecostoprogrammato As Decimal, ByVal dTotaledifferenzecostoprogrammato As Decimal, ByVal dCostoindirettototale As Decimal, ByVal dCostoindirettoeffettivo As Decimal, ByVal dCostoindirettoprogrammato As Decimal, ByVal dRicavodefinitivoprevisto As Decimal, ByVal dRicavodefinitivoeffettivo As Decimal, ByVal dRicavodefinitivorimanente As Decimal, ByVal dRicavodefinitivodifferenze As Decimal, ByVal dRicavoaccontoprevisto As Decimal, ByVal dRicavoaccontoeffettivo As Decimal, ByVal dRicavoaccontorimanente As Decimal, ByVal dRicavoaccontodifferenze As Decimal, _
+    Public Overridable Function EseguiRicalcolo(ByVal lPrev As Integer, ByVal nRev As Integer, ByVal nVar As Integer, ByVal lInstidTTTasks0 As Integer, ByVal lComm As Integer, ByVal lInstidTTprevent As Integer, ByVal dPrezzoconcordato As Decimal, ByRef dCostototale As Decimal, ByRef dPrezzototale As Decimal, ByRef dCostoeffettivo As Decimal, ByRef dCostorimanente As Decimal, ByRef dCostoprogrammato As Decimal, ByRef dDifferenzecosto As Decimal, ByRef dTotalecostoeffettivo As Decimal,
+                                                                ByRef dTotalecostorimanente As Decimal, ByRef dTotalecostoprogrammato As Decimal, ByRef dTotaledifferenzecostoprogrammato As Decimal, ByRef dCostoindirettototale As Decimal, ByRef dCostoindirettoeffettivo As Decimal, ByRef dCostoindirettoprogrammato As Decimal, ByRef dRicavodefinitivoprevisto As Decimal, ByRef dRicavodefinitivoeffettivo As Decimal, ByRef dRicavodefinitivorimanente As Decimal, ByRef dRicavodefinitivodifferenze As Decimal, ByRef dRicavoaccontoprevisto As Decimal, ByRef dRicavoaccontoeffettivo As Decimal, ByRef dRicavoaccontorimanente As Decimal, ByRef dRicavoaccontodifferenze As Decimal, _
                             ByVal strDitta As String) As Boolean
 
         Dim dsTasks As DataSet = Nothing

@@ -14,12 +14,12 @@ Partial Public Class CLDLBBASE
 
     ''' <summary>
     ''' Recalculates one quote version (lPrev, nRev, nVar) from the task tree of job lComm and
-    ''' writes the totals to the quote row. The accumulator arguments are ByVal, so each sum
-    ''' starts from the value the caller passes and changes never reach the caller; only the
-    ''' UPDATE stores them. Returns True only after the UPDATE runs; on any exception the
+    ''' writes the totals to the quote row. The accumulator arguments are ByRef, so each sum
+    ''' starts from the value the caller passes and the caller gets the totals back; the UPDATE
+    ''' stores them too. Returns True only after the UPDATE runs; on any exception the
     ''' function returns False, the default for an unset Boolean.
     ''' </summary>
-    Public Overridable Function EseguiRicalcolo(ByVal lPrev As Integer, ByVal nRev As Integer, ByVal nVar As Integer, ByVal lInstidTTTasks0 As Integer, ByVal lComm As Integer, ByVal lInstidTTprevent As Integer, ByVal dPrezzoconcordato As Decimal, ByVal dCostototale As Decimal, ByVal dPrezzototale As Decimal, ByVal dCostoeffettivo As Decimal, ByVal dCostorimanente As Decimal, ByVal dCostoprogrammato As Decimal, ByVal dDifferenzecosto As Decimal, ByVal dTotalecostoeffettivo As Decimal, ByVal dTotalecostorimanente As Decimal, ByVal dTotalecostoprogrammato As Decimal, ByVal dTotaledifferenzecostoprogrammato As Decimal, ByVal dCostoindirettototale As Decimal, ByVal dCostoindirettoeffettivo As Decimal, ByVal dCostoindirettoprogrammato As Decimal, ByVal dRicavodefinitivoprevisto As Decimal, ByVal dRicavodefinitivoeffettivo As Decimal, ByVal dRicavodefinitivorimanente As Decimal, ByVal dRicavodefinitivodifferenze As Decimal, ByVal dRicavoaccontoprevisto As Decimal, ByVal dRicavoaccontoeffettivo As Decimal, ByVal dRicavoaccontorimanente As Decimal, ByVal dRicavoaccontodifferenze As Decimal, ByVal strDitta As String, ByRef dbConn As DbConnection) As Boolean
+    Public Overridable Function EseguiRicalcolo(ByVal lPrev As Integer, ByVal nRev As Integer, ByVal nVar As Integer, ByVal lInstidTTTasks0 As Integer, ByVal lComm As Integer, ByVal lInstidTTprevent As Integer, ByVal dPrezzoconcordato As Decimal, ByRef dCostototale As Decimal, ByRef dPrezzototale As Decimal, ByRef dCostoeffettivo As Decimal, ByRef dCostorimanente As Decimal, ByRef dCostoprogrammato As Decimal, ByRef dDifferenzecosto As Decimal, ByRef dTotalecostoeffettivo As Decimal, ByRef dTotalecostorimanente As Decimal, ByRef dTotalecostoprogrammato As Decimal, ByRef dTotaledifferenzecostoprogrammato As Decimal, ByRef dCostoindirettototale As Decimal, ByRef dCostoindirettoeffettivo As Decimal, ByRef dCostoindirettoprogrammato As Decimal, ByRef dRicavodefinitivoprevisto As Decimal, ByRef dRicavodefinitivoeffettivo As Decimal, ByRef dRicavodefinitivorimanente As Decimal, ByRef dRicavodefinitivodifferenze As Decimal, ByRef dRicavoaccontoprevisto As Decimal, ByRef dRicavoaccontoeffettivo As Decimal, ByRef dRicavoaccontorimanente As Decimal, ByRef dRicavoaccontodifferenze As Decimal, ByVal strDitta As String, ByRef dbConn As DbConnection) As Boolean
 
         Dim TABNAME As String = "tasks"
         Dim PREVTABNAME As String = "PREVENT"
