@@ -104,11 +104,11 @@ Partial Public Class CLDLBBASE
                 strSQL &= strAzione & ", "
 
                 ' Descrizione
-                strSQL &= CStrSQL(rsDoc.Item("ec_descr")) & IIf(NTSCInt(rsDoc.Item("ec_fase")) = 0, "", "/" & NTSCStr(rsDoc.Item("xxo_fase")).ToString).ToString & ", "
+                strSQL &= CStrSQL(NTSCStr(rsDoc.Item("ec_descr")) & IIf(NTSCInt(rsDoc.Item("ec_fase")) = 0, "", "/" & NTSCStr(rsDoc.Item("xxo_fase")).ToString).ToString) & ", "
 
                 ' Codice prodotto
-                strSQL &= CStrSQL(rsDoc.Item("ec_codart")) & _
-                    IIf(NTSCInt(rsDoc.Item("ec_fase")) = 0, "", "." & NTSCInt(rsDoc.Item("ec_fase")).ToString).ToString & ", "
+                strSQL &= CStrSQL(NTSCStr(rsDoc.Item("ec_codart")) & _
+                    IIf(NTSCInt(rsDoc.Item("ec_fase")) = 0, "", "." & NTSCInt(rsDoc.Item("ec_fase")).ToString).ToString) & ", "
 
                 ' Ordine esterno
                 strSQL &= CStrSQL(strIdOrdine) & ", "
@@ -172,8 +172,8 @@ Partial Public Class CLDLBBASE
                         " fstorage, fsequence, frqqty, fusedqty) VALUES (" & CStrSQL(strtempo1) & ", "
 
                     strSQL &= CStrSQL(rsDoc.Item("ec_netpid")) & ", " & strAzione & ", "
-                    strSQL &= "0, " & CStrSQL(rsDoc.Item("ec_codart")) & _
-                              IIf(NTSCInt(rsDoc.Item("ec_fase")) = 0, "", "." & NTSCInt(rsDoc.Item("ec_fase")).ToString).ToString & ", " & _
+                    strSQL &= "0, " & CStrSQL(NTSCStr(rsDoc.Item("ec_codart")) & _
+                              IIf(NTSCInt(rsDoc.Item("ec_fase")) = 0, "", "." & NTSCInt(rsDoc.Item("ec_fase")).ToString).ToString) & ", " & _
                               NTSCInt(rsDoc.Item("ec_magaz")).ToString & ", " & NTSCInt(rsDoc.Item("ec_riga")).ToString & ", " & _
                               CDblSQL(NTSCDec(rsDoc.Item("ec_quant"))) & ", " & CDblSQL(NTSCDec(rsDoc.Item("ec_quaeva"))) & ")"
 
@@ -249,8 +249,8 @@ Partial Public Class CLDLBBASE
                             strSQL &= CStrSQL(rsServiziDoc.Item("ec_netpid")) & ", " & strAzione & ", "
                         End If
 
-                        strSQL &= "0, " & CStrSQL(rsServiziDoc.Item("ec_codart")) & _
-                                  IIf(NTSCInt(rsServiziDoc.Item("ec_fase")) = 0, "", "." & NTSCInt(rsServiziDoc.Item("ec_fase")).ToString).ToString & ", " & _
+                        strSQL &= "0, " & CStrSQL(NTSCStr(rsServiziDoc.Item("ec_codart")) & _
+                                  IIf(NTSCInt(rsServiziDoc.Item("ec_fase")) = 0, "", "." & NTSCInt(rsServiziDoc.Item("ec_fase")).ToString).ToString) & ", " & _
                                   NTSCInt(rsServiziDoc.Item("ec_magaz")).ToString & ", " & NTSCInt(rsServiziDoc.Item("ec_riga")).ToString & ", " & _
                                   CDblSQL(NTSCDec(rsServiziDoc.Item("ec_quant"))) & ", " & CDblSQL(NTSCDec(rsServiziDoc.Item("ec_quaeva"))) & ", " & _
                                   CDataOraSQL(NTSCDate(rsServiziDoc.Item("ec_dtpianfin"))) & ")"

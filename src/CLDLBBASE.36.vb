@@ -117,9 +117,9 @@ Partial Public Class CLDLBBASE
 					strSQL &= " AND ("
 					For Each rowDel As DataRow In ds.Tables("CORPO_DEL").Rows
 						' Picking orders are tied to the deleted rows through their origin fields
-						' (mo_tiporkor 'Y' plus year, series, number and row). They are not
-						' matched on their own keys.
-						strSQL &= " (mo_tiporkor = 'Y' AND mo_annoor = " & rowDel("mm_oranno").ToString() _
+						' (the production order: mo_tiporkor 'H' plus year, series, number and
+						' row). They are not matched on their own keys.
+						strSQL &= " (mo_tiporkor = 'H' AND mo_annoor = " & rowDel("mm_oranno").ToString() _
 							& " AND mo_serieor = " & CStrSQL(rowDel("mm_orserie")) _
 							& " AND mo_numordor = " & rowDel("mm_ornum").ToString() _
 							& " AND mo_rigaor = " & rowDel("mm_orriga").ToString() & ") OR "
@@ -283,11 +283,13 @@ Partial Public Class CLDLBBASE
 					strSQL = "INSERT INTO " & strNetProDB & ".DBO.fxdemands (fbatch, forder, foperatn, fpnumb, fsequence, faction) VALUES (" _
 					& CStrSQL(strTimestamp) & ", " _
 					& CStrSQL(rowOr("mo_netpid")) & ", 0, " _
-					& CStrSQL(rowOr("mo_codart")) & "" _
-					& IIf(NTSCInt(rowOr("mo_fase")) = 0, "", "." & NTSCInt(rowOr("mo_fase")).ToString()).ToString() & ", " _
+					& CStrSQL(NTSCStr(rowOr("mo_codart")) & "" _
+					& IIf(NTSCInt(rowOr("mo_fase")) = 0, "", "." & NTSCInt(rowOr("mo_fase")).ToString()).ToString()) & ", " _
 					& NTSCInt(rowOr("mo_riga")).ToString() & ", 'DEL') "
 					oCldBase.Execute(strSQL, CLE__APP.DBTIPO.DBAZI, dbConn)
-				Else
+				ElseIf rowOr Is dttOrdCorpo.Rows(0) Then
+					' The picking orders and activities belong to the whole document, not to this
+					' line: they are removed once, with the first line.
 					With ds.Tables("TESTA").Rows(0)
 						' For 'H' documents, demands are removed from the 'Y' orders with the same
 						' year, series and number. The kept rows are excluded through mo_rigaor,
@@ -308,8 +310,8 @@ Partial Public Class CLDLBBASE
 						strSQL = "INSERT INTO " & strNetProDB & ".DBO.fxdemands (fbatch, forder, foperatn, fpnumb, fsequence, faction) VALUES (" _
 							& CStrSQL(strTimestamp) & ", " _
 							& CStrSQL(row("mo_netpid")) & ", 0, " _
-							& CStrSQL(row("mo_codart")) & "" _
-							& IIf(NTSCInt(row("mo_fase")) = 0, "", "." & NTSCInt(row("mo_fase")).ToString()).ToString() & ", " _
+							& CStrSQL(NTSCStr(row("mo_codart")) & "" _
+							& IIf(NTSCInt(row("mo_fase")) = 0, "", "." & NTSCInt(row("mo_fase")).ToString()).ToString()) & ", " _
 							& NTSCInt(row("mo_riga")).ToString() & ", 'DEL') "
 						oCldBase.Execute(strSQL, CLE__APP.DBTIPO.DBAZI, dbConn)
 					Next

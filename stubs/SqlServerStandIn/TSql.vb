@@ -18,10 +18,10 @@ Public NotInheritable Class TSql
     ''' <summary>The scheduler's own tables ({db}.fxorders and so on): they belong to that outside
     ''' system, so the stand-in creates them when their database is first attached.</summary>
     Public Const SchedulerSchema As String =
-        "CREATE TABLE IF NOT EXISTS {db}.fxorders (fbatch varchar(50), forder varchar(50), faction int, fdescr varchar(255), fpnumb varchar(50), fextorder varchar(50), fstorage varchar(50), fcusord varchar(50), fcntpart varchar(50), fstatus int, ftype int, frqqty float, fdoneqty float, fcredate datetime, frqduedate datetime, fplduedate datetime, finsdate datetime, fupddate datetime, fupduser varchar(50), fplstdate datetime, frqstdate datetime);" &
-        "CREATE TABLE IF NOT EXISTS {db}.fxdemands (fbatch varchar(50), forder varchar(50), faction int, foperatn int, fpnumb varchar(50), fstorage varchar(50), fsequence int, frqqty float, fusedqty float);" &
-        "CREATE TABLE IF NOT EXISTS {db}.fxjobs (fbatch varchar(50), forder varchar(50), faction int, foperatn int, fdescr varchar(255), fasswrkcnt varchar(50), frqqty float, fdoneqty float, fmacsettime float, fmacwrktime float, fplstdate datetime, fplduedate datetime);" &
-        "CREATE TABLE IF NOT EXISTS {db}.fxbatches (fbatch varchar(50), faction int, ftype int, fstatus int)"
+        "CREATE TABLE IF NOT EXISTS {db}.fxorders (fbatch varchar(50), forder varchar(50), faction varchar(4), fdescr varchar(255), fpnumb varchar(50), fextorder varchar(50), fstorage int, fcusord int, fcntpart int, fstatus varchar(4), ftype varchar(4), frqqty float, fdoneqty float, fcredate datetime, frqduedate datetime, fplduedate datetime, finsdate datetime, fupddate datetime, fupduser varchar(50), fplstdate datetime, frqstdate datetime);" &
+        "CREATE TABLE IF NOT EXISTS {db}.fxdemands (fbatch varchar(50), forder varchar(50), faction varchar(4), foperatn int, fpnumb varchar(50), fstorage int, fsequence int, frqqty float, fusedqty float, fplduedate datetime);" &
+        "CREATE TABLE IF NOT EXISTS {db}.fxjobs (fbatch varchar(50), forder varchar(50), faction varchar(4), foperatn int, fdescr varchar(255), fasswrkcnt int, frqqty float, fdoneqty float, fmacsettime float, fmacwrktime float, fplstdate datetime, fplduedate datetime);" &
+        "CREATE TABLE IF NOT EXISTS {db}.fxbatches (fbatch varchar(50), faction varchar(4), ftype varchar(4), fstatus varchar(4))"
 
     ''' <summary>Rewrites T-SQL text (one or more ';'-separated statements) into SQLite's.</summary>
     Public Shared Function Translate(sql As String) As String
