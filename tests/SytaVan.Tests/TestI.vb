@@ -111,7 +111,7 @@ Public Class TestI
                    "('PROVA', 'H', 2026, 'A', 9, 1, 'Telaio', 'TEL', 0, 0, 1, 10, 3, 'N', 'H26A0000000090001', ' ', 0, ' ', 0, 0), " &
                    "('PROVA', 'H', 2026, 'A', 9, 2, 'Ruota', 'RUO', 2, 0, 1, 4, 4, 'S', 'H26A0000000090002', ' ', 0, ' ', 0, 0), " &
                    "('PROVA', 'Y', 2026, 'A', 9, 1, 'Acciaio', 'ACC', 0, 0, 2, 20, 6, 'N', 'Y26A0000000090001', 'H', 2026, 'A', 9, 1), " &
-                   "('PROVA', 'Y', 2026, 'A', 9, 2, 'Viti', 'VIT', 0, 0, 2, 40, 12, 'N', 'Y26A0000000090002', 'H', 2026, 'A', 9, 1)")
+                   "('PROVA', 'Y', 2026, 'A', 9, 2, 'Viti', 'VIT', 1, 0, 2, 40, 12, 'N', 'Y26A0000000090002', 'H', 2026, 'A', 9, 1)")
         amb.Esegui("INSERT INTO artfasi VALUES ('PROVA', 'RUO', 2, 'Verniciatura')")
         amb.Esegui("INSERT INTO movmag VALUES ('PROVA', 'T', 2026, 'B', 3, 1, 'TEL', 'H', 2026, 'A', 9, 1), ('PROVA', 'T', 2026, 'B', 3, 2, 'RUO', 'H', 2026, 'A', 9, 2), " &
                    "('PROVA', 'U', 2026, 'B', 3, 1, 'ACC', 'Y', 2026, 'A', 9, 1), ('PROVA', 'U', 2026, 'B', 3, 2, 'VIT', 'Y', 2026, 'A', 9, 2)")
@@ -139,7 +139,7 @@ Public Class TestI
         Assert.Equal("H26A0000000090001|UPD|Telaio|TEL|REL ; H26A0000000090002|DEL|Ruota/Verniciatura|RUO.2|COM",
                      Righe(amb.Leggi("SELECT * FROM NETPRO.DBO.fxorders ORDER BY forder"), "forder", "faction", "fdescr", "fpnumb", "fstatus"))
         Assert.Equal("H26A0000000090001|10|Taglio|7", Righe(amb.Leggi("SELECT * FROM NETPRO.DBO.fxjobs"), "forder", "foperatn", "fdescr", "fasswrkcnt"))
-        Assert.Equal("Y26A0000000090001|UPD|ACC|1|20|6 ; Y26A0000000090002|UPD|VIT|2|40|12",
+        Assert.Equal("Y26A0000000090001|UPD|ACC|1|20|6 ; Y26A0000000090002|UPD|VIT.1|2|40|12",
                      Righe(amb.Leggi("SELECT * FROM NETPRO.DBO.fxdemands ORDER BY fsequence"), "forder", "faction", "fpnumb", "fsequence", "frqqty", "fusedqty"))
 
         ' Deleted document rows name the order lines to resend: line 1 with its components and phase.
@@ -151,6 +151,17 @@ Public Class TestI
         Assert.Equal("H26A0000000090001|10", Righe(amb.Leggi("SELECT * FROM NETPRO.DBO.fxjobs"), "forder", "foperatn"))
         Assert.Equal("Y26A0000000090001 ; Y26A0000000090002", Righe(amb.Leggi("SELECT * FROM NETPRO.DBO.fxdemands ORDER BY forder"), "forder"))
         Assert.Equal(2, amb.Leggi("SELECT * FROM NETPRO.DBO.fxbatches").Rows.Count)
+
+        ' A customer order sends each line with one demand for the item itself, operation 0.
+        ds = Testa("R", "A", 8)
+        Tab(ds, "CORPO", "ec_tipork ec_anno ec_serie ec_numdoc ec_riga ec_netpid ec_netpstatus ec_flevas ec_descr xxo_fase ec_fase ec_codart ec_magaz ec_commeca ec_quant ec_quaeva ec_dtrichini ec_datcons ec_dtpianini",
+            {"R", 2026, "A", 8, 1, "", "", "N", "Bicicletta", "", 0, "BIC", 1, 0, 2D, 0D, New Date(2026, 5, 10), New Date(2026, 6, 1), New Date(2026, 5, 11)},
+            {"R", 2026, "A", 8, 2, "", "", "N", "Bullone", "Zincatura", 3, "BUL", 1, 0, 50D, 10D, New Date(2026, 5, 10), New Date(2026, 6, 1), New Date(2026, 5, 11)})
+        Assert.True(amb.oLB.SalvaOrdineAggNetPro(ds, "N", "NETPRO", "", dbConn))
+        Assert.Equal("R26A0000000080001|INS|BIC|SELL ; R26A0000000080002|INS|BUL.3|SELL",
+                     Righe(amb.Leggi("SELECT * FROM NETPRO.DBO.fxorders WHERE forder LIKE 'R%' ORDER BY forder"), "forder", "faction", "fpnumb", "ftype"))
+        Assert.Equal("R26A0000000080001|0|BIC|1|2|0 ; R26A0000000080002|0|BUL.3|2|50|10",
+                     Righe(amb.Leggi("SELECT * FROM NETPRO.DBO.fxdemands WHERE forder LIKE 'R%' ORDER BY forder"), "forder", "foperatn", "fpnumb", "fsequence", "frqqty", "fusedqty"))
     End Sub
 
     <Fact>
@@ -166,7 +177,7 @@ Public Class TestI
 
         ' Each line known to the scheduler once; the picking orders and phases once for the document.
         Assert.Equal("H26A0000000090001|DEL ; H26A0000000090002|DEL", Righe(amb.Leggi("SELECT * FROM NETPRO.DBO.fxorders ORDER BY forder"), "forder", "faction"))
-        Assert.Equal("Y26A0000000090001|0|ACC|1|DEL ; Y26A0000000090002|0|VIT|2|DEL",
+        Assert.Equal("Y26A0000000090001|0|ACC|1|DEL ; Y26A0000000090002|0|VIT.1|2|DEL",
                      Righe(amb.Leggi("SELECT * FROM NETPRO.DBO.fxdemands ORDER BY forder"), "forder", "foperatn", "fpnumb", "fsequence", "faction"))
         Assert.Equal("H26A0000000090001|10|DEL", Righe(amb.Leggi("SELECT * FROM NETPRO.DBO.fxjobs"), "forder", "foperatn", "faction"))
         Assert.Equal("ALGN|ORD|REL", Righe(amb.Leggi("SELECT * FROM NETPRO.DBO.fxbatches"), "faction", "ftype", "fstatus"))
@@ -334,8 +345,8 @@ Public Class TestI
     <Fact>
     Public Sub CheckCoerenzaTaglieQtaTCO_SenzaChiaveSiFermaAlCancello()
         Dim amb As New Ambiente
-        ' There is no activation key: the check stops at its gate. The company database has none
-        ' of the tables the check reads, so any query would raise.
+        ' There is no activation key: the check stops at its gate. The company database lacks the
+        ' size tables the check reads (artdefxtc, tabtagl, movmagtc, ...), so any query would raise.
         Assert.Equal(0, amb.oApp.ActKey.ModuliExtAcquistati)
         Dim strErr As String = "precedente"
         Assert.True(amb.oLB.CheckCoerenzaTaglieQtaTCO("PROVA", strErr))
