@@ -10,7 +10,8 @@ CREATE TABLE tabnumg (tb_numtipog varchar(2), tb_numserieg varchar(3), tb_numcod
 
 CREATE TABLE scaden (codditt varchar(12), sc_conto int);
 
-CREATE TABLE prinot (codditt varchar(12), pn_conto int);
+CREATE TABLE prinot (codditt varchar(12), pn_conto int, pn_datreg datetime, pn_numreg int, pn_riga int, pn_contocf int,
+  pn_codiva int, pn_causale int, pn_csriga int, pn_dianno smallint, pn_dinumero int);
 
 CREATE TABLE keymag (codditt varchar(12), km_conto int);
 
@@ -30,12 +31,19 @@ CREATE TABLE budvend (codditt varchar(12), bvd_conto int, bvd_codart varchar(50)
 
 CREATE TABLE intrac (codditt varchar(12), ik_conto int);
 
-CREATE TABLE nnchiam (codditt varchar(12), op_codchia int, op_conto int, op_coddest int);
+CREATE TABLE nnchiam (codditt varchar(12), op_codchia int, op_conto int, op_coddest int, op_codtchi smallint,
+  op_codart varchar(50), op_oggetto varchar(100));
 
 CREATE TABLE testoff (codditt varchar(12), td_tipork varchar(1), td_conto int, td_codlead int, td_coddest int,
   td_coddest2 int);
 
-CREATE TABLE leads (codditt varchar(12), le_codlead int, le_conto int, le_coddest int);
+CREATE TABLE leads (codditt varchar(12), le_codlead int, le_conto int, le_coddest int, le_opinc int,
+  le_descr1 varchar(50), le_descr2 varchar(30), le_indir varchar(50), le_cap varchar(10), le_citta varchar(50),
+  le_prov varchar(2), le_codfis varchar(20), le_pariva varchar(20), le_telef varchar(20), le_faxtlx varchar(20),
+  le_note varchar(255), le_stato varchar(3), le_note2 varchar(255), le_email varchar(100), le_website varchar(100),
+  le_usaem varchar(1), le_codling smallint, le_webuid varchar(50), le_webpwd varchar(50), le_siglaric varchar(10),
+  le_cell varchar(20), le_titolo varchar(20), le_latitud float, le_longitud float, le_ultagg datetime,
+  le_servdtua datetime, le_opnome varchar(20));
 
 CREATE TABLE nnmatric (codditt varchar(12), rl_conto int);
 
@@ -49,18 +57,30 @@ CREATE TABLE movoff (codditt varchar(12), mo_codart varchar(50));
 
 CREATE TABLE movord (codditt varchar(12), mo_tipork varchar(1), mo_anno smallint, mo_serie varchar(3), mo_numord int,
   mo_codart varchar(50), mo_commeca int, mo_oatipo varchar(1), mo_oaanno smallint, mo_oaserie varchar(3), mo_oanum int,
-  mo_oqtipo varchar(1), mo_oqanno smallint, mo_oqserie varchar(3), mo_oqnum int, mo_oqvers int);
+  mo_oqtipo varchar(1), mo_oqanno smallint, mo_oqserie varchar(3), mo_oqnum int, mo_oqvers int, mo_riga int,
+  mo_descr varchar(40), mo_fase smallint, mo_magaz smallint, mo_quant decimal(18,6), mo_quaeva decimal(18,6),
+  mo_flevas varchar(1), mo_netpid varchar(50), mo_netpstatus varchar(3), mo_datcons datetime, mo_dtpianini datetime,
+  mo_dtpianfin datetime, mo_dtrichini datetime, mo_dtrichfin datetime, mo_tiporkor varchar(1), mo_annoor smallint,
+  mo_serieor varchar(3), mo_numordor int, mo_rigaor int);
 
 CREATE TABLE movmag (codditt varchar(12), mm_tipork varchar(1), mm_anno smallint, mm_serie varchar(3), mm_numdoc int,
   mm_codart varchar(50), mm_commeca int, mm_ortipo varchar(1), mm_oranno smallint, mm_orserie varchar(3), mm_ornum int,
-  mm_nptipo varchar(1), mm_npanno smallint, mm_npserie varchar(3), mm_npnum int);
+  mm_nptipo varchar(1), mm_npanno smallint, mm_npserie varchar(3), mm_npnum int, mm_riga int, mm_orriga int);
 
 CREATE TABLE movprb (codditt varchar(12), mm_tipork varchar(1), mm_anno smallint, mm_serie varchar(3), mm_numdoc int,
   mm_codart varchar(50), mm_commeca int, mm_ortipo varchar(1), mm_oranno smallint, mm_orserie varchar(3), mm_ornum int);
 
 CREATE TABLE listprod (codditt varchar(12), lp_codart varchar(50), lp_commeca int);
 
-CREATE TABLE tasks (codditt varchar(12), tsk_codart varchar(50), tsk_commeca int);
+CREATE TABLE tasks (codditt varchar(12), tsk_codart varchar(50), tsk_commeca int, tsk_prevnum int,
+  tsk_prevrev smallint, tsk_varid smallint, tsk_taskid int, tsk_uidpadre int, tsk_livello smallint, tsk_uid0 int,
+  tsk_uid1 int, tsk_uid2 int, tsk_uid3 int, tsk_posiz0 int, tsk_posiz1 int, tsk_posiz2 int, tsk_posiz3 int,
+  tsk_summary varchar(1), tsk_ricprev varchar(1), tsk_prevgrup varchar(1), tsk_darave varchar(1),
+  tsk_gestcost varchar(1), tsk_flevas varchar(1), tsk_ordflevas varchar(1), tsk_rilasciato varchar(1),
+  tsk_basecost decimal(18,6), tsk_baseprz decimal(18,6), tsk_impbase decimal(18,6), tsk_percpz decimal(18,6),
+  tsk_percpr decimal(18,6), tsk_actcost decimal(18,6), tsk_remcost decimal(18,6), tsk_cost decimal(18,6),
+  tsk_diffcost decimal(18,6), tsk_totactcost decimal(18,6), tsk_totremcost decimal(18,6), tsk_totcost decimal(18,6),
+  tsk_totdiffcost decimal(18,6), tsk_baseqta decimal(18,6), tsk_basework decimal(18,6));
 
 CREATE TABLE budgetd (codditt varchar(12), bud_codart varchar(50));
 
@@ -74,13 +94,40 @@ CREATE TABLE priana (codditt varchar(12), pa_commeca int);
 
 CREATE TABLE lotcdef (codditt varchar(12), ld_codart varchar(50), ld_commeca int);
 
-CREATE TABLE prevent (codditt varchar(12), pre_commeca int);
+CREATE TABLE prevent (codditt varchar(12), pre_commeca int, pre_prevnum int, pre_prevrev smallint, pre_varid smallint,
+  pre_intest varchar(1), pre_stato varchar(1), pre_przconc decimal(18,6), pre_costotot decimal(18,6),
+  pre_prztot decimal(18,6), pre_ricar decimal(18,6), pre_actcost decimal(18,6), pre_remcost decimal(18,6),
+  pre_cost decimal(18,6), pre_diffcost decimal(18,6), pre_totactcost decimal(18,6), pre_totremcost decimal(18,6),
+  pre_totcost decimal(18,6), pre_totdiffcost decimal(18,6), pre_basecostind decimal(18,6),
+  pre_actcostind decimal(18,6), pre_costind decimal(18,6), pre_basefattdef decimal(18,6), pre_actfattdef decimal(18,6),
+  pre_remfattdef decimal(18,6), pre_difffattdef decimal(18,6), pre_basefattacc decimal(18,6),
+  pre_actfattacc decimal(18,6), pre_remfattacc decimal(18,6), pre_difffattacc decimal(18,6));
 
 CREATE TABLE comop (codditt varchar(12), cop_commeca int);
 
-CREATE TABLE anagra (codditt varchar(12), an_conto int, an_descr1 varchar(50), an_tipo varchar(1));
+CREATE TABLE anagra (codditt varchar(12), an_conto int, an_descr1 varchar(50), an_tipo varchar(1),
+  an_descr2 varchar(50), an_pariva varchar(20), an_codfis varchar(20), an_codanag int, an_codmast int,
+  an_codpcon varchar(20), an_cksegno varchar(1), an_funzion int, an_opzgest varchar(20), an_ultagg datetime,
+  an_opnome varchar(20), an_indir varchar(50), an_cap varchar(10), an_citta varchar(50), an_prov varchar(2),
+  an_stato varchar(3), an_telef varchar(20), an_faxtlx varchar(20), an_valuta smallint, an_codling smallint,
+  an_destin int, an_destpag int, an_note varchar(255), an_note2 varchar(255), an_email varchar(100),
+  an_website varchar(100), an_usaem varchar(1), an_webuid varchar(50), an_webpwd varchar(50), an_sesso varchar(1),
+  an_datnasc datetime, an_citnasc varchar(50), an_pronasc varchar(2), an_stanasc varchar(3), an_codfisest varchar(30),
+  an_cell varchar(20), an_titolo varchar(20), an_persfg varchar(1), an_profes varchar(50), an_condom varchar(1),
+  an_tpsogiva varchar(1), an_codcomu varchar(10), an_destcorr int, an_destsedel int, an_destdomf int, an_destresan int,
+  an_siglaric varchar(10), an_cognome varchar(50), an_nome varchar(50), an_codcomn varchar(10), an_nazion1 varchar(3),
+  an_nazion2 varchar(3), an_statofed varchar(50), an_soggresi varchar(1), an_omocodice varchar(1),
+  an_estcodiso varchar(3), an_estpariva varchar(30), an_codrtac varchar(20), an_latitud float, an_longitud float,
+  an_voceirap int, an_varirap int, an_pervari decimal(18,6), an_indirap varchar(1), an_indiidd varchar(1),
+  an_indiiddsit varchar(1), an_azcom varchar(1), an_ricmimp decimal(18,6), an_ricmpro decimal(18,6),
+  an_stseimp varchar(1), an_stsepro varchar(1), an_numdic varchar(20), an_numdicp varchar(20));
 
-CREATE TABLE destdiv (codditt varchar(12), dd_conto int, dd_coddest int, dd_nomdest varchar(50));
+CREATE TABLE destdiv (codditt varchar(12), dd_conto int, dd_coddest int, dd_nomdest varchar(50), dd_codlead int,
+  dd_codzona int, dd_agente int, dd_agente2 int, dd_vett int, dd_vett2 int, dd_nomdest2 varchar(50),
+  dd_inddest varchar(50), dd_capdest varchar(10), dd_locdest varchar(50), dd_prodest varchar(2), dd_turno varchar(50),
+  dd_telef varchar(20), dd_codfis varchar(20), dd_pariva varchar(20), dd_faxtlx varchar(20), dd_email varchar(100),
+  dd_usaem varchar(1), dd_stato varchar(3), dd_codcomu varchar(10), dd_codfisest varchar(30), dd_statofed varchar(50),
+  dd_latitud float, dd_longitud float);
 
 CREATE TABLE mpallet (codditt varchar(12), mp_idpall int, mp_conto int, mp_coddest int);
 
@@ -89,7 +136,8 @@ CREATE TABLE nncontras (codditt varchar(12), nnc_numcontr int, nnc_conto int, nn
 CREATE TABLE nnprepag (codditt varchar(12), nnp_numprep int, nnp_conto int, nnp_coddest int);
 
 CREATE TABLE organig (codditt varchar(12), og_progr int, og_conto int, og_coddest int, og_codlead int,
-  og_codruaz varchar(10), og_servdeleted varchar(1), og_old varchar(1), og_dtfine datetime);
+  og_codruaz varchar(10), og_servdeleted varchar(1), og_old varchar(1), og_dtfine datetime, og_tipork varchar(1),
+  og_coperat varchar(20), og_email varchar(100), og_codcope smallint);
 
 CREATE TABLE orgaruoli (codditt varchar(12), og_progr int, og_codruaz varchar(10));
 
@@ -97,17 +145,18 @@ CREATE TABLE tabmaga (codditt varchar(12), tb_codmaga int, tb_magconto int, tb_c
   tb_magass int, tb_codstab int);
 
 CREATE TABLE testmag (codditt varchar(12), tm_tipork varchar(1), tm_anno smallint, tm_serie varchar(3), tm_numdoc int,
-  tm_conto int, tm_coddest int, tm_coddest2 int);
+  tm_conto int, tm_coddest int, tm_coddest2 int, tm_flfatt varchar(1), tm_flcont varchar(1), tm_tiporkfat varchar(1),
+  tm_annfat smallint, tm_alffat varchar(3), tm_numfat int);
 
 CREATE TABLE testprb (codditt varchar(12), tm_tipork varchar(1), tm_conto int, tm_coddest int, tm_coddest2 int);
 
 CREATE TABLE testord (codditt varchar(12), td_tipork varchar(1), td_anno smallint, td_serie varchar(3), td_numord int,
-  td_conto int, td_coddest int, td_coddest2 int, td_retail varchar(1));
+  td_conto int, td_coddest int, td_coddest2 int, td_retail varchar(1), td_datord datetime);
 
 CREATE TABLE testpac (codditt varchar(12), tp_anno smallint, tp_conto int, tp_coddest int, tp_coddest2 int);
 
 CREATE TABLE artico (codditt varchar(12), ar_codart varchar(50), ar_codroot varchar(50), ar_unmis varchar(3),
-  ar_unmis2 varchar(3), ar_confez2 varchar(3), ar_um4 varchar(3));
+  ar_unmis2 varchar(3), ar_confez2 varchar(3), ar_um4 varchar(3), ar_descr varchar(100));
 
 CREATE TABLE testmags (codditt varchar(12), tms_tipork varchar(1), tms_anno smallint, tms_serie varchar(3),
   tms_numdoc int);
@@ -116,7 +165,7 @@ CREATE TABLE testords (codditt varchar(12), tds_tipork varchar(1), tds_anno smal
   tds_numdoc int);
 
 CREATE TABLE testmagc (codditt varchar(12), tm_tipork varchar(1), tm_anno smallint, tm_serie varchar(3), tm_numdoc int,
-  tm_retail varchar(1));
+  tm_retail varchar(1), tm_dianno smallint, tm_dinumero int);
 
 CREATE TABLE tabumis (codditt varchar(12), tb_codumis varchar(3));
 
@@ -131,13 +180,27 @@ CREATE TABLE tabtpbf (codditt varchar(12), tb_codtpbf int, tb_codcauc int);
 
 CREATE TABLE tabcauc (tb_codcauc int, tb_tipmov varchar(1));
 
-CREATE TABLE tabanaz (codditt varchar(12));
+CREATE TABLE tabanaz (codditt varchar(12), tb_azcodpcon varchar(20), tb_escomp int, tb_azcodanag int,
+  tb_azultagg datetime, tb_azopnome varchar(20), tb_struttura varchar(1), tb_azrags1 varchar(50),
+  tb_azrags2 varchar(50), tb_azindir varchar(50), tb_azcap varchar(10), tb_azcitta varchar(50), tb_azprov varchar(2),
+  tb_azstato varchar(3), tb_azcodf varchar(20), tb_azpiva varchar(20), tb_aztelef varchar(20), tb_azfaxtlx varchar(20),
+  tb_azemail varchar(100), tb_azwebsite varchar(100), tb_azusaem varchar(1), tb_azwebuid varchar(50),
+  tb_azwebpwd varchar(50), tb_sesso varchar(1), tb_datnasc datetime, tb_locnasc varchar(50), tb_pronasc varchar(2),
+  tb_azstanasc varchar(3), tb_azcodfisest varchar(30), tb_azcell varchar(20), tb_aztitolo varchar(20),
+  tb_azpersfg varchar(1), tb_azprofes varchar(50), tb_azcondom varchar(1), tb_azcodcomu varchar(10), tb_uldestcorr int,
+  tb_uldestsedel int, tb_uldestdomf int, tb_uldestresan int, tb_azsiglaric varchar(10), tb_azcognome varchar(50),
+  tb_aznome varchar(50), tb_azcodcomn varchar(10), tb_aznazion1 varchar(3), tb_aznazion2 varchar(3),
+  tb_azstatofed varchar(50), tb_azsoggresi varchar(1), tb_azomocodice varchar(1), tb_azestcodiso varchar(3),
+  tb_azestpariva varchar(30), tb_azcodrtac varchar(20), tb_latitud float, tb_longitud float);
 
-CREATE TABLE attprevc (codditt varchar(12), ap_codattp int);
+CREATE TABLE attprevc (codditt varchar(12), ap_codattp int, ap_codlead int, ap_codchia int, ap_codtaco smallint,
+  ap_opinc int, ap_opinc1 int, ap_opinc2 int, ap_opinc3 int, ap_opinc4 int, ap_opinc5 int, ap_opinc6 int,
+  ap_opinc7 int, ap_opinc8 int, ap_oggetto varchar(100), ap_luogo varchar(50), ap_flevas varchar(1),
+  ap_confermato varchar(1), ap_note varchar(255), ap_dataprev datetime, ap_oraprev varchar(5));
 
 CREATE TABLE tabcove (codditt varchar(12), tb_codcove int, tb_descove varchar(30), tb_concove int, ts varbinary(8));
 
-CREATE TABLE tabcovp (tb_codcovp int, tb_codpcon varchar(20), tb_descovp varchar(30));
+CREATE TABLE tabcovp (tb_codcovp int, tb_codpcon varchar(20), tb_descovp varchar(30), tb_concove int);
 
 CREATE TABLE tabling (tb_codling varchar(3), tb_desling varchar(30));
 
@@ -150,79 +213,53 @@ CREATE TABLE tabcovg (tb_codcovg int, tb_descovg varchar(30));
 CREATE TABLE actlog (al_progr int IDENTITY(1,1), codditt varchar(12), al_nomogglog varchar(30), al_nomtab varchar(30),
   al_tipoogglog varchar(1), al_tabprim varchar(1), al_desogglog varchar(255), al_data datetime, al_opnome varchar(20),
   al_nomprog varchar(30), al_tipoop varchar(1), al_key varchar(255), al_dati varchar(4000), al_progrpadr int);
--- D
-CREATE TABLE tabvalu (tb_codvalu smallint, tb_ue varchar(1), tb_cambmens varchar(1), tb_cambeuro float, tb_moltdiv varchar(1), tb_perqtav decimal(18,6), tb_ndec smallint);
+
+CREATE TABLE tabvalu (tb_codvalu smallint, tb_ue varchar(1), tb_cambmens varchar(1), tb_cambeuro float,
+  tb_moltdiv varchar(1), tb_perqtav decimal(18,6), tb_ndec smallint);
 
 CREATE TABLE cambi (wx_codvalu smallint, wx_dtvalid datetime, wx_cambio float);
 
-CREATE TABLE tabciva (tb_codciva int, tb_aliq decimal(18,6));
+CREATE TABLE tabciva (tb_codciva int, tb_aliq decimal(18,6), tb_tipiva varchar(1));
 
-CREATE TABLE organig (codditt varchar(12), og_tipork varchar(1), og_coperat varchar(20), og_email varchar(100));
-
-CREATE TABLE anagra (codditt varchar(12), an_conto int, an_tipo varchar(1), an_descr1 varchar(50), an_descr2 varchar(50), an_pariva varchar(20), an_codfis varchar(20),
-  an_codanag int, an_codmast int, an_codpcon varchar(20), an_cksegno varchar(1), an_funzion int, an_opzgest varchar(20), an_ultagg datetime, an_opnome varchar(20),
-  an_indir varchar(50), an_cap varchar(10), an_citta varchar(50), an_prov varchar(2), an_stato varchar(3), an_telef varchar(20), an_faxtlx varchar(20),
-  an_valuta smallint, an_codling smallint, an_destin int, an_destpag int, an_note varchar(255), an_note2 varchar(255), an_email varchar(100), an_website varchar(100),
-  an_usaem varchar(1), an_webuid varchar(50), an_webpwd varchar(50), an_sesso varchar(1), an_datnasc datetime, an_citnasc varchar(50), an_pronasc varchar(2),
-  an_stanasc varchar(3), an_codfisest varchar(30), an_cell varchar(20), an_titolo varchar(20), an_persfg varchar(1), an_profes varchar(50), an_condom varchar(1),
-  an_tpsogiva varchar(1), an_codcomu varchar(10), an_destcorr int, an_destsedel int, an_destdomf int, an_destresan int, an_siglaric varchar(10),
-  an_cognome varchar(50), an_nome varchar(50), an_codcomn varchar(10), an_nazion1 varchar(3), an_nazion2 varchar(3), an_statofed varchar(50),
-  an_soggresi varchar(1), an_omocodice varchar(1), an_estcodiso varchar(3), an_estpariva varchar(30), an_codrtac varchar(20), an_latitud float, an_longitud float,
-  an_voceirap int, an_varirap int, an_pervari decimal(18,6), an_indirap varchar(1), an_indiidd varchar(1), an_indiiddsit varchar(1), an_azcom varchar(1),
-  an_ricmimp decimal(18,6), an_ricmpro decimal(18,6), an_stseimp varchar(1), an_stsepro varchar(1));
-
-CREATE TABLE anagen (ag_codanag int, ag_descr1 varchar(50), ag_descr2 varchar(50), ag_codfis varchar(20), ag_pariva varchar(20),
-  ag_indir varchar(50), ag_cap varchar(10), ag_citta varchar(50), ag_prov varchar(2), ag_stato varchar(3), ag_telef varchar(20), ag_faxtlx varchar(20),
-  ag_valuta smallint, ag_codling smallint, ag_destin int, ag_destpag int, ag_note varchar(255), ag_note2 varchar(255), ag_email varchar(100), ag_website varchar(100),
-  ag_usaem varchar(1), ag_webuid varchar(50), ag_webpwd varchar(50), ag_sesso varchar(1), ag_datnasc datetime, ag_citnasc varchar(50), ag_pronasc varchar(2),
-  ag_stanasc varchar(3), ag_codfisest varchar(30), ag_cell varchar(20), ag_titolo varchar(20), ag_persfg varchar(1), ag_profes varchar(50), ag_condom varchar(1),
-  ag_tpsogiva varchar(1), ag_codcomu varchar(10), ag_destcorr int, ag_destsedel int, ag_destdomf int, ag_destresan int, ag_siglaric varchar(10),
-  ag_cognome varchar(50), ag_nome varchar(50), ag_codcomn varchar(10), ag_nazion1 varchar(3), ag_nazion2 varchar(3), ag_statofed varchar(50),
-  ag_soggresi varchar(1), ag_omocodice varchar(1), ag_estcodiso varchar(3), ag_estpariva varchar(30), ag_codrtac varchar(20), ag_latitud float, ag_longitud float);
+CREATE TABLE anagen (ag_codanag int, ag_descr1 varchar(50), ag_descr2 varchar(50), ag_codfis varchar(20),
+  ag_pariva varchar(20), ag_indir varchar(50), ag_cap varchar(10), ag_citta varchar(50), ag_prov varchar(2),
+  ag_stato varchar(3), ag_telef varchar(20), ag_faxtlx varchar(20), ag_valuta smallint, ag_codling smallint,
+  ag_destin int, ag_destpag int, ag_note varchar(255), ag_note2 varchar(255), ag_email varchar(100),
+  ag_website varchar(100), ag_usaem varchar(1), ag_webuid varchar(50), ag_webpwd varchar(50), ag_sesso varchar(1),
+  ag_datnasc datetime, ag_citnasc varchar(50), ag_pronasc varchar(2), ag_stanasc varchar(3), ag_codfisest varchar(30),
+  ag_cell varchar(20), ag_titolo varchar(20), ag_persfg varchar(1), ag_profes varchar(50), ag_condom varchar(1),
+  ag_tpsogiva varchar(1), ag_codcomu varchar(10), ag_destcorr int, ag_destsedel int, ag_destdomf int, ag_destresan int,
+  ag_siglaric varchar(10), ag_cognome varchar(50), ag_nome varchar(50), ag_codcomn varchar(10), ag_nazion1 varchar(3),
+  ag_nazion2 varchar(3), ag_statofed varchar(50), ag_soggresi varchar(1), ag_omocodice varchar(1),
+  ag_estcodiso varchar(3), ag_estpariva varchar(30), ag_codrtac varchar(20), ag_latitud float, ag_longitud float);
 
 CREATE TABLE anasto (as_codanag int, as_datini datetime, as_datfin datetime);
 
-CREATE TABLE destdiv (codditt varchar(12), dd_conto int, dd_coddest int, dd_codlead int, dd_codzona int, dd_agente int, dd_agente2 int, dd_vett int, dd_vett2 int,
-  dd_nomdest varchar(50), dd_nomdest2 varchar(50), dd_inddest varchar(50), dd_capdest varchar(10), dd_locdest varchar(50), dd_prodest varchar(2), dd_turno varchar(50),
-  dd_telef varchar(20), dd_codfis varchar(20), dd_pariva varchar(20), dd_faxtlx varchar(20), dd_email varchar(100), dd_usaem varchar(1), dd_stato varchar(3),
-  dd_codcomu varchar(10), dd_codfisest varchar(30), dd_statofed varchar(50), dd_latitud float, dd_longitud float);
+CREATE TABLE destgen (dd_codanag int, dd_coddest int, dd_nomdest varchar(50), dd_nomdest2 varchar(50),
+  dd_inddest varchar(50), dd_capdest varchar(10), dd_locdest varchar(50), dd_prodest varchar(2), dd_turno varchar(50),
+  dd_telef varchar(20), dd_codfis varchar(20), dd_pariva varchar(20), dd_faxtlx varchar(20), dd_email varchar(100),
+  dd_usaem varchar(1), dd_stato varchar(3), dd_codcomu varchar(10), dd_codfisest varchar(30), dd_statofed varchar(50),
+  dd_latitud float, dd_longitud float);
 
-CREATE TABLE destgen (dd_codanag int, dd_coddest int,
-  dd_nomdest varchar(50), dd_nomdest2 varchar(50), dd_inddest varchar(50), dd_capdest varchar(10), dd_locdest varchar(50), dd_prodest varchar(2), dd_turno varchar(50),
-  dd_telef varchar(20), dd_codfis varchar(20), dd_pariva varchar(20), dd_faxtlx varchar(20), dd_email varchar(100), dd_usaem varchar(1), dd_stato varchar(3),
-  dd_codcomu varchar(10), dd_codfisest varchar(30), dd_statofed varchar(50), dd_latitud float, dd_longitud float);
+CREATE TABLE anazul (codditt varchar(12), ul_coddest int, ul_nomdest varchar(50), ul_nomdest2 varchar(50),
+  ul_inddest varchar(50), ul_capdest varchar(10), ul_locdest varchar(50), ul_prodest varchar(2), ul_turno varchar(50),
+  ul_telef varchar(20), ul_codfis varchar(20), ul_pariva varchar(20), ul_faxtlx varchar(20), ul_email varchar(100),
+  ul_usaem varchar(1), ul_stato varchar(3), ul_codcomu varchar(10), ul_codfisest varchar(30), ul_statofed varchar(50),
+  ul_latitud float, ul_longitud float);
 
-CREATE TABLE tabanaz (codditt varchar(12), tb_azcodpcon varchar(20), tb_escomp int, tb_azcodanag int, tb_azultagg datetime, tb_azopnome varchar(20), tb_struttura varchar(1),
-  tb_azrags1 varchar(50), tb_azrags2 varchar(50), tb_azindir varchar(50), tb_azcap varchar(10), tb_azcitta varchar(50), tb_azprov varchar(2), tb_azstato varchar(3),
-  tb_azcodf varchar(20), tb_azpiva varchar(20), tb_aztelef varchar(20), tb_azfaxtlx varchar(20), tb_azemail varchar(100), tb_azwebsite varchar(100), tb_azusaem varchar(1),
-  tb_azwebuid varchar(50), tb_azwebpwd varchar(50), tb_sesso varchar(1), tb_datnasc datetime, tb_locnasc varchar(50), tb_pronasc varchar(2), tb_azstanasc varchar(3),
-  tb_azcodfisest varchar(30), tb_azcell varchar(20), tb_aztitolo varchar(20), tb_azpersfg varchar(1), tb_azprofes varchar(50), tb_azcondom varchar(1),
-  tb_azcodcomu varchar(10), tb_uldestcorr int, tb_uldestsedel int, tb_uldestdomf int, tb_uldestresan int, tb_azsiglaric varchar(10), tb_azcognome varchar(50),
-  tb_aznome varchar(50), tb_azcodcomn varchar(10), tb_aznazion1 varchar(3), tb_aznazion2 varchar(3), tb_azstatofed varchar(50), tb_azsoggresi varchar(1),
-  tb_azomocodice varchar(1), tb_azestcodiso varchar(3), tb_azestpariva varchar(30), tb_azcodrtac varchar(20), tb_latitud float, tb_longitud float);
+CREATE TABLE anaext (codditt varchar(12), ax_conto int, ax_coddest int, ax_codlead int, ax_tipork varchar(1),
+  ax_codart varchar(50), ax_matric varchar(50), ax_ultagg datetime, ax_opnome varchar(20));
 
-CREATE TABLE anazul (codditt varchar(12), ul_coddest int,
-  ul_nomdest varchar(50), ul_nomdest2 varchar(50), ul_inddest varchar(50), ul_capdest varchar(10), ul_locdest varchar(50), ul_prodest varchar(2), ul_turno varchar(50),
-  ul_telef varchar(20), ul_codfis varchar(20), ul_pariva varchar(20), ul_faxtlx varchar(20), ul_email varchar(100), ul_usaem varchar(1), ul_stato varchar(3),
-  ul_codcomu varchar(10), ul_codfisest varchar(30), ul_statofed varchar(50), ul_latitud float, ul_longitud float);
+CREATE TABLE acclead (codditt varchar(12), opcr_codlead int, opcr_opnome varchar(20), opcr_crmmod varchar(1),
+  opcr_crmvis varchar(1));
 
-CREATE TABLE leads (codditt varchar(12), le_codlead int, le_conto int, le_coddest int, le_opinc int, le_descr1 varchar(50), le_descr2 varchar(30),
-  le_indir varchar(50), le_cap varchar(10), le_citta varchar(50), le_prov varchar(2), le_codfis varchar(20), le_pariva varchar(20), le_telef varchar(20),
-  le_faxtlx varchar(20), le_note varchar(255), le_stato varchar(3), le_note2 varchar(255), le_email varchar(100), le_website varchar(100), le_usaem varchar(1),
-  le_codling smallint, le_webuid varchar(50), le_webpwd varchar(50), le_siglaric varchar(10), le_cell varchar(20), le_titolo varchar(20), le_latitud float,
-  le_longitud float, le_ultagg datetime, le_servdtua datetime, le_opnome varchar(20));
+CREATE TABLE ttanconf (instid int, codditt varchar(12), an_codpcon varchar(20), an_pdcbase varchar(20), an_conto int,
+  an_funzion int, an_voceirap int, an_varirap int, an_pervari decimal(18,6), an_indirap varchar(1),
+  an_indiidd varchar(1), an_indiiddsit varchar(1), an_azcom varchar(1), an_ricmimp decimal(18,6),
+  an_ricmpro decimal(18,6), an_stseimp varchar(1), an_stsepro varchar(1));
 
-CREATE TABLE anaext (codditt varchar(12), ax_conto int, ax_coddest int, ax_codlead int, ax_tipork varchar(1), ax_codart varchar(50), ax_matric varchar(50),
-  ax_ultagg datetime, ax_opnome varchar(20));
-
-CREATE TABLE acclead (codditt varchar(12), opcr_codlead int, opcr_opnome varchar(20), opcr_crmmod varchar(1), opcr_crmvis varchar(1));
-
-CREATE TABLE ttanconf (instid int, codditt varchar(12), an_codpcon varchar(20), an_pdcbase varchar(20), an_conto int, an_funzion int,
-  an_voceirap int, an_varirap int, an_pervari decimal(18,6), an_indirap varchar(1), an_indiidd varchar(1), an_indiiddsit varchar(1), an_azcom varchar(1),
-  an_ricmimp decimal(18,6), an_ricmpro decimal(18,6), an_stseimp varchar(1), an_stsepro varchar(1));
-
-CREATE TABLE anagpc (pc_conto int, pc_codpcon varchar(20),
-  pc_voceirap int, pc_varirap int, pc_pervari decimal(18,6), pc_indirap varchar(1), pc_indiidd varchar(1), pc_indiiddsit varchar(1), pc_azcom varchar(1),
+CREATE TABLE anagpc (pc_conto int, pc_codpcon varchar(20), pc_voceirap int, pc_varirap int, pc_pervari decimal(18,6),
+  pc_indirap varchar(1), pc_indiidd varchar(1), pc_indiiddsit varchar(1), pc_azcom varchar(1),
   pc_ricmimp decimal(18,6), pc_ricmpro decimal(18,6), pc_stseimp varchar(1), pc_stsepro varchar(1));
 
 CREATE TABLE tabpcon (tb_codpcon varchar(20), tb_pcprof varchar(1));
@@ -231,46 +268,38 @@ CREATE TABLE tabgruc (tb_codpcon varchar(20), tb_codgruc int, tb_sezbil smallint
 
 CREATE TABLE tabclas (tb_codpcon varchar(20), tb_gruclas int, tb_codclas int, tb_darave varchar(1));
 
-CREATE TABLE tabmast (tb_codpcon varchar(20), tb_clasmast int, tb_codmast int, tb_tipomast varchar(1), tb_sezbilm smallint);
-
-CREATE TABLE tabesco (codditt varchar(12), tb_codesco int, tb_dtineser datetime, tb_dtfieser datetime);
-
-CREATE TABLE tabcove (codditt varchar(12), tb_codcove int, tb_concove int);
-
-CREATE TABLE tabcovp (tb_codpcon varchar(20), tb_codcovp int, tb_concove int);
+CREATE TABLE tabmast (tb_codpcon varchar(20), tb_clasmast int, tb_codmast int, tb_tipomast varchar(1),
+  tb_sezbilm smallint);
 
 CREATE TABLE tabregb (codditt varchar(12), tb_regbdata datetime, tb_regbnum int);
 
-CREATE TABLE tablipe (codditt varchar(12), tb_lipeanno int, tb_lipemese int, tb_lipecodatti int, tb_prodef varchar(1), tb_darielab varchar(1));
+CREATE TABLE tablipe (codditt varchar(12), tb_lipeanno int, tb_lipemese int, tb_lipecodatti int, tb_prodef varchar(1),
+  tb_darielab varchar(1));
 
-CREATE TABLE budget (bu_tipork varchar(1), bu_escomp int, bu_conto int, bu_commeca int, bu_subcommeca varchar(20), bu_codcena int, bu_codcfam varchar(20));
--- H
-CREATE TABLE tasks (codditt varchar(12), tsk_commeca int, tsk_prevnum int, tsk_prevrev smallint, tsk_varid smallint, tsk_taskid int, tsk_uidpadre int, tsk_livello smallint, tsk_uid0 int, tsk_uid1 int, tsk_uid2 int, tsk_uid3 int, tsk_posiz0 int, tsk_posiz1 int, tsk_posiz2 int, tsk_posiz3 int,
-  tsk_summary varchar(1), tsk_ricprev varchar(1), tsk_prevgrup varchar(1), tsk_darave varchar(1), tsk_gestcost varchar(1), tsk_flevas varchar(1), tsk_ordflevas varchar(1), tsk_rilasciato varchar(1),
-  tsk_basecost decimal(18,6), tsk_baseprz decimal(18,6), tsk_impbase decimal(18,6), tsk_percpz decimal(18,6), tsk_percpr decimal(18,6), tsk_actcost decimal(18,6), tsk_remcost decimal(18,6), tsk_cost decimal(18,6), tsk_diffcost decimal(18,6), tsk_totactcost decimal(18,6), tsk_totremcost decimal(18,6), tsk_totcost decimal(18,6), tsk_totdiffcost decimal(18,6), tsk_baseqta decimal(18,6), tsk_basework decimal(18,6));
+CREATE TABLE budget (bu_tipork varchar(1), bu_escomp int, bu_conto int, bu_commeca int, bu_subcommeca varchar(20),
+  bu_codcena int, bu_codcfam varchar(20));
 
-CREATE TABLE tttasks (instid int, codditt varchar(12), tsk_commeca int, tsk_prevnum int, tsk_prevrev smallint, tsk_varid smallint, tsk_taskid int, tsk_uidpadre int, tsk_livello smallint, tsk_uid0 int, tsk_uid1 int, tsk_uid2 int, tsk_uid3 int, tsk_posiz0 int, tsk_posiz1 int, tsk_posiz2 int, tsk_posiz3 int,
-  tsk_summary varchar(1), tsk_ricprev varchar(1), tsk_prevgrup varchar(1), tsk_darave varchar(1), tsk_gestcost varchar(1), tsk_flevas varchar(1), tsk_ordflevas varchar(1), tsk_rilasciato varchar(1),
-  tsk_basecost decimal(18,6), tsk_baseprz decimal(18,6), tsk_impbase decimal(18,6), tsk_percpz decimal(18,6), tsk_percpr decimal(18,6), tsk_actcost decimal(18,6), tsk_remcost decimal(18,6), tsk_cost decimal(18,6), tsk_diffcost decimal(18,6), tsk_totactcost decimal(18,6), tsk_totremcost decimal(18,6), tsk_totcost decimal(18,6), tsk_totdiffcost decimal(18,6), tsk_baseqta decimal(18,6), tsk_basework decimal(18,6));
+CREATE TABLE tttasks (instid int, codditt varchar(12), tsk_commeca int, tsk_prevnum int, tsk_prevrev smallint,
+  tsk_varid smallint, tsk_taskid int, tsk_uidpadre int, tsk_livello smallint, tsk_uid0 int, tsk_uid1 int, tsk_uid2 int,
+  tsk_uid3 int, tsk_posiz0 int, tsk_posiz1 int, tsk_posiz2 int, tsk_posiz3 int, tsk_summary varchar(1),
+  tsk_ricprev varchar(1), tsk_prevgrup varchar(1), tsk_darave varchar(1), tsk_gestcost varchar(1),
+  tsk_flevas varchar(1), tsk_ordflevas varchar(1), tsk_rilasciato varchar(1), tsk_basecost decimal(18,6),
+  tsk_baseprz decimal(18,6), tsk_impbase decimal(18,6), tsk_percpz decimal(18,6), tsk_percpr decimal(18,6),
+  tsk_actcost decimal(18,6), tsk_remcost decimal(18,6), tsk_cost decimal(18,6), tsk_diffcost decimal(18,6),
+  tsk_totactcost decimal(18,6), tsk_totremcost decimal(18,6), tsk_totcost decimal(18,6), tsk_totdiffcost decimal(18,6),
+  tsk_baseqta decimal(18,6), tsk_basework decimal(18,6));
 
-CREATE TABLE prevent (codditt varchar(12), pre_commeca int, pre_prevnum int, pre_prevrev smallint, pre_varid smallint, pre_intest varchar(1), pre_stato varchar(1),
-  pre_przconc decimal(18,6), pre_costotot decimal(18,6), pre_prztot decimal(18,6), pre_ricar decimal(18,6), pre_actcost decimal(18,6), pre_remcost decimal(18,6), pre_cost decimal(18,6), pre_diffcost decimal(18,6), pre_totactcost decimal(18,6), pre_totremcost decimal(18,6), pre_totcost decimal(18,6), pre_totdiffcost decimal(18,6), pre_basecostind decimal(18,6), pre_actcostind decimal(18,6), pre_costind decimal(18,6), pre_basefattdef decimal(18,6), pre_actfattdef decimal(18,6), pre_remfattdef decimal(18,6), pre_difffattdef decimal(18,6), pre_basefattacc decimal(18,6), pre_actfattacc decimal(18,6), pre_remfattacc decimal(18,6), pre_difffattacc decimal(18,6));
-
-CREATE TABLE ttprevent (instid int, codditt varchar(12), pre_commeca int, pre_prevnum int, pre_prevrev smallint, pre_varid smallint, pre_intest varchar(1), pre_stato varchar(1),
-  pre_przconc decimal(18,6), pre_costotot decimal(18,6), pre_prztot decimal(18,6), pre_ricar decimal(18,6), pre_actcost decimal(18,6), pre_remcost decimal(18,6), pre_cost decimal(18,6), pre_diffcost decimal(18,6), pre_totactcost decimal(18,6), pre_totremcost decimal(18,6), pre_totcost decimal(18,6), pre_totdiffcost decimal(18,6), pre_basecostind decimal(18,6), pre_actcostind decimal(18,6), pre_costind decimal(18,6), pre_basefattdef decimal(18,6), pre_actfattdef decimal(18,6), pre_remfattdef decimal(18,6), pre_difffattdef decimal(18,6), pre_basefattacc decimal(18,6), pre_actfattacc decimal(18,6), pre_remfattacc decimal(18,6), pre_difffattacc decimal(18,6));
-
-CREATE TABLE leads (codditt varchar(12), le_codlead int, le_descr1 varchar(50), le_indir varchar(50), le_cap varchar(9), le_citta varchar(50),
-  le_prov varchar(2), le_stato varchar(3), le_telef varchar(20), le_faxtlx varchar(20), le_cell varchar(20), le_email varchar(100));
-
-CREATE TABLE attprevc (codditt varchar(12), ap_codattp int, ap_codlead int, ap_codchia int, ap_codtaco smallint, ap_opinc int, ap_opinc1 int, ap_opinc2 int,
-  ap_opinc3 int, ap_opinc4 int, ap_opinc5 int, ap_opinc6 int, ap_opinc7 int, ap_opinc8 int, ap_oggetto varchar(100), ap_luogo varchar(50),
-  ap_flevas varchar(1), ap_confermato varchar(1), ap_note varchar(255), ap_dataprev datetime, ap_oraprev varchar(5));
+CREATE TABLE ttprevent (instid int, codditt varchar(12), pre_commeca int, pre_prevnum int, pre_prevrev smallint,
+  pre_varid smallint, pre_intest varchar(1), pre_stato varchar(1), pre_przconc decimal(18,6),
+  pre_costotot decimal(18,6), pre_prztot decimal(18,6), pre_ricar decimal(18,6), pre_actcost decimal(18,6),
+  pre_remcost decimal(18,6), pre_cost decimal(18,6), pre_diffcost decimal(18,6), pre_totactcost decimal(18,6),
+  pre_totremcost decimal(18,6), pre_totcost decimal(18,6), pre_totdiffcost decimal(18,6),
+  pre_basecostind decimal(18,6), pre_actcostind decimal(18,6), pre_costind decimal(18,6),
+  pre_basefattdef decimal(18,6), pre_actfattdef decimal(18,6), pre_remfattdef decimal(18,6),
+  pre_difffattdef decimal(18,6), pre_basefattacc decimal(18,6), pre_actfattacc decimal(18,6),
+  pre_remfattacc decimal(18,6), pre_difffattacc decimal(18,6));
 
 CREATE TABLE attprevcd (codditt varchar(12), apd_codattp int, apd_tiporiga varchar(1), apd_quant decimal(18,6));
-
-CREATE TABLE nnchiam (codditt varchar(12), op_codchia int, op_codtchi smallint, op_codart varchar(50), op_oggetto varchar(100));
-
-CREATE TABLE organig (codditt varchar(12), og_progr int, og_coperat varchar(20), og_codcope smallint);
 
 CREATE TABLE tabcope (codditt varchar(12), tb_codcope smallint, tb_flcs varchar(1));
 
@@ -278,53 +307,32 @@ CREATE TABLE tabtaco (codditt varchar(12), tb_codtaco smallint, tb_color int, tb
 
 CREATE TABLE tabtchi (codditt varchar(12), tb_codtchi smallint);
 
-CREATE TABLE artico (codditt varchar(12), ar_codart varchar(50), ar_descr varchar(100));
+CREATE TABLE cract (codditt varchar(12), ca_codcrac int, ca_codlead int, ca_codtaco smallint, ca_oggetto varchar(100),
+  ca_opnomeinc varchar(20), ca_luogo varchar(50), ca_note varchar(255), ca_dataprev datetime, ca_oraprev varchar(5),
+  ca_temppr decimal(18,6));
 
-CREATE TABLE cract (codditt varchar(12), ca_codcrac int, ca_codlead int, ca_codtaco smallint, ca_oggetto varchar(100), ca_opnomeinc varchar(20),
-  ca_luogo varchar(50), ca_note varchar(255), ca_dataprev datetime, ca_oraprev varchar(5), ca_temppr decimal(18,6));
-
-CREATE TABLE cractopp (codditt varchar(12), cap_codcrac int, cap_dataes datetime, cap_oraes varchar(5), cap_tempes decimal(18,6), cap_status varchar(1),
-  cap_opcrmincpr varchar(20));
+CREATE TABLE cractopp (codditt varchar(12), cap_codcrac int, cap_dataes datetime, cap_oraes varchar(5),
+  cap_tempes decimal(18,6), cap_status varchar(1), cap_opcrmincpr varchar(20));
 
 CREATE TABLE acccrm (codditt varchar(12), opcr_opnome varchar(20), opcr_alopnome varchar(20), opcr_crmvis varchar(1));
--- I
-CREATE TABLE testord (codditt varchar(12), td_tipork varchar(1), td_anno smallint, td_serie varchar(3), td_numord int, td_datord datetime);
-
-CREATE TABLE movord (codditt varchar(12), mo_tipork varchar(1), mo_anno smallint, mo_serie varchar(3), mo_numord int, mo_riga int, mo_descr varchar(40),
-  mo_codart varchar(50), mo_fase smallint, mo_commeca int, mo_magaz smallint, mo_quant decimal(18,6), mo_quaeva decimal(18,6), mo_flevas varchar(1),
-  mo_netpid varchar(50), mo_netpstatus varchar(3), mo_datcons datetime, mo_dtpianini datetime, mo_dtpianfin datetime, mo_dtrichini datetime,
-  mo_dtrichfin datetime, mo_tiporkor varchar(1), mo_annoor smallint, mo_serieor varchar(3), mo_numordor int, mo_rigaor int);
-
-CREATE TABLE movmag (codditt varchar(12), mm_tipork varchar(1), mm_anno smallint, mm_serie varchar(3), mm_numdoc int, mm_riga int, mm_codart varchar(50),
-  mm_ortipo varchar(1), mm_oranno smallint, mm_orserie varchar(3), mm_ornum int, mm_orriga int);
 
 CREATE TABLE artfasi (codditt varchar(12), af_codart varchar(50), af_fase smallint, af_descr varchar(40));
 
-CREATE TABLE attivit (codditt varchar(12), at_tipork varchar(1), at_anno smallint, at_serie varchar(3), at_numord int, at_riga int, at_fase smallint,
-  at_codlavo varchar(10), at_netpid varchar(50), at_qtapr decimal(18,6), at_qtaes decimal(18,6), at_tempattpr decimal(18,6), at_tempesepr decimal(18,6),
-  at_dtpianini datetime, at_dtpianfin datetime, at_dtrichini datetime, at_dtrichfin datetime);
+CREATE TABLE attivit (codditt varchar(12), at_tipork varchar(1), at_anno smallint, at_serie varchar(3), at_numord int,
+  at_riga int, at_fase smallint, at_codlavo varchar(10), at_netpid varchar(50), at_qtapr decimal(18,6),
+  at_qtaes decimal(18,6), at_tempattpr decimal(18,6), at_tempesepr decimal(18,6), at_dtpianini datetime,
+  at_dtpianfin datetime, at_dtrichini datetime, at_dtrichfin datetime);
 
 CREATE TABLE tablavo (codditt varchar(12), tb_codlavo varchar(10), tb_deslavo varchar(40));
 
-CREATE TABLE assris (codditt varchar(12), as_tipork varchar(1), as_anno smallint, as_serie varchar(3), as_numord int, as_riga int, as_fase smallint, as_codcent int);
+CREATE TABLE assris (codditt varchar(12), as_tipork varchar(1), as_anno smallint, as_serie varchar(3), as_numord int,
+  as_riga int, as_fase smallint, as_codcent int);
 
-CREATE TABLE anagra (codditt varchar(12), an_conto int, an_descr1 varchar(50), an_tipo varchar(1), an_numdic varchar(20), an_numdicp varchar(20));
-
-CREATE TABLE dichint (codditt varchar(12), di_tipo varchar(1), di_anno smallint, di_numero int, di_conto int, di_tipodich varchar(1), di_datainval datetime,
-  di_datascad datetime, di_chiusa varchar(1));
-
-CREATE TABLE prinot (codditt varchar(12), pn_datreg datetime, pn_numreg int, pn_riga int, pn_contocf int, pn_codiva int, pn_causale int, pn_csriga int,
-  pn_dianno smallint, pn_dinumero int);
+CREATE TABLE dichint (codditt varchar(12), di_tipo varchar(1), di_anno smallint, di_numero int, di_conto int,
+  di_tipodich varchar(1), di_datainval datetime, di_datascad datetime, di_chiusa varchar(1));
 
 CREATE TABLE moviva (codditt varchar(12), mi_datreg datetime, mi_numreg int, mi_riga int);
 
-CREATE TABLE tabciva (tb_codciva int, tb_tipiva varchar(1));
-
 CREATE TABLE caucset (cs_codcauc int, cs_riga int);
-
-CREATE TABLE testmag (codditt varchar(12), tm_tipork varchar(1), tm_anno smallint, tm_serie varchar(3), tm_numdoc int, tm_conto int, tm_flfatt varchar(1),
-  tm_flcont varchar(1), tm_tiporkfat varchar(1), tm_annfat smallint, tm_alffat varchar(3), tm_numfat int);
-
-CREATE TABLE testmagc (codditt varchar(12), tm_tipork varchar(1), tm_anno smallint, tm_serie varchar(3), tm_numdoc int, tm_dianno smallint, tm_dinumero int);
 
 CREATE TABLE anaditac (codditt varchar(12), ac_mgdi varchar(1));
