@@ -227,8 +227,8 @@ ProssimoCove:
                                " CASE WHEN ac_richcomm = 'N' THEN ' ' ELSE tm_subcommeca END, " & _
                                " CASE WHEN ac_richdivi = 'N' THEN 0 ELSE tm_coddivi END, " & _
                                " CASE WHEN ac_richstab = 'N' THEN 0 ELSE ke_numrata END, " & _
-                               " ' ', ' ', " & _
-                               " ' ', " & IIf(IsVendita, "'A'", "'D'").ToString & ", " & _
+                               " ' ', 0, " & _
+                               " 0, " & IIf(IsVendita, "'A'", "'D'").ToString & ", " & _
                                " ke_importo * " & IIf(IsVendita, "-1", "1").ToString & ", " & _
                                " ke_importo, " & IIf(IsVendita, 1, 2).ToString & ", 'M', " & _
                                " tm_tipork, tm_anno, tm_serie, tm_numdoc, 0, " & _
@@ -264,8 +264,8 @@ ProssimoCove:
                                " CASE WHEN ac_richcomm = 'N' THEN ' ' ELSE tm_subcommeca END, " & _
                                " CASE WHEN ac_richdivi = 'N' THEN 0 ELSE tm_coddivi END, " & _
                                " CASE WHEN ac_richstab = 'N' THEN 0 ELSE ke_numrata END, " & _
-                               " ' ', ' ', " & _
-                               " ' ', " & IIf(IsVendita, "'D'", "'A'").ToString & ", " & _
+                               " ' ', 0, " & _
+                               " 0, " & IIf(IsVendita, "'D'", "'A'").ToString & ", " & _
                                " ke_importo * " & IIf(IsVendita, "1", "-1").ToString & ", " & _
                                " ke_importo, " & IIf(IsVendita, 2, 1).ToString & ", 'M', " & _
                                " tm_tipork, tm_anno, tm_serie, tm_numdoc, 0, " & _
