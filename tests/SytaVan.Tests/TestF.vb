@@ -133,4 +133,128 @@ Public Class TestF
         Assert.Equal("4", Righe(amb, "SELECT count(*) FROM priana2 WHERE pa2_quant = 0 AND pa2_quantda = 0 AND pa2_unmis = ' '"))
     End Sub
 
+    Private Shared Sub Schema(amb As Ambiente, strCoddica As String, ParamArray strRighe() As String)
+        For Each strRiga As String In strRighe
+            amb.Esegui("INSERT INTO caschebud VALUES ('E', 1, 2026, 1, 0, '" & strCoddica & "', " & strRiga & ")")
+        Next
+    End Sub
+
+    ''' <summary>cabudget rows of scheme E/1/2026, month 3: "riga, cost centre, val, qta, valcon, qtacon".</summary>
+    Private Shared Sub Budget(amb As Ambiente, strCoddica As String, nRev As Integer, ParamArray strRighe() As String)
+        For Each strRiga As String In strRighe
+            Dim s() As String = strRiga.Split(","c)
+            amb.Esegui("INSERT INTO cabudget VALUES ('PROVA', 'E', 1, 2026, " & nRev & ", 0, '" & strCoddica & "', ' ', " & s(0) & ", 3, 2026, " & s(1) &
+                       ", ' ', 0, 0, 0, ' ', 0, 0, " & s(2) & ", " & s(3) & ", " & s(4) & ", " & s(5) & ")")
+        Next
+    End Sub
+
+    Private Const SelBudget As String = "SELECT bu_rev, bu_riga, bu_codcena, bu_val, bu_qta, bu_valcon, bu_qtacon FROM cabudget ORDER BY bu_rev, bu_codcena, bu_riga"
+
+    <Fact>
+    Public Sub AggTotaliBudgetCa2_SubtotaliETotaliDellaRevisione()
+        Dim amb As New Ambiente
+        amb.Esegui("INSERT INTO tabscbg VALUES (1, 1), (2, 2)")
+        ' riga, order, section, budget type, consumption type, side: 10 and 20 feed the subtotal 30 of
+        ' section 1, 40 the total 50 of section 2.
+        Schema(amb, "CA1", "10, 1, 1, 'V', 'V', 'D'", "20, 2, 1, 'V', 'V', 'A'", "30, 3, 1, 'S', 'S', 'D'", "40, 1, 2, 'V', 'V', 'D'", "50, 2, 2, 'T', 'T', 'D'")
+        Budget(amb, "CA1", 1, "10,11,100,1,40,1", "20,11,30,2,10,1", "30,11,0,0,0,0", "40,11,7,3,5,2", "50,11,0,0,0,0",
+                              "10,12,8,1,0,0", "30,12,0,0,0,0", "40,12,0,0,0,0", "50,12,0,0,0,0")
+        ' Another revision of the same budget keeps its own totals.
+        Budget(amb, "CA1", 2, "10,11,5,5,5,5", "30,11,999,9,99,9")
+
+        Assert.True(amb.oLB.AggTotaliBudgetCa2("PROVA", "E", 1, 2026, 1, 0, "CA1", ""))
+
+        ' Credit (A) detail rows count negative, quantities unsigned; one sum per cost centre.
+        Assert.Equal("1 10 11 100 1 40 1; 1 20 11 30 2 10 1; 1 30 11 70 3 30 2; 1 40 11 7 3 5 2; 1 50 11 7 3 5 2; " &
+                     "1 10 12 8 1 0 0; 1 30 12 8 1 0 0; 1 40 12 0 0 0 0; 1 50 12 0 0 0 0; " &
+                     "2 10 11 5 5 5 5; 2 30 11 999 9 99 9", Righe(amb, SelBudget))
+    End Sub
+
+    <Fact>
+    Public Sub AggTotaliBudgetCa2_SegnoFiltroETotaleDopoSubtotale()
+        Dim amb As New Ambiente
+        amb.Esegui("INSERT INTO tabscbg VALUES (1, 1)")
+        ' 20 is a credit subtotal for the budget but a detail for consumption; 30 is a total right
+        ' after a subtotal.
+        Schema(amb, "CA2", "10, 1, 1, 'V', 'V', 'D'", "20, 2, 1, 'S', 'V', 'A'", "30, 3, 1, 'T', 'T', 'D'")
+        Budget(amb, "CA2", 1, "10,11,50,2,6,1", "20,11,0,0,4,1", "30,11,111,1,0,0", "10,12,60,1,0,0", "20,12,5,5,5,5", "30,12,0,0,0,0")
+
+        ' The filter of a type E budget is a cost centre: centre 12 is left as it was.
+        Assert.True(amb.oLB.AggTotaliBudgetCa2("PROVA", "E", 1, 2026, 1, 0, "CA2", "11"))
+
+        ' The credit subtotal stores its sum negated (-50); the total right after it has no detail
+        ' rows of its own and keeps 111 for the budget, while its consumption sums 6 - 4.
+        Assert.Equal("1 10 11 50 2 6 1; 1 20 11 -50 2 4 1; 1 30 11 111 1 2 2; 1 10 12 60 1 0 0; 1 20 12 5 5 5 5; 1 30 12 0 0 0 0", Righe(amb, SelBudget))
+    End Sub
+
+    <Fact>
+    Public Sub CercaContrda_ProgrammiETipiDocumento()
+        Dim amb As New Ambiente
+        amb.Esegui("INSERT INTO artico VALUES ('PROVA', 'ART1', 0), ('PROVA', 'ART2', 5)")
+        ' Item rules (two windows hold 15/03), a generic rule of subgroup 5, a BSDBAVLA rule of centre 3.
+        amb.Esegui("INSERT INTO contrda VALUES ('PROVA', 'ART1', 100, 0, 0, 0, 10, '2026-01-01 00:00:00', '2026-06-30 00:00:00', 1, 2, 3, 4), " &
+                   "('PROVA', 'ART1', 100, 0, 0, 0, 10, '2026-03-01 00:00:00', '2026-12-31 00:00:00', 5, 6, 7, 8), " &
+                   "('PROVA', ' ', 100, 5, 0, 0, 10, '2026-01-01 00:00:00', '2026-12-31 00:00:00', 9, 9, 9, 9), " &
+                   "('PROVA', 'ART1', 100, 0, 3, 0, 0, '2026-01-01 00:00:00', '2026-12-31 00:00:00', 11, 12, 13, 14)")
+        Dim Cerca = Function(strProg As String, strTipork As String, strCodart As String, nCent As Integer, nCaum As Integer, strData As String, bCollaudi As Boolean) As String
+                        Dim c() As Integer = {-1, -1, -1, -1}
+                        Dim b As Boolean = amb.oLB.CercaContrda("PROVA", strProg, strTipork, 0, 100, nCent, strCodart, nCaum, 0, strData, bCollaudi, c(0), c(1), c(2), c(3), Nothing)
+                        Return b & " " & String.Join(" ", c)
+                    End Function
+        ' The item's own rule with the latest start wins; without one, the generic rule of its subgroup.
+        Assert.Equal("True 5 6 7 8", Cerca("BSVEBOLL", "T", "ART1", 0, 10, "15/03/2026", False))
+        Assert.Equal("True 1 2 3 4", Cerca("BSVEBOLL", "T", "ART1", 0, 10, "15/02/2026", False))
+        Assert.Equal("True 9 9 9 9", Cerca("BSVEBOLL", "M", "ART2", 0, 10, "15/03/2026", False))
+        Assert.Equal("False -1 -1 -1 -1", Cerca("BSVEBOLL", "L", "ART2", 0, 11, "15/03/2026", False))
+        Assert.Equal("False -1 -1 -1 -1", Cerca("BSVEBOLL", "Z", "ART1", 0, 10, "15/03/2027", False))
+        ' Issued documents (A, B) only when tests on issued documents are on; other types never.
+        Assert.Equal("False -1 -1 -1 -1", Cerca("BSVEBOLL", "B", "ART1", 0, 10, "15/03/2026", False))
+        Assert.Equal("True 5 6 7 8", Cerca("BSVEBOLL", "A", "ART1", 0, 10, "15/03/2026", True))
+        Assert.Equal("False -1 -1 -1 -1", Cerca("BSVEBOLL", "C", "ART1", 0, 10, "15/03/2026", True))
+        ' BSDBAVLA matches the centre and only rules with no causal.
+        Assert.Equal("True 11 12 13 14", Cerca("BSDBAVLA", "T", "ART1", 3, 10, "15/03/2026", False))
+        Assert.Equal("False -1 -1 -1 -1", Cerca("BSDBAVLA", "T", "ART1", 0, 10, "15/03/2026", False))
+        ' A program it does not handle: True, codes untouched.
+        Assert.Equal("True -1 -1 -1 -1", Cerca("BSVEFATT", "T", "ART1", 0, 10, "15/03/2026", False))
+    End Sub
+
+    Private Const ColPes As String = "codditt, pes_commeca, pes_esecid, pes_taskid, pes_qtaesec, pes_tipork, pes_paprogr, pes_segno, pes_data, pes_elabor"
+
+    <Fact>
+    Public Sub Caricattproesebappo_EsecuzioniDelTaskODelGruppo()
+        Dim amb As New Ambiente
+        amb.Esegui("INSERT INTO tasks (codditt, tsk_commeca, tsk_taskid, tsk_uidpadre, tsk_prevgrup) VALUES " &
+                   "('PROVA', 1, 10, 100, 'N'), ('PROVA', 1, 11, 100, 'S'), ('PROVA', 1, 12, 100, 'S'), ('PROVA', 1, 13, 200, 'S')")
+        amb.Esegui("INSERT INTO proeseb (" & ColPes & ") VALUES ('PROVA', 1, 1, 10, 2, 'P', 0, 1, '2026-03-15 00:00:00', 'N'), " &
+                   "('PROVA', 1, 2, 11, 3, 'O', 0, -1, '2026-03-15 00:00:00', 'N'), ('PROVA', 1, 3, 12, 4, 'P', 0, 1, '2026-03-15 00:00:00', 'N'), " &
+                   "('PROVA', 1, 4, 13, 5, 'P', 0, 1, '2026-03-15 00:00:00', 'N'), ('PROVA', 2, 5, 10, 6, 'P', 0, 1, '2026-03-15 00:00:00', 'N')")
+        Const SelTt As String = "SELECT instid, pes_commeca, pes_esecid, pes_taskid, pes_qtaesec, pes_tipork, pes_segno FROM ttproesec ORDER BY instid, pes_esecid"
+
+        ' A task outside a group (tsk_prevgrup N) brings its own executions only.
+        Assert.True(amb.oLB.Caricattproesebappo("PROVA", 7, 1, 10, Nothing))
+        Assert.Equal("7 1 1 10 2 P 1", Righe(amb, SelTt))
+        ' A task of a group brings those of every task under the same parent, once each, however often called.
+        Assert.True(amb.oLB.Caricattproesebappo("PROVA", 7, 1, 11, Nothing))
+        Assert.True(amb.oLB.Caricattproesebappo("PROVA", 7, 1, 12, Nothing))
+        Assert.Equal("7 1 1 10 2 P 1; 7 1 2 11 3 O -1; 7 1 3 12 4 P 1", Righe(amb, SelTt))
+        ' No such task: False, nothing copied.
+        Assert.False(amb.oLB.Caricattproesebappo("PROVA", 8, 1, 99, Nothing))
+        Assert.Equal("0", Righe(amb, "SELECT count(*) FROM ttproesec WHERE instid = 8"))
+    End Sub
+
+    <Fact>
+    Public Sub TrovaEsecIdDaPriana_UltimaEsecuzioneDellaRegistrazione()
+        Dim amb As New Ambiente
+        amb.Esegui("INSERT INTO proeseb (" & ColPes & ") VALUES ('PROVA', 1, 4, 10, 1, 'P', 100, 1, null, 'N'), ('PROVA', 2, 9, 10, 1, 'P', 100, 1, null, 'N'), " &
+                   "('PROVA', 1, 7, 10, 1, 'P', 100, 1, null, 'N'), ('PROVA', 1, 12, 10, 1, 'O', 100, 1, null, 'N'), ('PROVA', 1, 15, 10, 1, 'P', 101, 1, null, 'N')")
+        amb.Esegui("INSERT INTO ttproesec (instid, " & ColPes & ") VALUES (7, 'PROVA', 1, 3, 10, 1, 'P', 100, 1, null, 'N'), (8, 'PROVA', 1, 6, 10, 1, 'P', 100, 1, null, 'N')")
+        ' Only type P executions of the entry count; 0 for project or instance means any.
+        Assert.Equal(9, amb.oLB.TrovaEsecIdDaPriana("PROVA", "PROESEB", 0, 0, 100))
+        Assert.Equal(7, amb.oLB.TrovaEsecIdDaPriana("PROVA", "PROESEB", 0, 1, 100))
+        Assert.Equal(3, amb.oLB.TrovaEsecIdDaPriana("PROVA", "TTPROESEC", 7, 1, 100))
+        Assert.Equal(6, amb.oLB.TrovaEsecIdDaPriana("PROVA", "TTPROESEC", 0, 0, 100))
+        Assert.Equal(0, amb.oLB.TrovaEsecIdDaPriana("PROVA", "PROESEB", 0, 2, 101))
+        Assert.Throws(Of SOLNONEXException)(Function() amb.oLB.TrovaEsecIdDaPriana("PROVA", "NESSUNA", 0, 0, 100))
+    End Sub
+
 End Class
