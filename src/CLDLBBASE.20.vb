@@ -128,6 +128,7 @@ Partial Public Class CLDLBBASE
                                      " AND bu_coddica = " & CStrSQL(rowTotale("bu_coddica")) & _
                                      " AND bu_coddicv = " & CStrSQL(rowTotale("bu_coddicv")) & _
                                      " AND bu_codgrua = " & rowTotale("bu_codgrua").ToString & _
+                                     " AND bu_tipork = " & CStrSQL(strTipork) & " AND bu_escompg = " & nEscompg & " AND bu_rev = " & nRev & " AND bu_codtcdc = " & nCodtcdc & _
                                      " AND bu_riga = " & rowRiga("pb_riga").ToString & _
                                      " AND bu_mese = " & rowTotale("bu_mese").ToString & _
                                      " AND bu_anno = " & rowTotale("bu_anno").ToString
@@ -216,6 +217,7 @@ Partial Public Class CLDLBBASE
                                      " AND bu_coddica = " & CStrSQL(rowTotConsu("bu_coddica")) & _
                                      " AND bu_coddicv = " & CStrSQL(rowTotConsu("bu_coddicv")) & _
                                      " AND bu_codgrua = " & rowTotConsu("bu_codgrua").ToString & _
+                                     " AND bu_tipork = " & CStrSQL(strTipork) & " AND bu_escompg = " & nEscompg & " AND bu_rev = " & nRev & " AND bu_codtcdc = " & nCodtcdc & _
                                      " AND bu_riga = " & rowRiga("pb_riga").ToString & _
                                      " AND bu_mese = " & rowTotConsu("bu_mese").ToString & _
                                      " AND bu_anno = " & rowTotConsu("bu_anno").ToString
@@ -318,6 +320,7 @@ Partial Public Class CLDLBBASE
                             " AND bu_coddica = " & CStrSQL(rowTotale("bu_coddica")) & _
                             " AND bu_coddicv = " & CStrSQL(rowTotale("bu_coddicv")) & _
                             " AND bu_codgrua = " & rowTotale("bu_codgrua").ToString & _
+                            " AND bu_tipork = " & CStrSQL(strTipork) & " AND bu_escompg = " & nEscompg & " AND bu_rev = " & nRev & " AND bu_codtcdc = " & nCodtcdc & _
                             " AND bu_riga = " & rowTotVoc("pb_riga").ToString & _
                             " AND bu_mese = " & rowTotale("bu_mese").ToString & _
                             " AND bu_anno = " & rowTotale("bu_anno").ToString
@@ -410,6 +413,7 @@ Partial Public Class CLDLBBASE
                             " AND bu_coddica = " & CStrSQL(rowTotale("bu_coddica")) & _
                             " AND bu_coddicv = " & CStrSQL(rowTotale("bu_coddicv")) & _
                             " AND bu_codgrua = " & rowTotale("bu_codgrua").ToString & _
+                            " AND bu_tipork = " & CStrSQL(strTipork) & " AND bu_escompg = " & nEscompg & " AND bu_rev = " & nRev & " AND bu_codtcdc = " & nCodtcdc & _
                             " AND bu_riga = " & rowTotConsu("pb_riga").ToString & _
                             " AND bu_mese = " & rowTotale("bu_mese").ToString & _
                             " AND bu_anno = " & rowTotale("bu_anno").ToString
