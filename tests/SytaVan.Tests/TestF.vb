@@ -101,6 +101,10 @@ Public Class TestF
                      "; " & Righe(amb, "SELECT pa2_unmis, pa2_codart, pa2_fase, pa2_mmtiporkt, pa2_codcena, pa2_lcerigaa FROM priana2 WHERE pa2_progr = 7"))
         ' The footer step found no charge and left the work table empty.
         Assert.Equal("0", Righe(amb, "SELECT count(*) FROM ttkeys WHERE instid = 2"))
+
+        ' Rewriting only unloads and production quantities: the labour pairs are not written again.
+        Assert.True(amb.oLB.ScriviPriana2DaTestmag("PROVA", "T", 2026, "A", 7, "15/03/2026", Nothing, 2, True, False, False))
+        Assert.Equal("10 400; 11 400; 13 520; 14 520", Righe(amb, "SELECT pa2_progr, pa2_conto FROM priana2 WHERE pa2_progr > 9 AND pa2_rigarg = 1 ORDER BY pa2_progr"))
     End Sub
 
     <Fact>
