@@ -201,8 +201,8 @@ Partial Public Class CLDLBBASE
                 dBasework = NTSCDec(oDr("tsk_basework")) + dBaseWorkTasks
                 dBaseqta = NTSCDec(oDr("tsk_baseqta")) + dBaseQutaTasks
                 strPrevGrup = NTSCStr(oDr("tsk_prevgrup"))
-                ' The parent id comes from the work row and replaces the value set by
-                ' AggTasksCompleteDao.
+                ' The parent id comes from the work row. AggTasksCompleteDao, which received
+                ' lTaskUidpadre as its nErrcode, leaves it as it was.
                 lTaskUidpadre = NTSCInt(oDr("tsk_uidpadre"))
                 oDr = Nothing
             Else

@@ -34,9 +34,10 @@ Partial Public Class CLDLBBASE
             End If
             dt = oCldBase.OpenRecordset(sSQL, CLE__APP.DBTIPO.DBAZIENDA, dbConn)
             For Each r In dt.Rows
-                ' Each execution is updated before its values are added. On the first failure
-                ' the function returns False and leaves the ByRef totals unchanged, but
-                ' executions already updated stay updated.
+                ' Each execution is updated before its values are added. AggTasksDao returns
+                ' True or throws, so the False branch below never runs: on the first failure the
+                ' Catch rethrows, the ByRef totals stay unchanged and the executions already
+                ' applied stay applied.
                 If AggTasksDao(strDitta, strNomtabin, lIIin, strNomtabout, lIIout, lCommeca, CLN__STD.NTSCInt(r("pes_esecid")), bDallinizio, bVissforbudg, bAbortsforbudg, dbConn, nErrcode) = False Then
                     dt.Clear()
                     AggTasksCompleteDao = False

@@ -225,10 +225,10 @@ Partial Public Class CLDLBBASE
                     " and tsk_taskid <> " & lTaskid & _
                     " ORDER BY tsk_taskid"
             dtsObj = oCldBase.OpenRecordset(strSQL, CLE__APP.DBTIPO.DBI, dbConn)
-            ' When at least one sibling exists, the result is True with an empty message. Finally
-            ' still clears the tables.
-            If dtsObj.Rows.Count > 0 Then
-                'ci sono dei fratelli
+            ' With no sibling, the result is True with an empty message. Finally still clears the
+            ' tables.
+            If dtsObj.Rows.Count = 0 Then
+                'non ci sono fratelli
                 ControllaSalconFratelliDao = True
                 Exit Function
             Else
@@ -491,8 +491,8 @@ Partial Public Class CLDLBBASE
                 GestError(ex, Me, strSQL, Me.oApp.InfoError, "", False))
 
         Finally
-            ' Both tables are emptied on every exit, including the early return for siblings and
-            ' the rethrow path.
+            ' Both tables are emptied on every exit, including the early return when there are no
+            ' siblings and the rethrow path.
             dtsObj.Clear()
             dtsTasksTTTasks.Clear()
         End Try
