@@ -94,4 +94,104 @@ Public Class TestG
         Assert.Equal(New Decimal() {0, 0, 0}, {dQ, dW, dC})
     End Sub
 
+    <Fact>
+    Public Sub LegTasksCompleteDao_ModiDiCostoPadreEErrori()
+        Dim amb As New Ambiente
+        Dim strGest As String = ""
+        ' Each cost mode zeroes what it does not track (remaining qta/work/cost, base cost/qta/work).
+        Dim attesi As Decimal()() = {New Decimal() {0, 0, 0, 0, 0, 0}, New Decimal() {0, 0, 700, 1000, 0, 0}, New Decimal() {8, 0, 700, 1000, 10, 0},
+                                     New Decimal() {0, 32, 700, 1000, 0, 40}, New Decimal() {8, 32, 700, 1000, 10, 40}}
+        For nModo As Integer = 1 To 5
+            Task(amb, 20 + nModo, 0, nModo.ToString, 1000, 10, 40)
+            Esec(amb, "TTPROESEC", 3, nModo, 20 + nModo, "M", 1, 2, 8, 300, 0, 0, 0)
+            Assert.Equal(attesi(nModo - 1), Residui(amb, "PROESEB", 3, 5, 20 + nModo, 0, False, strGest))
+        Next
+        ' Group 'F': the parent's baseline less the executions of all its children (in PROESEB).
+        Task(amb, 30, 0, "5", 2000, 20, 80)
+        Task(amb, 31, 30, "5", 100, 1, 1, "F")
+        Task(amb, 32, 30, "5", 100, 1, 1, "F")
+        Esec(amb, "PROESEB", 0, 11, 31, "M", 1, 3, 10, 300, 0, 0, 50)
+        Esec(amb, "PROESEB", 0, 12, 32, "R", 1, 2, 5, 200, 1, 2, 30)
+        Assert.Equal(New Decimal() {16, 67, 1580, 2030, 21, 82}, Residui(amb, "PROESEB", 0, 5, 31, 0, False, strGest))
+        Assert.Equal(New Decimal() {21, 82, 2030, 2030, 21, 82}, Residui(amb, "PROESEB", 0, 5, 31, 0, True, strGest))
+        ' A parent in mode 2 gives only the cost; hours and quantity stay the task's own.
+        amb.Esegui("UPDATE tasks SET tsk_gestcost = '2' WHERE tsk_taskid = 30")
+        Assert.Equal(New Decimal() {1, 1, 1580, 2030, 2, 3}, Residui(amb, "PROESEB", 0, 5, 31, 0, False, strGest))
+        ' A missing task or parent gives False; the procedure path has no row and throws.
+        Dim bOk As Boolean
+        Task(amb, 33, 99, "5", 100, 1, 1, "F")
+        Residui(amb, "PROESEB", 0, 5, 33, 0, False, strGest, bOk)
+        Assert.False(bOk)
+        Residui(amb, "PROESEB", 0, 5, 77, 0, False, strGest, bOk)
+        Assert.False(bOk)
+        Assert.Throws(Of NTSException)(Sub() Residui(amb, "TTPROESEC", 3, 5, 77, 0, False, strGest))
+        ' An execution whose task is missing: AggTasksDao throws, so AggTasksCompleteDao throws too.
+        Esec(amb, "TTPROESEC", 4, 40, 78, "M", 1, 1, 1, 1, 0, 0, 0)
+        Dim d As Decimal
+        Assert.Throws(Of NTSException)(Function() amb.oLB.AggTasksCompleteDao("PROVA", "TTPROESEC", 4, "TASKS", 0, 7, 78, 0, True, False, False, "31/12/2099", Nothing, 0, d, d, d))
+    End Sub
+
+    ' G2, G3 ---------------------------------------------------------------------------------------
+
+    <Fact>
+    Public Sub LegTaskGr_LegGestCostPadre_LegTaskRk()
+        Dim amb As New Ambiente
+        Task(amb, 10, 0, "4", 100, 1, 1)
+        Task(amb, 11, 10, "3", 100, 1, 1, "F", "5")
+        Task(amb, 13, 50, "1", 100, 1, 1)
+        Dim s(5) As String
+        Assert.True(amb.oLB.LegTaskGr("PROVA", "7", "11", "TASKS", 0, False, s(0), s(1), s(2), s(3), s(4), s(5), Nothing))
+        Assert.Equal({"Task 11", "D", "5", "3", "F", "N"}, s)
+        Assert.Equal("4", amb.oLB.LegGestCostPadreDao("PROVA", 7, 11))
+        Assert.Equal({"2", "2", "2"}, {amb.oLB.LegGestCostPadreDao("PROVA", 7, 10), amb.oLB.LegGestCostPadreDao("PROVA", 7, 13), amb.oLB.LegGestCostPadreDao("PROVA", 7, 99)})
+        Assert.True(amb.oLB.LegTaskRk("PROVA", 7, 11))
+        Assert.False(amb.oLB.LegTaskRk("PROVA", 7, 99))
+        Assert.False(amb.oLB.LegTaskRk("PROVA", 0, 11))
+    End Sub
+
+    <Fact>
+    Public Sub LegTaskGr_IdVuotiObbligatoriEIstanza()
+        Dim amb As New Ambiente
+        Task(amb, 12, 0, "5", 100, 1, 1, strTab:="TTTASKS", lInstid:=2)
+        Dim s() As String = {"x", "x", "x", "x", "x", "x"}
+        Assert.True(amb.oLB.LegTaskGr("PROVA", "7", "0", "TASKS", 0, False, s(0), s(1), s(2), s(3), s(4), s(5), Nothing))
+        Assert.Equal({"", "", "x", "x", "x", "x"}, s)
+        Assert.True(amb.oLB.LegTaskGr("PROVA", "", "12", "TASKS", 0, False, s(0), s(1), s(2), s(3), s(4), s(5), Nothing))
+        Assert.Equal("", s(0))
+        Assert.True(amb.oLB.LegTaskGr("PROVA", "7", "0", "TASKS", 0, True, s(0), s(1), s(2), s(3), s(4), s(5), Nothing))
+        Assert.Equal("******", s(0))
+        Assert.True(amb.oLB.LegTaskGr("PROVA", "7", "abc", "TASKS", 0, False, s(0), s(1), s(2), s(3), s(4), s(5), Nothing))
+        Assert.Equal("******", s(0))
+        Assert.False(amb.oLB.LegTaskGr("PROVA", "7", "12", "TASKS", 0, False, s(0), s(1), s(2), s(3), s(4), s(5), Nothing))
+        Assert.Equal("", s(0))
+        Assert.True(amb.oLB.LegTaskGr("PROVA", " 007", "12", "TTTASKS", 2, False, s(0), s(1), s(2), s(3), s(4), s(5), Nothing))
+        Assert.Equal("Task 12", s(0))
+        Assert.False(amb.oLB.LegTaskGr("PROVA", "7", "12", "TTTASKS", 3, False, s(0), s(1), s(2), s(3), s(4), s(5), Nothing))
+    End Sub
+
+    <Fact>
+    Public Sub ControllaSalconFratelliDao_ElencaIFratelliNonCompleti()
+        Dim amb As New Ambiente
+        Task(amb, 30, 0, "5", 1000, 10, 10)
+        For lTask As Integer = 31 To 33
+            Task(amb, lTask, 30, "5", 100, 1, 1)
+        Next
+        Task(amb, 50, 45, "5", 100, 1, 1)
+        Esec(amb, "TTPROESEC", 2, 1, 32, "M", 1, 1, 1, 10, 0, 0, 0, "S")
+        Esec(amb, "TTPROESEC", 2, 2, 33, "M", 1, 1, 1, 10, 0, 0, 0, "C")
+        Esec(amb, "TTPROESEC", 2, 3, 33, "O", 1, 1, 1, 10, 0, 0, 0, "Q")
+        Dim strMess As String = "x"
+        ' Each sibling is copied into TTTASKS, its executions replayed, and its flag checked.
+        Assert.False(amb.oLB.ControllaSalconFratelliDao("PROVA", "TTPROESEC", 2, "TTTASKS", 4, 7, 31, False, strMess, Nothing))
+        Assert.Equal(" task n. 33", strMess)
+        Assert.Equal(2, amb.Leggi("SELECT * FROM tttasks WHERE instid = 4").Rows.Count)
+        Assert.False(amb.oLB.ControllaSalconFratelliDao("PROVA", "TTPROESEC", 2, "TTTASKS", 6, 7, 31, True, strMess, Nothing))
+        Assert.Equal(" task n. 32", strMess)
+        Assert.False(amb.oLB.ControllaSalconFratelliDao("PROVA", "TTPROESEC", 2, "TTTASKS", 8, 7, 32, False, strMess, Nothing))
+        Assert.Equal(" task n. 31 task n. 33", strMess)
+        ' No sibling: True with an empty message.
+        Assert.True(amb.oLB.ControllaSalconFratelliDao("PROVA", "TTPROESEC", 2, "TTTASKS", 9, 7, 50, False, strMess, Nothing))
+        Assert.Equal("", strMess)
+    End Sub
+
 End Class
