@@ -194,4 +194,265 @@ Public Class TestG
         Assert.Equal("", strMess)
     End Sub
 
+
+    ' G4 -------------------------------------------------------------------------------------------
+
+    ''' <summary>The caller's analytic rows (pa_ columns) of registration 15/03/2026 n. 5.</summary>
+    Private Shared Function Righe(strNome As String, ParamArray valori()() As Decimal) As DataTable
+        Dim dtt As New DataTable(strNome)
+        For Each c As String In {"pa_progr", "pa_commeca", "pa_pmtaskid"} : dtt.Columns.Add(c, GetType(Integer)) : Next
+        For Each c As String In {"pa_quantda", "pa_importoda", "pa_pmqtadis", "pa_pmvaldis"} : dtt.Columns.Add(c, GetType(Decimal)) : Next
+        For Each c As String In {"pa_pmsalcon", "pa_darave", "pa_origine", "pa_note"} : dtt.Columns.Add(c, GetType(String)) : Next
+        dtt.Columns.Add("pa_datreg", GetType(Date))
+        For Each r As Decimal() In valori
+            dtt.Rows.Add(CInt(r(0)), 7, CInt(r(1)), r(2), r(3), 0, 0, "C", "D", "N", "nota", New Date(2026, 3, 15))
+        Next
+        Return dtt
+    End Function
+
+    ''' <summary>An analytic row of registration 15/03/2026 n. 5 in priana, ttprianax (lInstid) or priana2.</summary>
+    Private Shared Sub Riga(amb As Ambiente, strTab As String, lProgr As Integer, lTask As Integer, dQta As Decimal, dImp As Decimal, Optional lInstid As Integer = 0)
+        Dim strP As String = If(strTab = "priana2", "pa2_", "pa_")
+        amb.Esegui("INSERT INTO " & strTab & " (codditt, " & If(lInstid <> 0, "instid, ", "") & strP & "progr, " & strP & "commeca, " &
+                   If(strTab = "priana2", "pa2_idwbs", "pa_pmtaskid") & ", " & strP & "numreg, " & strP & "datreg, " & strP & "darave, " & strP & "origine, " &
+                   strP & "quantda, " & strP & "importoda, " & strP & "pmsalcon) VALUES ('PROVA', " & If(lInstid <> 0, lInstid & ", ", "") & lProgr & ", 7, " & lTask &
+                   ", 5, '2026-03-15 00:00:00', 'D', 'N', " & N(dQta) & ", " & N(dImp) & ", 'C')")
+    End Sub
+
+    ''' <summary>The executions written, in order: pa_progr, sign, cost, quantity and type.</summary>
+    Private Shared Function Scritte(amb As Ambiente) As String
+        Return String.Join(" ", amb.Leggi("SELECT pes_paprogr, pes_segno, pes_costesec, pes_qtaesec, pes_tipork FROM proeseb ORDER BY pes_esecid").Rows.Cast(Of DataRow).Select(
+                           Function(r) r(0).ToString & ":" & r(1).ToString & ":" & NTSCDec(r(2)).ToString("0.##", CultureInfo.InvariantCulture) & ":" &
+                                       NTSCDec(r(3)).ToString("0.##", CultureInfo.InvariantCulture) & r(4).ToString))
+    End Function
+
+    <Fact>
+    Public Sub AggProeseb_StornaEScriveLeRigheCambiate()
+        Dim amb As New Ambiente
+        Task(amb, 10, 0, "5", 1000, 10, 10)
+        Task(amb, 11, 0, "5", 1000, 10, 10)
+        Riga(amb, "priana", 1, 10, 4, 100)
+        Riga(amb, "priana", 2, 10, 1, 50)
+        Riga(amb, "priana", 3, 10, 2, 30)
+        Riga(amb, "priana", 6, 0, 1, 10)
+        ' Row 1 changed, row 2 gone, row 3 the same, row 4 new.
+        Dim dtt As DataTable = Righe("PRIANA", {1, 10, 4, 120}, {3, 10, 2, 30}, {4, 11, 3, 70})
+        Assert.True(amb.oLB.AggProeseb("", Nothing, "PROVA", "15/03/2026", 5, dtt, ""))
+        Assert.Equal("1:-1:100:4P 1:1:120:4P 2:-1:50:1P 4:1:70:3P", Scritte(amb))
+        Dim dtr As DataRow = amb.Leggi("SELECT * FROM proeseb WHERE pes_esecid = 4").Rows(0)
+        Assert.Equal({"11", "mario", "nota", "2026-03-15"}, {dtr("pes_taskid").ToString, dtr("pes_opnome").ToString, dtr("pes_note").ToString, CDate(dtr("pes_data")).ToString("yyyy-MM-dd")})
+        Assert.Equal(4, NTSCInt(amb.Leggi("SELECT tb_numprog FROM tabnuma WHERE tb_numtipo = 'PE' AND tb_numcodl = 7").Rows(0)(0)))
+    End Sub
+
+    <Fact>
+    Public Sub AggProeseb_Priana2BsciPriaECancellazione()
+        ' PRIANA2: pa2_idwbs is the task; a task in cost mode 2 gets no quantity.
+        Dim amb As New Ambiente
+        Task(amb, 10, 0, "5", 1000, 10, 10)
+        Task(amb, 12, 0, "2", 1000, 10, 10)
+        Riga(amb, "priana2", 1, 12, 4, 100)
+        Riga(amb, "priana2", 2, 10, 1, 50)
+        Riga(amb, "priana2", 3, 0, 1, 10)
+        Assert.True(amb.oLB.AggProeseb("", Nothing, "PROVA", "15/03/2026", 5, Righe("PRIANA2", {1, 12, 4, 120}, {3, 0, 1, 10}), ""))
+        Assert.Equal("1:-1:100:0P 1:1:120:0P 2:-1:50:1P", Scritte(amb))
+        ' BSCIPRIA: the new rows come from TTPRIANAX instance lNumreg, strDatreg lists the pa_progr.
+        amb = New Ambiente
+        Task(amb, 10, 0, "5", 1000, 10, 10)
+        Task(amb, 11, 0, "5", 1000, 10, 10)
+        Riga(amb, "priana", 1, 10, 4, 100)
+        Riga(amb, "priana", 2, 10, 1, 50)
+        Riga(amb, "ttprianax", 1, 10, 4, 125, 9)
+        Riga(amb, "ttprianax", 5, 11, 3, 70, 9)
+        Assert.True(amb.oLB.AggProeseb("BSCIPRIA", Nothing, "PROVA", "(1, 2)", 9, Righe("TTPRIANAX", {1, 10, 4, 120}), ""))
+        Assert.Equal("1:-1:100:4P 1:1:125:4P 2:-1:50:1P 5:1:70:3P", Scritte(amb))
+        ' State D: every row of the registration is reversed.
+        amb.Esegui("DELETE FROM proeseb")
+        Assert.True(amb.oLB.AggProeseb("", Nothing, "PROVA", "15/03/2026", 5, Righe("PRIANA"), "D"))
+        Assert.Equal("1:-1:100:4P 2:-1:50:1P", Scritte(amb))
+        ' An in-memory row without a match writes nothing.
+        Assert.True(amb.oLB.AggProesebDaPrianaDao("PROVA", 0, "TTPRIANA", 0, "PROESEB", 0, 8, Nothing, Righe("PRIANA", {1, 10, 4, 120})))
+        Assert.Equal(2, amb.Leggi("SELECT * FROM proeseb").Rows.Count)
+    End Sub
+
+    ' G5, G6 ---------------------------------------------------------------------------------------
+
+    Private Shared Sub EsecDoc(amb As Ambiente, lInstid As Integer, lEsecid As Integer, strTipork As String, strDoc As String, nRiga As Integer, Optional nOlprogr As Integer = 0)
+        Dim strP As String = If(strTipork = "O", "pes_or", "pes_mm")
+        amb.Esegui("INSERT INTO ttproesec (codditt, instid, pes_commeca, pes_esecid, pes_taskid, pes_tipork, " & strP & "tipork, " & strP & "anno, " & strP & "serie, " &
+                   If(strTipork = "O", "pes_ornum", "pes_mmnum") & ", " & strP & "riga, pes_olprogr) VALUES ('PROVA', " & lInstid & ", 7, " & lEsecid & ", 10, '" &
+                   strTipork & "', " & strDoc & ", " & nRiga & ", " & nOlprogr & ")")
+    End Sub
+
+    <Fact>
+    Public Sub TrovaEsecId_UltimaEsecuzioneDellaRiga()
+        Dim amb As New Ambiente
+        EsecDoc(amb, 1, 3, "M", "'A', 2026, 'A', 100", 1)
+        EsecDoc(amb, 1, 5, "M", "'A', 2026, 'A', 100", 1)
+        EsecDoc(amb, 2, 8, "M", "'A', 2026, 'A', 100", 1)
+        EsecDoc(amb, 1, 4, "M", "'A', 2026, 'A', 100", 2)
+        EsecDoc(amb, 1, 6, "O", "'R', 2026, 'A', 200", 1)
+        EsecDoc(amb, 1, 7, "L", "'A', 2026, 'A', 100", 1, 2)
+        EsecDoc(amb, 1, 9, "L", "'A', 2026, 'A', 100", 1, 3)
+        Dim oLB As CLDLBBASE = amb.oLB
+        Assert.Equal({5, 8, 4, 0, 0}, {oLB.TrovaEsecIdDaMovmag("PROVA", "TTPROESEC", 1, 7, "A", 2026, "A", 100, 1), oLB.TrovaEsecIdDaMovmag("PROVA", "TTPROESEC", 0, 0, "A", 2026, "A", 100, 1),
+                                       oLB.TrovaEsecIdDaMovmag("PROVA", "TTPROESEC", 1, 7, "A", 2026, "A", 100, 2), oLB.TrovaEsecIdDaMovmag("PROVA", "TTPROESEC", 1, 8, "A", 2026, "A", 100, 1),
+                                       oLB.TrovaEsecIdDaMovmag("PROVA", "TTPROESEC", 1, 7, "A", 2026, "A", 101, 1)})
+        Assert.Equal({6, 0}, {oLB.TrovaEsecIdDaMovord("PROVA", "TTPROESEC", 1, 7, "R", 2026, "A", 200, 1), oLB.TrovaEsecIdDaMovord("PROVA", "TTPROESEC", 1, 7, "A", 2026, "A", 100, 1)})
+        Assert.Equal({7, 9, 0}, {oLB.TrovaEsecIdDaLavcent("PROVA", "TTPROESEC", 1, 7, "A", 2026, "A", 100, 1, 2), oLB.TrovaEsecIdDaLavcent("PROVA", "TTPROESEC", 0, 0, "A", 2026, "A", 100, 1, 3),
+                                 oLB.TrovaEsecIdDaLavcent("PROVA", "TTPROESEC", 1, 7, "A", 2026, "A", 100, 1, 4)})
+    End Sub
+
+    ''' <summary>The executions written to TTPROESEC instance 3, in order.</summary>
+    Private Shared Function Movimenti(amb As Ambiente) As String
+        Dim strCol() As String = {"pes_tipork", "pes_esecid", "pes_taskid", "pes_qtaesec", "pes_workesec", "pes_costesec", "pes_diffqta", "pes_diffwork", "pes_diffcost", "pes_segno",
+                                  "pes_mmnum", "pes_ornum", "pes_olprogr", "pes_salcon"}
+        Return String.Join(" | ", amb.Leggi("SELECT " & String.Join(", ", strCol) & " FROM ttproesec WHERE instid = 3 ORDER BY pes_esecid").Rows.Cast(Of DataRow).Select(
+                           Function(r) String.Join(" ", r.ItemArray.Select(Function(o) If(TypeOf o Is String OrElse IsDBNull(o), o.ToString, NTSCDec(o).ToString("0.##", CultureInfo.InvariantCulture))))))
+    End Function
+
+    <Fact>
+    Public Sub AggProesebDaMovimenti_DalleTabelle()
+        Dim amb As New Ambiente
+        Task(amb, 10, 0, "5", 1000, 10, 10)
+        Task(amb, 11, 0, "2", 1000, 10, 10)
+        Task(amb, 12, 0, "4", 1000, 10, 10)
+        amb.Esegui("INSERT INTO tabcaum (tb_codcaum, tb_testci) VALUES (5, 'A')")
+        amb.Esegui("INSERT INTO movmag (codditt, mm_tipork, mm_anno, mm_serie, mm_numdoc, mm_riga, mm_commeca, mm_pmtaskid, mm_causale, mm_darave, mm_quant, mm_valore," &
+                   " mm_pmqtadis, mm_pmvaldis, mm_pmsalcon, mm_note) VALUES ('PROVA', 'A', 2026, 'A', 100, 1, 7, 10, 5, 'D', 10, 500, 4, 100, 'S', 'n1'), " &
+                   "('PROVA', 'A', 2026, 'A', 101, 1, 7, 11, 5, 'D', 1, 1, 0, 0, 'C', '')")
+        amb.Esegui("INSERT INTO movord (codditt, mo_tipork, mo_anno, mo_serie, mo_numord, mo_riga, mo_commeca, mo_pmtaskid, mo_darave, mo_quant, mo_valoremm," &
+                   " mo_pmqtadis, mo_pmvaldis, mo_pmsalcon, mo_note) VALUES ('PROVA', 'R', 2026, 'A', 200, 1, 7, 11, 'D', 6, 300, 2, 50, 'C', 'n2'), " &
+                   "('PROVA', 'R', 2026, 'A', 201, 1, 7, 10, 'D', 1, 1, 0, 0, 'C', '')")
+        amb.Esegui("INSERT INTO lavcent (codditt, lce_tipork, lce_anno, lce_serie, lce_numdoc, lce_riga, lce_rigaa, lce_commeca, lce_pmtaskid, lce_tempese, lce_qtaes," &
+                   " lce_valore, lce_pmqtadis, lce_pmqtadisq, lce_pmvaldis, lce_pmsalcon, lce_note) VALUES ('PROVA', 'A', 2026, 'A', 100, 1, 2, 7, 12, 10, 5, 500, 4, 1, 420, 'C', 'n3'), " &
+                   "('PROVA', 'A', 2026, 'A', 100, 1, 3, 7, 10, 1, 1, 1, 0, 0, 0, 'C', '')")
+        Assert.True(amb.oLB.AggProesebDaMovmagDao("PROVA", 0, "MOVMAG", 0, "TTPROESEC", 3, "A", 2026, "A", 100, 1, "15/03/2026", Nothing, Nothing))
+        Assert.True(amb.oLB.AggProesebDaMovordDao("PROVA", 1, "MOVORD", 0, "TTPROESEC", 3, "R", 2026, "A", 200, 1, "15/03/2026", Nothing, Nothing))
+        Assert.True(amb.oLB.AggProesebDaLavcentDao("PROVA", 0, "LAVCENT", 0, "TTPROESEC", 3, "A", 2026, "A", 100, 1, 2, "15/03/2026", Nothing, Nothing))
+        ' Movement: causal A gives sign -1 (10 + 4, 500 + 100); order class R gives -1 and mode 2
+        ' no quantity; work centre in mode 4: hours 10, less 4 planned, value 500 less 420.
+        Assert.Equal("M 1 10 10 0 500 14 0 600 1 100 0 0 S | O 2 11 0 0 300 0 0 350 -1 0 200 0 C | L 3 12 0 10 500 0 6 80 1 100 0 2 C", Movimenti(amb))
+        Dim dtr As DataRow = amb.Leggi("SELECT * FROM ttproesec WHERE pes_esecid = 1").Rows(0)
+        Assert.Equal({"A", "2026", "A", "1", "n1", "mario", "2026-03-15"}, {dtr("pes_mmtipork").ToString, dtr("pes_mmanno").ToString, dtr("pes_mmserie").ToString, dtr("pes_mmriga").ToString,
+                                                                        dtr("pes_note").ToString, dtr("pes_opnome").ToString, CDate(dtr("pes_data")).ToString("yyyy-MM-dd")})
+    End Sub
+
+    <Fact>
+    Public Sub AggProesebDaMovimenti_RigheInMemoriaSegniEErrori()
+        Dim amb As New Ambiente
+        Task(amb, 10, 0, "5", 1000, 10, 10)
+        amb.Esegui("INSERT INTO tabcaum (tb_codcaum, tb_testci) VALUES (6, 'D'), (7, 'X')")
+        Dim dttMM As New DataTable("MMTRANS")
+        For Each c As String In {"ec_riga", "ec_commeca", "ec_pmtaskid", "ec_causale", "ec_quant", "ec_valore", "ec_valoremm", "ec_pmqtadis", "ec_pmvaldis", "ec_pmsalcon", "ec_note", "ec_tipork"}
+            dttMM.Columns.Add(c, If(c.StartsWith("ec_pms") OrElse c.EndsWith("note") OrElse c.EndsWith("tipork"), GetType(String), GetType(Decimal)))
+        Next
+        dttMM.Rows.Add(1, 7, 10, 6, 10, 500, 300, 4, 100, "C", "a", "O")
+        dttMM.Rows.Add(2, 7, 10, 7, 10, 500, 300, 4, 100, "C", "b", "R")
+        dttMM.Rows.Add(3, 7, 10, 99, 10, 500, 300, 4, 100, "C", "c", "O")
+        dttMM.Rows.Add(4, 0, 10, 6, 10, 500, 300, 4, 100, "C", "d", "O")
+        Dim oLB As CLDLBBASE = amb.oLB
+        ' In memory (lII 0): the causal's D gives +1 and any other letter 0; the order class R gives -1.
+        Assert.True(oLB.AggProesebDaMovmagDao("PROVA", 0, "MMTRANS", 0, "TTPROESEC", 3, "A", 2026, "A", 100, 1, "15/03/2026", Nothing, dttMM))
+        Assert.True(oLB.AggProesebDaMovmagDao("PROVA", 0, "MMTRANS", 0, "TTPROESEC", 3, "A", 2026, "A", 100, 2, "15/03/2026", Nothing, dttMM))
+        Assert.True(oLB.AggProesebDaMovordDao("PROVA", 0, "MOTRANS", 0, "TTPROESEC", 3, "O", 2026, "A", 100, 1, "15/03/2026", Nothing, dttMM))
+        Assert.True(oLB.AggProesebDaMovordDao("PROVA", 0, "MOTRANS", 0, "TTPROESEC", 3, "R", 2026, "A", 100, 2, "15/03/2026", Nothing, dttMM))
+        Dim dttLce As New DataTable("MMLAVCE")
+        For Each c As String In {"lce_riga", "lce_rigaa", "lce_commeca", "lce_pmtaskid", "lce_tempese", "lce_qtaes", "lce_valore", "lce_pmqtadis", "lce_pmqtadisq", "lce_pmvaldis", "lce_pmsalcon", "lce_note"}
+            dttLce.Columns.Add(c, If(c.StartsWith("lce_pms") OrElse c.EndsWith("note"), GetType(String), GetType(Decimal)))
+        Next
+        dttLce.Rows.Add(1, 2, 7, 10, 10, 5, 500, 4, 1, 420, "S", "e")
+        Assert.True(oLB.AggProesebDaLavcentDao("PROVA", 0, "MMLAVCE", 0, "TTPROESEC", 3, "A", 2026, "A", 100, 1, 2, "15/03/2026", Nothing, dttLce))
+        ' From the table with lII not 0 the sign comes from darave, and the line number alone picks the row.
+        amb.Esegui("INSERT INTO movmag (codditt, mm_tipork, mm_anno, mm_serie, mm_numdoc, mm_riga, mm_commeca, mm_pmtaskid, mm_darave, mm_quant, mm_valore," &
+                   " mm_pmqtadis, mm_pmvaldis, mm_pmsalcon) VALUES ('PROVA', 'B', 2025, 'Z', 9, 5, 7, 10, 'A', 10, 500, 4, 100, 'C')")
+        Assert.True(oLB.AggProesebDaMovmagDao("PROVA", 1, "MOVMAG", 1, "TTPROESEC", 3, "A", 2026, "A", 100, 5, "15/03/2026", Nothing, Nothing))
+        Assert.Equal("M 1 10 10 0 500 6 0 400 1 100 0 0 C | M 2 10 10 0 500 10 0 500 1 100 0 0 C | O 3 10 10 0 300 6 0 200 1 0 100 0 C | " &
+                     "O 4 10 10 0 300 14 0 400 1 0 100 0 C | L 5 10 5 10 500 4 6 80 1 100 0 2 S | M 6 10 10 0 500 14 0 600 -1 100 0 0 C", Movimenti(amb))
+        ' A line with no job writes nothing and takes no number; a missing causal, line or row throws.
+        Assert.True(oLB.AggProesebDaMovmagDao("PROVA", 0, "MMTRANS", 0, "TTPROESEC", 3, "A", 2026, "A", 100, 4, "15/03/2026", Nothing, dttMM))
+        Assert.Equal(6, NTSCInt(amb.Leggi("SELECT tb_numprog FROM tabnuma WHERE tb_numtipo = 'PE'").Rows(0)(0)))
+        Assert.Throws(Of NTSException)(Function() oLB.AggProesebDaMovmagDao("PROVA", 0, "MMTRANS", 0, "TTPROESEC", 3, "A", 2026, "A", 100, 3, "15/03/2026", Nothing, dttMM))
+        Assert.Throws(Of NTSException)(Function() oLB.AggProesebDaMovmagDao("PROVA", 0, "MOVMAG", 0, "TTPROESEC", 3, "A", 2026, "A", 100, 5, "15/03/2026", Nothing, Nothing))
+        Assert.Throws(Of NTSException)(Function() oLB.AggProesebDaMovordDao("PROVA", 0, "MOVORD", 0, "TTPROESEC", 3, "R", 2026, "A", 200, 1, "15/03/2026", Nothing, Nothing))
+        Assert.Throws(Of NTSException)(Function() oLB.AggProesebDaLavcentDao("PROVA", 0, "MMLAVCE", 0, "TTPROESEC", 3, "A", 2026, "A", 100, 1, 9, "15/03/2026", Nothing, dttLce))
+        Assert.Equal(6, amb.Leggi("SELECT * FROM ttproesec").Rows.Count)
+    End Sub
+
+    ' G7, G8 ---------------------------------------------------------------------------------------
+
+    <Fact>
+    Public Sub Lottox_CreaIdLeggiIdEUnivocita()
+        Dim amb As New Ambiente
+        Dim lId As Integer = -1
+        Assert.True(amb.oLB.LottoxCreaID("PROVA", lId))
+        Assert.Equal(1, lId)
+        amb.Esegui("INSERT INTO analotti (codditt, alo_lotto, alo_codart, alo_lottox) VALUES ('PROVA', 1500, 'ART1', 'L01'), ('PROVA', 1501, 'ART2', 'L02')," &
+                   " ('PROVA', 999999500, 'ART3', 'X'), ('ALTRA', 2000, 'ART1', 'L03')")
+        Assert.True(amb.oLB.LottoxCreaID("PROVA", lId))
+        Assert.Equal(1502, lId)
+        Assert.True(amb.oLB.LottoxGetID("PROVA", "ART1", "L01", lId))
+        Assert.Equal(1500, lId)
+        Assert.True(amb.oLB.LottoxGetID("PROVA", "ART1", "L03", lId))
+        Assert.Equal(0, lId)
+        ' A lot code already used by another item.
+        Dim strArt As String = "x"
+        Assert.False(amb.oLB.LottoxCheckLottoUnivoco("PROVA", "ART1", "l02", strArt))
+        Assert.Equal("ART2", strArt)
+        Assert.True(amb.oLB.LottoxCheckLottoUnivoco("PROVA", "ART2", "L02", strArt))
+        Assert.Equal("", strArt)
+        Assert.True(amb.oLB.LottoxCheckLottoUnivoco("PROVA", "ART2", "L03", strArt))
+    End Sub
+
+    ''' <summary>A due date (10/03/2026 unless given) of a document of 01/03/2026, open and not blocked.</summary>
+    Private Shared Sub Scad(amb As Ambiente, strTab As String, lConto As Integer, strDarave As String, nCodstpg As Integer, Optional strIntegr As String = "N",
+                            Optional strSaldato As String = "N", Optional strDatsca As String = "2026-03-10")
+        amb.Esegui("INSERT INTO " & strTab & " (codditt, sc_conto, sc_darave, sc_codstpg, sc_integr, sc_flsaldato, sc_fldatprbl, sc_datdoc, sc_datsca) VALUES ('PROVA', " &
+                   lConto & ", '" & strDarave & "', " & nCodstpg & ", '" & strIntegr & "', '" & strSaldato & "', 'N', '2026-03-01 00:00:00', '" & strDatsca & " 00:00:00')")
+    End Sub
+
+    Private Shared Function Previste(amb As Ambiente, strTab As String) As String
+        Return String.Join(" ", amb.Leggi("SELECT sc_dtprevip FROM " & strTab & " ORDER BY rowid").Rows.Cast(Of DataRow).Select(
+                           Function(r) If(IsDBNull(r(0)), "-", CDate(r(0)).ToString("dd/MM"))))
+    End Function
+
+    Private Shared Sub Ritardi(amb As Ambiente)
+        amb.Esegui("INSERT INTO anagra (codditt, an_conto, an_codanag, an_trating) VALUES ('PROVA', 100, 1, 'A'), ('PROVA', 200, 2, 'B'), ('PROVA', 300, 3, 'C'), ('PROVA', 900, 9, 'A')")
+        amb.Esegui("INSERT INTO clistpg (codditt, cts_conto, cts_codstpg, cts_ggritmed) VALUES ('PROVA', 100, 1, 15)")
+        amb.Esegui("INSERT INTO tabrtst (codditt, tb_codstpg, tb_trating, tb_ggritmed, tb_ggritmedpag) VALUES ('PROVA', 1, 'B', 20, 25), ('PROVA', 1, 'A', 1, 1)")
+        amb.Esegui("INSERT INTO tabstpg (tb_codstpg, tb_ggmedinc, tb_ggmedpag) VALUES (2, 30, 5), (1, 2, 2)")
+    End Sub
+
+    <Fact>
+    Public Sub ScadenAggDtprevincpag_PrimoRitardoNonNullo()
+        Dim amb As New Ambiente
+        Ritardi(amb)
+        Scad(amb, "scaden", 100, "D", 1)
+        Scad(amb, "scaden", 200, "D", 1)
+        Scad(amb, "scaden", 200, "A", 1)
+        Scad(amb, "scaden", 300, "D", 2)
+        Scad(amb, "scaden", 300, "A", 2)
+        Scad(amb, "scaden", 300, "D", 3)
+        Scad(amb, "scaden", 300, "D", 2, strSaldato:="S")
+        Scad(amb, "scaden", 900, "D", 1)
+        Assert.True(amb.oLB.ScadenAggDtprevincpag("PROVA", False, "01/01/2026", "31/12/2026", "01/01/2026", "31/12/2026", 1, 3, 100, 300, "E"))
+        ' Account delay, rating delay (D, A), payment method days (D, A), none; settled and out of range untouched.
+        Assert.Equal("25/03 30/03 04/04 09/04 15/03 10/03 - -", Previste(amb, "scaden"))
+    End Sub
+
+    <Fact>
+    Public Sub ScadenAggDtprevincpag_ScadenecTipoEIntervalli()
+        Dim amb As New Ambiente
+        Ritardi(amb)
+        Scad(amb, "scadenec", 100, "D", 1, "S")
+        Scad(amb, "scadenec", 100, "D", 1, "N")
+        Scad(amb, "scadenec", 100, "D", 1, "S", strDatsca:="2027-01-10")
+        Scad(amb, "scadenec", 200, "D", 1, "S")
+        Scad(amb, "scaden", 100, "D", 1, "S")
+        Assert.True(amb.oLB.ScadenAggDtprevincpag("PROVA", True, "01/01/2026", "31/12/2026", "01/01/2026", "31/12/2026", 1, 1, 1, 999, "S"))
+        Assert.Equal("25/03 - - -", Previste(amb, "scadenec"))
+        Assert.Equal("-", Previste(amb, "scaden"))
+        Assert.True(amb.oLB.ScadenAggDtprevincpag("PROVA", True, "01/01/2026", "31/12/2027", "13/03/2026", "31/12/2026", 1, 9, 1, 999, "E"))
+        Assert.Equal("25/03 - - -", Previste(amb, "scadenec"))
+    End Sub
+
 End Class
