@@ -92,6 +92,16 @@ Public Class TestG
         Assert.Equal(New Decimal() {0, 1000, 1000, 0, 0, 1000}, Enumerable.Range(0, 6).Select(Function(i) NTSCDec(dtr(i))).ToArray)
         Assert.Equal("C", dtr("tsk_flevas"))
         Assert.Equal(New Decimal() {0, 0, 0}, {dQ, dW, dC})
+        ' On task types 1/3/5/7/8 an 'R' also books the ordered side; an 'O' books only that side.
+        Task(amb, 20, 0, "5", 1000, 10, 40, strTipotask:="1")
+        Esec(amb, "PROESEB", 0, 11, 20, "R", 1, 1, 2, 100, 0, 0, 10)
+        Esec(amb, "PROESEB", 0, 12, 20, "O", 1, 1, 2, 50, 0, 0, 0)
+        strSql = "SELECT tsk_ordcost, tsk_ordremcost, tsk_ordcostprg, tsk_orddiffcost, tsk_actcost FROM tasks WHERE tsk_taskid = 20"
+        Assert.True(amb.oLB.AggTasksCompleteDao("PROVA", "PROESEB", 0, "TASKS", 0, 7, 20, 0, True, False, False, "31/12/2099", Nothing, 0, dQ, dW, dC))
+        Assert.Equal(New Decimal() {150, 860, 1010, 10, 100, 10}, Enumerable.Range(0, 5).Select(Function(i) NTSCDec(amb.Leggi(strSql).Rows(0)(i))).Concat({dC}).ToArray)
+        amb.Esegui("UPDATE proeseb SET pes_segno = -1 WHERE pes_taskid = 20")
+        Assert.True(amb.oLB.AggTasksCompleteDao("PROVA", "PROESEB", 0, "TASKS", 0, 7, 20, 0, True, False, False, "31/12/2099", Nothing, 0, dQ, dW, dC))
+        Assert.Equal(New Decimal() {0, 1000, 1000, 0, 0, -10}, Enumerable.Range(0, 5).Select(Function(i) NTSCDec(amb.Leggi(strSql).Rows(0)(i))).Concat({dC}).ToArray)
     End Sub
 
     <Fact>
