@@ -303,13 +303,11 @@ Public Class TestG
         EsecDoc(amb, 1, 6, "O", "'R', 2026, 'A', 200", 1)
         EsecDoc(amb, 1, 7, "L", "'A', 2026, 'A', 100", 1, 2)
         EsecDoc(amb, 1, 9, "L", "'A', 2026, 'A', 100", 1, 3)
-        Dim oLB As CLDLBBASE = amb.oLB
-        Assert.Equal({5, 8, 4, 0, 0}, {oLB.TrovaEsecIdDaMovmag("PROVA", "TTPROESEC", 1, 7, "A", 2026, "A", 100, 1), oLB.TrovaEsecIdDaMovmag("PROVA", "TTPROESEC", 0, 0, "A", 2026, "A", 100, 1),
-                                       oLB.TrovaEsecIdDaMovmag("PROVA", "TTPROESEC", 1, 7, "A", 2026, "A", 100, 2), oLB.TrovaEsecIdDaMovmag("PROVA", "TTPROESEC", 1, 8, "A", 2026, "A", 100, 1),
-                                       oLB.TrovaEsecIdDaMovmag("PROVA", "TTPROESEC", 1, 7, "A", 2026, "A", 101, 1)})
-        Assert.Equal({6, 0}, {oLB.TrovaEsecIdDaMovord("PROVA", "TTPROESEC", 1, 7, "R", 2026, "A", 200, 1), oLB.TrovaEsecIdDaMovord("PROVA", "TTPROESEC", 1, 7, "A", 2026, "A", 100, 1)})
-        Assert.Equal({7, 9, 0}, {oLB.TrovaEsecIdDaLavcent("PROVA", "TTPROESEC", 1, 7, "A", 2026, "A", 100, 1, 2), oLB.TrovaEsecIdDaLavcent("PROVA", "TTPROESEC", 0, 0, "A", 2026, "A", 100, 1, 3),
-                                 oLB.TrovaEsecIdDaLavcent("PROVA", "TTPROESEC", 1, 7, "A", 2026, "A", 100, 1, 4)})
+        Dim Mag = Function(lII As Integer, lCom As Integer, lNum As Integer, nRiga As Integer) amb.oLB.TrovaEsecIdDaMovmag("PROVA", "TTPROESEC", lII, lCom, "A", 2026, "A", lNum, nRiga)
+        Dim Lav = Function(lII As Integer, lCom As Integer, nRigaa As Integer) amb.oLB.TrovaEsecIdDaLavcent("PROVA", "TTPROESEC", lII, lCom, "A", 2026, "A", 100, 1, nRigaa)
+        Assert.Equal({5, 8, 4, 0, 0}, {Mag(1, 7, 100, 1), Mag(0, 0, 100, 1), Mag(1, 7, 100, 2), Mag(1, 8, 100, 1), Mag(1, 7, 101, 1)})
+        Assert.Equal({6, 0}, {amb.oLB.TrovaEsecIdDaMovord("PROVA", "TTPROESEC", 1, 7, "R", 2026, "A", 200, 1), amb.oLB.TrovaEsecIdDaMovord("PROVA", "TTPROESEC", 1, 7, "A", 2026, "A", 100, 1)})
+        Assert.Equal({7, 9, 0}, {Lav(1, 7, 2), Lav(0, 0, 3), Lav(1, 7, 4)})
     End Sub
 
     ''' <summary>The executions written to TTPROESEC instance 3, in order.</summary>
@@ -361,9 +359,11 @@ Public Class TestG
         dttMM.Rows.Add(3, 7, 10, 99, 10, 500, 300, 4, 100, "C", "c", "O")
         dttMM.Rows.Add(4, 0, 10, 6, 10, 500, 300, 4, 100, "C", "d", "O")
         Dim oLB As CLDLBBASE = amb.oLB
+        Dim Mag = Function(nOp As Integer, strTab As String, lII As Integer, lRiga As Integer, dtt As DataTable) _
+                      oLB.AggProesebDaMovmagDao("PROVA", nOp, strTab, lII, "TTPROESEC", 3, "A", 2026, "A", 100, lRiga, "15/03/2026", Nothing, dtt)
         ' In memory (lII 0): the causal's D gives +1 and any other letter 0; the order class R gives -1.
-        Assert.True(oLB.AggProesebDaMovmagDao("PROVA", 0, "MMTRANS", 0, "TTPROESEC", 3, "A", 2026, "A", 100, 1, "15/03/2026", Nothing, dttMM))
-        Assert.True(oLB.AggProesebDaMovmagDao("PROVA", 0, "MMTRANS", 0, "TTPROESEC", 3, "A", 2026, "A", 100, 2, "15/03/2026", Nothing, dttMM))
+        Assert.True(Mag(0, "MMTRANS", 0, 1, dttMM))
+        Assert.True(Mag(0, "MMTRANS", 0, 2, dttMM))
         Assert.True(oLB.AggProesebDaMovordDao("PROVA", 0, "MOTRANS", 0, "TTPROESEC", 3, "O", 2026, "A", 100, 1, "15/03/2026", Nothing, dttMM))
         Assert.True(oLB.AggProesebDaMovordDao("PROVA", 0, "MOTRANS", 0, "TTPROESEC", 3, "R", 2026, "A", 100, 2, "15/03/2026", Nothing, dttMM))
         Dim dttLce As New DataTable("MMLAVCE")
@@ -375,14 +375,14 @@ Public Class TestG
         ' From the table with lII not 0 the sign comes from darave, and the line number alone picks the row.
         amb.Esegui("INSERT INTO movmag (codditt, mm_tipork, mm_anno, mm_serie, mm_numdoc, mm_riga, mm_commeca, mm_pmtaskid, mm_darave, mm_quant, mm_valore," &
                    " mm_pmqtadis, mm_pmvaldis, mm_pmsalcon) VALUES ('PROVA', 'B', 2025, 'Z', 9, 5, 7, 10, 'A', 10, 500, 4, 100, 'C')")
-        Assert.True(oLB.AggProesebDaMovmagDao("PROVA", 1, "MOVMAG", 1, "TTPROESEC", 3, "A", 2026, "A", 100, 5, "15/03/2026", Nothing, Nothing))
+        Assert.True(Mag(1, "MOVMAG", 1, 5, Nothing))
         Assert.Equal("M 1 10 10 0 500 6 0 400 1 100 0 0 C | M 2 10 10 0 500 10 0 500 1 100 0 0 C | O 3 10 10 0 300 6 0 200 1 0 100 0 C | " &
                      "O 4 10 10 0 300 14 0 400 1 0 100 0 C | L 5 10 5 10 500 4 6 80 1 100 0 2 S | M 6 10 10 0 500 14 0 600 -1 100 0 0 C", Movimenti(amb))
         ' A line with no job writes nothing and takes no number; a missing causal, line or row throws.
-        Assert.True(oLB.AggProesebDaMovmagDao("PROVA", 0, "MMTRANS", 0, "TTPROESEC", 3, "A", 2026, "A", 100, 4, "15/03/2026", Nothing, dttMM))
+        Assert.True(Mag(0, "MMTRANS", 0, 4, dttMM))
         Assert.Equal(6, NTSCInt(amb.Leggi("SELECT tb_numprog FROM tabnuma WHERE tb_numtipo = 'PE'").Rows(0)(0)))
-        Assert.Throws(Of NTSException)(Function() oLB.AggProesebDaMovmagDao("PROVA", 0, "MMTRANS", 0, "TTPROESEC", 3, "A", 2026, "A", 100, 3, "15/03/2026", Nothing, dttMM))
-        Assert.Throws(Of NTSException)(Function() oLB.AggProesebDaMovmagDao("PROVA", 0, "MOVMAG", 0, "TTPROESEC", 3, "A", 2026, "A", 100, 5, "15/03/2026", Nothing, Nothing))
+        Assert.Throws(Of NTSException)(Function() Mag(0, "MMTRANS", 0, 3, dttMM))
+        Assert.Throws(Of NTSException)(Function() Mag(0, "MOVMAG", 0, 5, Nothing))
         Assert.Throws(Of NTSException)(Function() oLB.AggProesebDaMovordDao("PROVA", 0, "MOVORD", 0, "TTPROESEC", 3, "R", 2026, "A", 200, 1, "15/03/2026", Nothing, Nothing))
         Assert.Throws(Of NTSException)(Function() oLB.AggProesebDaLavcentDao("PROVA", 0, "MMLAVCE", 0, "TTPROESEC", 3, "A", 2026, "A", 100, 1, 9, "15/03/2026", Nothing, dttLce))
         Assert.Equal(6, amb.Leggi("SELECT * FROM ttproesec").Rows.Count)
