@@ -8,12 +8,14 @@ CREATE TABLE tabnuma (codditt varchar(12), tb_numtipo varchar(2), tb_numserie va
 
 CREATE TABLE tabnumg (tb_numtipog varchar(2), tb_numserieg varchar(3), tb_numcodlg int, tb_numprogg int);
 
-CREATE TABLE scaden (codditt varchar(12), sc_conto int);
+CREATE TABLE scaden (codditt varchar(12), sc_conto int, sc_datdoc datetime, sc_datsca datetime, sc_dtprevip datetime,
+  sc_darave varchar(1), sc_codstpg int, sc_integr varchar(1), sc_fldatprbl varchar(1), sc_flsaldato varchar(1));
 
 CREATE TABLE prinot (codditt varchar(12), pn_conto int, pn_datreg datetime, pn_numreg int, pn_riga int, pn_contocf int,
   pn_codiva int, pn_causale int, pn_csriga int, pn_dianno smallint, pn_dinumero int);
 
-CREATE TABLE keymag (codditt varchar(12), km_conto int);
+CREATE TABLE keymag (codditt varchar(12), km_conto int, km_tipork varchar(1), km_anno int, km_serie varchar(3),
+  km_numdoc int, km_riga int, km_causale int, km_magaz int);
 
 CREATE TABLE keyord (codditt varchar(12), ko_conto int);
 
@@ -61,11 +63,18 @@ CREATE TABLE movord (codditt varchar(12), mo_tipork varchar(1), mo_anno smallint
   mo_descr varchar(40), mo_fase smallint, mo_magaz smallint, mo_quant decimal(18,6), mo_quaeva decimal(18,6),
   mo_flevas varchar(1), mo_netpid varchar(50), mo_netpstatus varchar(3), mo_datcons datetime, mo_dtpianini datetime,
   mo_dtpianfin datetime, mo_dtrichini datetime, mo_dtrichfin datetime, mo_tiporkor varchar(1), mo_annoor smallint,
-  mo_serieor varchar(3), mo_numordor int, mo_rigaor int);
+  mo_serieor varchar(3), mo_numordor int, mo_rigaor int, mo_pmtaskid int, mo_darave varchar(1),
+  mo_valoremm decimal(18,6), mo_pmqtadis decimal(18,6), mo_pmvaldis decimal(18,6), mo_pmsalcon varchar(1),
+  mo_note varchar(255));
 
 CREATE TABLE movmag (codditt varchar(12), mm_tipork varchar(1), mm_anno smallint, mm_serie varchar(3), mm_numdoc int,
   mm_codart varchar(50), mm_commeca int, mm_ortipo varchar(1), mm_oranno smallint, mm_orserie varchar(3), mm_ornum int,
-  mm_nptipo varchar(1), mm_npanno smallint, mm_npserie varchar(3), mm_npnum int, mm_riga int, mm_orriga int);
+  mm_nptipo varchar(1), mm_npanno smallint, mm_npserie varchar(3), mm_npnum int, mm_riga int, mm_orriga int,
+  mm_causale int, mm_magaz int, mm_magaz2 int, mm_controp int, mm_contocontr int, mm_quant decimal(18,6),
+  mm_valore decimal(18,6), mm_unmis varchar(3), mm_codcena int, mm_codcfam varchar(6), mm_subcommeca varchar(20),
+  mm_pmtaskid int, mm_coddivi int, mm_datini datetime, mm_datfin datetime, mm_fase int, mm_ultagg datetime,
+  mm_prtipo varchar(1), mm_pranno int, mm_prserie varchar(3), mm_prnum int, mm_prriga int, mm_darave varchar(1),
+  mm_pmqtadis decimal(18,6), mm_pmvaldis decimal(18,6), mm_pmsalcon varchar(1), mm_note varchar(255));
 
 CREATE TABLE movprb (codditt varchar(12), mm_tipork varchar(1), mm_anno smallint, mm_serie varchar(3), mm_numdoc int,
   mm_codart varchar(50), mm_commeca int, mm_ortipo varchar(1), mm_oranno smallint, mm_orserie varchar(3), mm_ornum int);
@@ -75,12 +84,36 @@ CREATE TABLE listprod (codditt varchar(12), lp_codart varchar(50), lp_commeca in
 CREATE TABLE tasks (codditt varchar(12), tsk_codart varchar(50), tsk_commeca int, tsk_prevnum int,
   tsk_prevrev smallint, tsk_varid smallint, tsk_taskid int, tsk_uidpadre int, tsk_livello smallint, tsk_uid0 int,
   tsk_uid1 int, tsk_uid2 int, tsk_uid3 int, tsk_posiz0 int, tsk_posiz1 int, tsk_posiz2 int, tsk_posiz3 int,
-  tsk_summary varchar(1), tsk_ricprev varchar(1), tsk_prevgrup varchar(1), tsk_darave varchar(1),
+  tsk_summary varchar(1), tsk_ricprev varchar(20), tsk_prevgrup varchar(1), tsk_darave varchar(1),
   tsk_gestcost varchar(1), tsk_flevas varchar(1), tsk_ordflevas varchar(1), tsk_rilasciato varchar(1),
   tsk_basecost decimal(18,6), tsk_baseprz decimal(18,6), tsk_impbase decimal(18,6), tsk_percpz decimal(18,6),
   tsk_percpr decimal(18,6), tsk_actcost decimal(18,6), tsk_remcost decimal(18,6), tsk_cost decimal(18,6),
   tsk_diffcost decimal(18,6), tsk_totactcost decimal(18,6), tsk_totremcost decimal(18,6), tsk_totcost decimal(18,6),
-  tsk_totdiffcost decimal(18,6), tsk_baseqta decimal(18,6), tsk_basework decimal(18,6));
+  tsk_totdiffcost decimal(18,6), tsk_baseqta decimal(18,6), tsk_basework decimal(18,6), tsk_tipotask varchar(1),
+  tsk_codcapi varchar(20), tsk_descapi varchar(100), tsk_codtarg varchar(20), tsk_destarg varchar(100),
+  tsk_codctap varchar(20), tsk_desctap varchar(100), tsk_codctas varchar(20), tsk_descr varchar(100), tsk_posiz int,
+  tsk_progdate varchar(1), tsk_startdate datetime, tsk_finishdate datetime, tsk_actstart datetime,
+  tsk_actfinish datetime, tsk_basestart datetime, tsk_basefinish datetime, tsk_ultagg datetime, tsk_datins datetime,
+  tsk_opnomeo varchar(20), tsk_opnome varchar(20), tsk_deadline datetime, tsk_basecostun decimal(18,6),
+  tsk_baseprzun decimal(18,6), tsk_work decimal(18,6), tsk_actwork decimal(18,6), tsk_remwork decimal(18,6),
+  tsk_qta decimal(18,6), tsk_actqta decimal(18,6), tsk_remqta decimal(18,6), tsk_pctworkcomp decimal(18,6),
+  tsk_progprev int, tsk_codforn int, tsk_codinca int, tsk_coddestin int, tsk_success varchar(20),
+  tsk_relsucc varchar(20), tsk_codttas varchar(20), tsk_codlavo int, tsk_contoca int, tsk_codcent varchar(20),
+  tsk_codcena varchar(20), tsk_codcfam varchar(20), tsk_escompca varchar(20), tsk_ump varchar(20),
+  tsk_umwork varchar(20), tsk_datini datetime, tsk_datfin datetime, tsk_data1 datetime, tsk_data2 datetime,
+  tsk_data3 datetime, tsk_data4 datetime, tsk_data5 datetime, tsk_stato varchar(20), tsk_note1 varchar(255),
+  tsk_note2 varchar(255), tsk_offcost decimal(18,6), tsk_ordcost decimal(18,6), tsk_offflevas varchar(1),
+  tsk_offremcost decimal(18,6), tsk_ordremcost decimal(18,6), tsk_sulcant varchar(20), tsk_rdaem varchar(20),
+  tsk_genrda varchar(20), tsk_codrumod varchar(20), tsk_codvcl varchar(20), tsk_perqta decimal(18,6), tsk_nlayout int,
+  tsk_diffwork decimal(18,6), tsk_diffqta decimal(18,6), tsk_ordcostprg decimal(18,6), tsk_orddiffcost decimal(18,6),
+  tsk_offcostprg decimal(18,6), tsk_offdiffcost decimal(18,6), tsk_ordqta decimal(18,6), tsk_ordqtaprg decimal(18,6),
+  tsk_orddiffqta decimal(18,6), tsk_ordremqta decimal(18,6), tsk_ordwork decimal(18,6), tsk_ordworkprg decimal(18,6),
+  tsk_orddiffwork decimal(18,6), tsk_ordremwork decimal(18,6), tsk_totqta decimal(18,6), tsk_totdiffqta decimal(18,6),
+  tsk_totwork decimal(18,6), tsk_totdiffwork decimal(18,6), tsk_offqta decimal(18,6), tsk_offqtaprg decimal(18,6),
+  tsk_offdiffqta decimal(18,6), tsk_offremqta decimal(18,6), tsk_offwork decimal(18,6), tsk_offworkprg decimal(18,6),
+  tsk_offdiffwork decimal(18,6), tsk_offremwork decimal(18,6), tsk_ricdur varchar(20), tsk_dur decimal(18,6),
+  tsk_actdur decimal(18,6), tsk_remdur decimal(18,6), tsk_basedur decimal(18,6), tsk_diffdur decimal(18,6),
+  tsk_nfigli int, tsk_pctordcomp decimal(18,6));
 
 CREATE TABLE budgetd (codditt varchar(12), bud_codart varchar(50));
 
@@ -90,7 +123,10 @@ CREATE TABLE artdefx (codditt varchar(12), adx_codart varchar(50));
 
 CREATE TABLE nnmatrics (codditt varchar(12), rl_codart varchar(50), rl_conto int, rl_coddest int);
 
-CREATE TABLE priana (codditt varchar(12), pa_commeca int);
+CREATE TABLE priana (codditt varchar(12), pa_commeca int, pa_progr int, pa_pmtaskid int, pa_numreg int,
+  pa_datreg datetime, pa_darave varchar(1), pa_origine varchar(1), pa_quantda decimal(18,6),
+  pa_importoda decimal(18,6), pa_pmqtadis decimal(18,6), pa_pmvaldis decimal(18,6), pa_pmsalcon varchar(1),
+  pa_note varchar(255));
 
 CREATE TABLE lotcdef (codditt varchar(12), ld_codart varchar(50), ld_commeca int);
 
@@ -120,7 +156,8 @@ CREATE TABLE anagra (codditt varchar(12), an_conto int, an_descr1 varchar(50), a
   an_estcodiso varchar(3), an_estpariva varchar(30), an_codrtac varchar(20), an_latitud float, an_longitud float,
   an_voceirap int, an_varirap int, an_pervari decimal(18,6), an_indirap varchar(1), an_indiidd varchar(1),
   an_indiiddsit varchar(1), an_azcom varchar(1), an_ricmimp decimal(18,6), an_ricmpro decimal(18,6),
-  an_stseimp varchar(1), an_stsepro varchar(1), an_numdic varchar(20), an_numdicp varchar(20));
+  an_stseimp varchar(1), an_stsepro varchar(1), an_numdic varchar(20), an_numdicp varchar(20), an_flci varchar(1),
+  an_agcontrop int, an_trating varchar(3));
 
 CREATE TABLE destdiv (codditt varchar(12), dd_conto int, dd_coddest int, dd_nomdest varchar(50), dd_codlead int,
   dd_codzona int, dd_agente int, dd_agente2 int, dd_vett int, dd_vett2 int, dd_nomdest2 varchar(50),
@@ -142,11 +179,14 @@ CREATE TABLE organig (codditt varchar(12), og_progr int, og_conto int, og_coddes
 CREATE TABLE orgaruoli (codditt varchar(12), og_progr int, og_codruaz varchar(10));
 
 CREATE TABLE tabmaga (codditt varchar(12), tb_codmaga int, tb_magconto int, tb_coddest int, tb_desmaga varchar(30),
-  tb_magass int, tb_codstab int);
+  tb_magass int, tb_codstab int, tb_flclavo varchar(1));
 
 CREATE TABLE testmag (codditt varchar(12), tm_tipork varchar(1), tm_anno smallint, tm_serie varchar(3), tm_numdoc int,
   tm_conto int, tm_coddest int, tm_coddest2 int, tm_flfatt varchar(1), tm_flcont varchar(1), tm_tiporkfat varchar(1),
-  tm_annfat smallint, tm_alffat varchar(3), tm_numfat int);
+  tm_annfat smallint, tm_alffat varchar(3), tm_numfat int, tm_datdoc datetime, tm_codcli int, tm_magimp int,
+  tm_magaz int, tm_tipobf int, tm_speacc decimal(18,6), tm_speinc decimal(18,6), tm_speimb decimal(18,6),
+  tm_bolli decimal(18,6), tm_codcena int, tm_codcfam varchar(6), tm_commeca int, tm_subcommeca varchar(20),
+  tm_coddivi int, tm_ultagg datetime);
 
 CREATE TABLE testprb (codditt varchar(12), tm_tipork varchar(1), tm_conto int, tm_coddest int, tm_coddest2 int);
 
@@ -156,7 +196,7 @@ CREATE TABLE testord (codditt varchar(12), td_tipork varchar(1), td_anno smallin
 CREATE TABLE testpac (codditt varchar(12), tp_anno smallint, tp_conto int, tp_coddest int, tp_coddest2 int);
 
 CREATE TABLE artico (codditt varchar(12), ar_codart varchar(50), ar_codroot varchar(50), ar_unmis varchar(3),
-  ar_unmis2 varchar(3), ar_confez2 varchar(3), ar_um4 varchar(3), ar_descr varchar(100));
+  ar_unmis2 varchar(3), ar_confez2 varchar(3), ar_um4 varchar(3), ar_descr varchar(100), ar_sotgru int);
 
 CREATE TABLE testmags (codditt varchar(12), tms_tipork varchar(1), tms_anno smallint, tms_serie varchar(3),
   tms_numdoc int);
@@ -169,14 +209,17 @@ CREATE TABLE testmagc (codditt varchar(12), tm_tipork varchar(1), tm_anno smalli
 
 CREATE TABLE tabumis (codditt varchar(12), tb_codumis varchar(3));
 
-CREATE TABLE tabesco (codditt varchar(12), tb_codesco int, tb_dtineser datetime, tb_dtfieser datetime);
+CREATE TABLE tabesco (codditt varchar(12), tb_codesco int, tb_dtineser datetime, tb_dtfieser datetime,
+  tb_gestcadp varchar(1));
 
 CREATE TABLE release (rel_sw varchar(20), rel_maior int, rel_pers int);
 
 CREATE TABLE ttkeys (codditt varchar(12), instid int, ke_codart varchar(50), ke_datreg datetime, ke_tipork varchar(1),
-  ke_anno smallint, ke_serie varchar(3), ke_numdoc int, ke_vers int, ke_rigaa varchar(50));
+  ke_anno smallint, ke_serie varchar(3), ke_numdoc int, ke_vers int, ke_rigaa varchar(50), ke_progr int IDENTITY(1,1),
+  ke_riga int, ke_lead int, ke_conto int, ke_coddest int, ke_tipo varchar(1), ke_olprogr int, ke_numrata int,
+  ke_importo decimal(18,6));
 
-CREATE TABLE tabtpbf (codditt varchar(12), tb_codtpbf int, tb_codcauc int);
+CREATE TABLE tabtpbf (codditt varchar(12), tb_codtpbf int, tb_codcauc int, tb_codcacadd int);
 
 CREATE TABLE tabcauc (tb_codcauc int, tb_tipmov varchar(1));
 
@@ -198,7 +241,8 @@ CREATE TABLE attprevc (codditt varchar(12), ap_codattp int, ap_codlead int, ap_c
   ap_opinc7 int, ap_opinc8 int, ap_oggetto varchar(100), ap_luogo varchar(50), ap_flevas varchar(1),
   ap_confermato varchar(1), ap_note varchar(255), ap_dataprev datetime, ap_oraprev varchar(5));
 
-CREATE TABLE tabcove (codditt varchar(12), tb_codcove int, tb_descove varchar(30), tb_concove int, ts varbinary(8));
+CREATE TABLE tabcove (codditt varchar(12), tb_codcove int, tb_descove varchar(30), tb_concove int, ts varbinary(8),
+  tb_concova int, tb_concovag int, tb_concova2 int);
 
 CREATE TABLE tabcovp (tb_codcovp int, tb_codpcon varchar(20), tb_descovp varchar(30), tb_concove int);
 
@@ -282,12 +326,36 @@ CREATE TABLE budget (bu_tipork varchar(1), bu_escomp int, bu_conto int, bu_comme
 CREATE TABLE tttasks (instid int, codditt varchar(12), tsk_commeca int, tsk_prevnum int, tsk_prevrev smallint,
   tsk_varid smallint, tsk_taskid int, tsk_uidpadre int, tsk_livello smallint, tsk_uid0 int, tsk_uid1 int, tsk_uid2 int,
   tsk_uid3 int, tsk_posiz0 int, tsk_posiz1 int, tsk_posiz2 int, tsk_posiz3 int, tsk_summary varchar(1),
-  tsk_ricprev varchar(1), tsk_prevgrup varchar(1), tsk_darave varchar(1), tsk_gestcost varchar(1),
+  tsk_ricprev varchar(20), tsk_prevgrup varchar(1), tsk_darave varchar(1), tsk_gestcost varchar(1),
   tsk_flevas varchar(1), tsk_ordflevas varchar(1), tsk_rilasciato varchar(1), tsk_basecost decimal(18,6),
   tsk_baseprz decimal(18,6), tsk_impbase decimal(18,6), tsk_percpz decimal(18,6), tsk_percpr decimal(18,6),
   tsk_actcost decimal(18,6), tsk_remcost decimal(18,6), tsk_cost decimal(18,6), tsk_diffcost decimal(18,6),
   tsk_totactcost decimal(18,6), tsk_totremcost decimal(18,6), tsk_totcost decimal(18,6), tsk_totdiffcost decimal(18,6),
-  tsk_baseqta decimal(18,6), tsk_basework decimal(18,6));
+  tsk_baseqta decimal(18,6), tsk_basework decimal(18,6), tsk_codcapi varchar(20), tsk_descapi varchar(100),
+  tsk_codtarg varchar(20), tsk_destarg varchar(100), tsk_codctap varchar(20), tsk_desctap varchar(100),
+  tsk_codctas varchar(20), tsk_descr varchar(100), tsk_posiz int, tsk_progdate varchar(1), tsk_startdate datetime,
+  tsk_finishdate datetime, tsk_actstart datetime, tsk_actfinish datetime, tsk_basestart datetime,
+  tsk_basefinish datetime, tsk_ultagg datetime, tsk_datins datetime, tsk_opnomeo varchar(20), tsk_opnome varchar(20),
+  tsk_deadline datetime, tsk_basecostun decimal(18,6), tsk_baseprzun decimal(18,6), tsk_work decimal(18,6),
+  tsk_actwork decimal(18,6), tsk_remwork decimal(18,6), tsk_qta decimal(18,6), tsk_actqta decimal(18,6),
+  tsk_remqta decimal(18,6), tsk_pctworkcomp decimal(18,6), tsk_progprev int, tsk_codforn int, tsk_codinca int,
+  tsk_coddestin int, tsk_success varchar(20), tsk_relsucc varchar(20), tsk_codttas varchar(20), tsk_codart varchar(50),
+  tsk_codlavo int, tsk_contoca int, tsk_codcent varchar(20), tsk_codcena varchar(20), tsk_codcfam varchar(20),
+  tsk_escompca varchar(20), tsk_ump varchar(20), tsk_umwork varchar(20), tsk_datini datetime, tsk_datfin datetime,
+  tsk_data1 datetime, tsk_data2 datetime, tsk_data3 datetime, tsk_data4 datetime, tsk_data5 datetime,
+  tsk_stato varchar(20), tsk_note1 varchar(255), tsk_note2 varchar(255), tsk_offcost decimal(18,6),
+  tsk_ordcost decimal(18,6), tsk_offflevas varchar(1), tsk_offremcost decimal(18,6), tsk_ordremcost decimal(18,6),
+  tsk_tipotask varchar(1), tsk_sulcant varchar(20), tsk_rdaem varchar(20), tsk_genrda varchar(20),
+  tsk_codrumod varchar(20), tsk_codvcl varchar(20), tsk_perqta decimal(18,6), tsk_nlayout int,
+  tsk_diffwork decimal(18,6), tsk_diffqta decimal(18,6), tsk_ordcostprg decimal(18,6), tsk_orddiffcost decimal(18,6),
+  tsk_offcostprg decimal(18,6), tsk_offdiffcost decimal(18,6), tsk_ordqta decimal(18,6), tsk_ordqtaprg decimal(18,6),
+  tsk_orddiffqta decimal(18,6), tsk_ordremqta decimal(18,6), tsk_ordwork decimal(18,6), tsk_ordworkprg decimal(18,6),
+  tsk_orddiffwork decimal(18,6), tsk_ordremwork decimal(18,6), tsk_totqta decimal(18,6), tsk_totdiffqta decimal(18,6),
+  tsk_totwork decimal(18,6), tsk_totdiffwork decimal(18,6), tsk_offqta decimal(18,6), tsk_offqtaprg decimal(18,6),
+  tsk_offdiffqta decimal(18,6), tsk_offremqta decimal(18,6), tsk_offwork decimal(18,6), tsk_offworkprg decimal(18,6),
+  tsk_offdiffwork decimal(18,6), tsk_offremwork decimal(18,6), tsk_ricdur varchar(20), tsk_dur decimal(18,6),
+  tsk_actdur decimal(18,6), tsk_remdur decimal(18,6), tsk_basedur decimal(18,6), tsk_diffdur decimal(18,6),
+  tsk_nfigli int, tsk_pctordcomp decimal(18,6));
 
 CREATE TABLE ttprevent (instid int, codditt varchar(12), pre_commeca int, pre_prevnum int, pre_prevrev smallint,
   pre_varid smallint, pre_intest varchar(1), pre_stato varchar(1), pre_przconc decimal(18,6),
@@ -336,50 +404,32 @@ CREATE TABLE moviva (codditt varchar(12), mi_datreg datetime, mi_numreg int, mi_
 CREATE TABLE caucset (cs_codcauc int, cs_riga int);
 
 CREATE TABLE anaditac (codditt varchar(12), ac_mgdi varchar(1));
--- F
-CREATE TABLE ttkeys (instid int, codditt varchar(12), ke_progr int IDENTITY(1,1), ke_tipork varchar(1), ke_anno int, ke_serie varchar(3), ke_numdoc int,
-  ke_riga int, ke_vers int, ke_lead int, ke_conto int, ke_coddest int, ke_tipo varchar(1), ke_datreg datetime, ke_olprogr int, ke_numrata int,
-  ke_importo decimal(18,6));
 
-CREATE TABLE priana2 (codditt varchar(12), pa2_progr int, pa2_rigarg int, pa2_escomp int, pa2_conto int, pa2_codcena int, pa2_codcfam varchar(6),
-  pa2_commeca int, pa2_subcommeca varchar(20), pa2_idwbs int, pa2_coddivi int, pa2_codstab int, pa2_unmis varchar(3), pa2_quant decimal(18,6),
-  pa2_quantda decimal(18,6), pa2_darave varchar(1), pa2_importo decimal(18,6), pa2_importoda decimal(18,6), pa2_idrigacontrop int,
-  pa2_origine varchar(1), pa2_mmtipork varchar(1), pa2_mmanno int, pa2_mmserie varchar(3), pa2_mmnumdoc int, pa2_mmriga int, pa2_datdoc datetime,
-  pa2_numdoc int, pa2_alfdoc varchar(3), pa2_datreg datetime, pa2_numreg int, pa2_riga int, pa2_datini datetime, pa2_datfin datetime,
-  pa2_integr varchar(1), pa2_contocg int, pa2_codcaca int, pa2_lcerigaa int, pa2_codart varchar(50), pa2_fase int, pa2_codcli int,
-  pa2_ultagg datetime, pa2_opnome varchar(20), pa2_mmtiporkt varchar(1));
+CREATE TABLE priana2 (codditt varchar(12), pa2_progr int, pa2_rigarg int, pa2_escomp int, pa2_conto int,
+  pa2_codcena int, pa2_codcfam varchar(6), pa2_commeca int, pa2_subcommeca varchar(20), pa2_idwbs int, pa2_coddivi int,
+  pa2_codstab int, pa2_unmis varchar(3), pa2_quant decimal(18,6), pa2_quantda decimal(18,6), pa2_darave varchar(1),
+  pa2_importo decimal(18,6), pa2_importoda decimal(18,6), pa2_idrigacontrop int, pa2_origine varchar(1),
+  pa2_mmtipork varchar(1), pa2_mmanno int, pa2_mmserie varchar(3), pa2_mmnumdoc int, pa2_mmriga int,
+  pa2_datdoc datetime, pa2_numdoc int, pa2_alfdoc varchar(3), pa2_datreg datetime, pa2_numreg int, pa2_riga int,
+  pa2_datini datetime, pa2_datfin datetime, pa2_integr varchar(1), pa2_contocg int, pa2_codcaca int, pa2_lcerigaa int,
+  pa2_codart varchar(50), pa2_fase int, pa2_codcli int, pa2_ultagg datetime, pa2_opnome varchar(20),
+  pa2_mmtiporkt varchar(1), pa2_pmqtadis decimal(18,6), pa2_pmvaldis decimal(18,6), pa2_pmsalcon varchar(1),
+  pa2_note varchar(255));
 
-CREATE TABLE testmag (codditt varchar(12), tm_tipork varchar(1), tm_anno int, tm_serie varchar(3), tm_numdoc int, tm_datdoc datetime, tm_codcli int,
-  tm_conto int, tm_magimp int, tm_magaz int, tm_tipobf int, tm_speacc decimal(18,6), tm_speinc decimal(18,6), tm_speimb decimal(18,6),
-  tm_bolli decimal(18,6), tm_codcena int, tm_codcfam varchar(6), tm_commeca int, tm_subcommeca varchar(20), tm_coddivi int, tm_ultagg datetime);
-
-CREATE TABLE movmag (codditt varchar(12), mm_tipork varchar(1), mm_anno int, mm_serie varchar(3), mm_numdoc int, mm_riga int, mm_causale int,
-  mm_magaz int, mm_magaz2 int, mm_controp int, mm_contocontr int, mm_quant decimal(18,6), mm_valore decimal(18,6), mm_unmis varchar(3),
-  mm_codcena int, mm_codcfam varchar(6), mm_commeca int, mm_subcommeca varchar(20), mm_pmtaskid int, mm_coddivi int, mm_datini datetime,
-  mm_datfin datetime, mm_codart varchar(50), mm_fase int, mm_ultagg datetime, mm_prtipo varchar(1), mm_pranno int, mm_prserie varchar(3),
-  mm_prnum int, mm_prriga int);
-
-CREATE TABLE keymag (codditt varchar(12), km_tipork varchar(1), km_anno int, km_serie varchar(3), km_numdoc int, km_riga int, km_causale int, km_magaz int);
-
-CREATE TABLE lavcent (codditt varchar(12), lce_tipork varchar(1), lce_anno int, lce_serie varchar(3), lce_numdoc int, lce_riga int, lce_rigaa int,
-  lce_controp int, lce_contocontr int, lce_valore decimal(18,6), lce_valmo decimal(18,6), lce_qtaes decimal(18,6), lce_qtascart decimal(18,6),
-  lce_tempatte decimal(18,6), lce_tempese decimal(18,6), lce_codcena int, lce_codcfam varchar(6), lce_commeca int, lce_subcommeca varchar(20),
-  lce_pmtaskid int);
+CREATE TABLE lavcent (codditt varchar(12), lce_tipork varchar(1), lce_anno int, lce_serie varchar(3), lce_numdoc int,
+  lce_riga int, lce_rigaa int, lce_controp int, lce_contocontr int, lce_valore decimal(18,6), lce_valmo decimal(18,6),
+  lce_qtaes decimal(18,6), lce_qtascart decimal(18,6), lce_tempatte decimal(18,6), lce_tempese decimal(18,6),
+  lce_codcena int, lce_codcfam varchar(6), lce_commeca int, lce_subcommeca varchar(20), lce_pmtaskid int,
+  lce_pmqtadis decimal(18,6), lce_pmqtadisq decimal(18,6), lce_pmvaldis decimal(18,6), lce_pmsalcon varchar(1),
+  lce_note varchar(255));
 
 CREATE TABLE tabcaum (tb_codcaum int, tb_testci varchar(1), tb_codcacadd int, tb_codcacalv int);
 
 CREATE TABLE tabcaca (tb_codcaca int, tb_dqta varchar(1), tb_aqta varchar(1));
 
-CREATE TABLE tabmaga (codditt varchar(12), tb_codmaga int, tb_codstab int, tb_flclavo varchar(1));
-
-CREATE TABLE tabcove (codditt varchar(12), tb_codcove int, tb_concove int, tb_concova int, tb_concovag int, tb_concova2 int);
-
-CREATE TABLE anagra (codditt varchar(12), an_conto int, an_flci varchar(1), an_agcontrop int);
-
-CREATE TABLE anagca (codditt varchar(12), ac_conto int, ac_unmis varchar(3), ac_richcena varchar(1), ac_richcfam varchar(1), ac_richcomm varchar(1),
-  ac_richdivi varchar(1), ac_richstab varchar(1), ac_richarti varchar(1), ac_richcli varchar(1));
-
-CREATE TABLE tabesco (codditt varchar(12), tb_codesco int, tb_gestcadp varchar(1), tb_dtineser datetime, tb_dtfieser datetime);
+CREATE TABLE anagca (codditt varchar(12), ac_conto int, ac_unmis varchar(3), ac_richcena varchar(1),
+  ac_richcfam varchar(1), ac_richcomm varchar(1), ac_richdivi varchar(1), ac_richstab varchar(1),
+  ac_richarti varchar(1), ac_richcli varchar(1));
 
 CREATE TABLE tabpecx (codditt varchar(12), tb_cauqtapro int);
 
@@ -387,169 +437,47 @@ CREATE TABLE tabpeve (tb_codpeve int, tb_contrriac int, tb_contrriin int, tb_con
 
 CREATE TABLE tabpeac (tb_codpeac int, tb_acontrriac int, tb_acontrriin int, tb_acontrimba int, tb_acontrribo int);
 
-CREATE TABLE tabtpbf (codditt varchar(12), tb_codtpbf int, tb_codcacadd int);
-
-CREATE TABLE caschebud (pb_tipork varchar(1), pb_codgrua int, pb_escompg int, pb_rev int, pb_codtcdc int, pb_coddica varchar(20), pb_riga int,
-  pb_ordin int, pb_codscbg int, pb_tipovoc varchar(1), pb_tipoconsu varchar(1), pb_darave varchar(1));
+CREATE TABLE caschebud (pb_tipork varchar(1), pb_codgrua int, pb_escompg int, pb_rev int, pb_codtcdc int,
+  pb_coddica varchar(20), pb_riga int, pb_ordin int, pb_codscbg int, pb_tipovoc varchar(1), pb_tipoconsu varchar(1),
+  pb_darave varchar(1));
 
 CREATE TABLE tabscbg (tb_codscbg int, tb_ordin int);
 
-CREATE TABLE cabudget (codditt varchar(12), bu_tipork varchar(1), bu_codgrua int, bu_escompg int, bu_rev int, bu_codtcdc int, bu_coddica varchar(20),
-  bu_coddicv varchar(20), bu_riga int, bu_mese int, bu_anno int, bu_codcena int, bu_codcfam varchar(6), bu_commeca int, bu_coddivi int,
-  bu_codstab int, bu_codart varchar(50), bu_fase int, bu_codcli int, bu_val decimal(18,6), bu_qta decimal(18,6), bu_valcon decimal(18,6),
+CREATE TABLE cabudget (codditt varchar(12), bu_tipork varchar(1), bu_codgrua int, bu_escompg int, bu_rev int,
+  bu_codtcdc int, bu_coddica varchar(20), bu_coddicv varchar(20), bu_riga int, bu_mese int, bu_anno int,
+  bu_codcena int, bu_codcfam varchar(6), bu_commeca int, bu_coddivi int, bu_codstab int, bu_codart varchar(50),
+  bu_fase int, bu_codcli int, bu_val decimal(18,6), bu_qta decimal(18,6), bu_valcon decimal(18,6),
   bu_qtacon decimal(18,6));
 
-CREATE TABLE artico (codditt varchar(12), ar_codart varchar(50), ar_sotgru int);
+CREATE TABLE contrda (codditt varchar(12), cd_codart varchar(50), cd_conto int, cd_codsgme int, cd_codcent int,
+  cd_fase int, cd_codcaum int, cd_dtinval datetime, cd_dtfival datetime, cd_codtcon int, cd_codpcam int,
+  cd_codclaq int, cd_codlivq int);
 
-CREATE TABLE contrda (codditt varchar(12), cd_codart varchar(50), cd_conto int, cd_codsgme int, cd_codcent int, cd_fase int, cd_codcaum int,
-  cd_dtinval datetime, cd_dtfival datetime, cd_codtcon int, cd_codpcam int, cd_codclaq int, cd_codlivq int);
+CREATE TABLE proeseb (codditt varchar(12), pes_commeca int, pes_esecid int, pes_taskid int, pes_qtaesec decimal(18,6),
+  pes_workesec decimal(18,6), pes_salcon varchar(1), pes_pctworkcomp decimal(18,6), pes_diffwork decimal(18,6),
+  pes_remworkdop decimal(18,6), pes_diffqta decimal(18,6), pes_remqtadop decimal(18,6), pes_costesec decimal(18,6),
+  pes_data datetime, pes_diffcost decimal(18,6), pes_remcostdop decimal(18,6), pes_note varchar(255),
+  pes_opnome varchar(20), pes_segno int, pes_tipork varchar(1), pes_ortipork varchar(1), pes_oranno int,
+  pes_orserie varchar(3), pes_ornum int, pes_orriga int, pes_mmtipork varchar(1), pes_mmanno int,
+  pes_mmserie varchar(3), pes_mmnum int, pes_mmriga int, pes_paprogr int, pes_olprogr int, pes_elabor varchar(1));
 
-CREATE TABLE tasks (codditt varchar(12), tsk_commeca int, tsk_taskid int, tsk_uidpadre int, tsk_prevgrup varchar(1), tsk_darave varchar(1),
-  tsk_tipotask varchar(1), tsk_gestcost varchar(1));
-
-CREATE TABLE proeseb (codditt varchar(12), pes_commeca int, pes_esecid int, pes_taskid int, pes_qtaesec decimal(18,6), pes_workesec decimal(18,6),
-  pes_salcon varchar(1), pes_pctworkcomp decimal(18,6), pes_diffwork decimal(18,6), pes_remworkdop decimal(18,6), pes_diffqta decimal(18,6),
-  pes_remqtadop decimal(18,6), pes_costesec decimal(18,6), pes_data datetime, pes_diffcost decimal(18,6), pes_remcostdop decimal(18,6),
-  pes_note varchar(255), pes_opnome varchar(20), pes_segno int, pes_tipork varchar(1), pes_ortipork varchar(1), pes_oranno int,
-  pes_orserie varchar(3), pes_ornum int, pes_orriga int, pes_mmtipork varchar(1), pes_mmanno int, pes_mmserie varchar(3), pes_mmnum int,
-  pes_mmriga int, pes_paprogr int, pes_olprogr int, pes_elabor varchar(1));
-
-CREATE TABLE ttproesec (instid int, codditt varchar(12), pes_commeca int, pes_esecid int, pes_taskid int, pes_qtaesec decimal(18,6),
-  pes_workesec decimal(18,6), pes_salcon varchar(1), pes_pctworkcomp decimal(18,6), pes_diffwork decimal(18,6), pes_remworkdop decimal(18,6),
-  pes_diffqta decimal(18,6), pes_remqtadop decimal(18,6), pes_costesec decimal(18,6), pes_data datetime, pes_diffcost decimal(18,6),
-  pes_remcostdop decimal(18,6), pes_note varchar(255), pes_opnome varchar(20), pes_segno int, pes_tipork varchar(1), pes_ortipork varchar(1),
-  pes_oranno int, pes_orserie varchar(3), pes_ornum int, pes_orriga int, pes_mmtipork varchar(1), pes_mmanno int, pes_mmserie varchar(3),
-  pes_mmnum int, pes_mmriga int, pes_paprogr int, pes_olprogr int, pes_elabor varchar(1));
--- G
-CREATE TABLE tasks (codditt varchar(12), tsk_commeca int, tsk_taskid int, tsk_codcapi varchar(20),
-  tsk_descapi varchar(100), tsk_codtarg varchar(20), tsk_destarg varchar(100), tsk_codctap varchar(20),
-  tsk_desctap varchar(100), tsk_codctas varchar(20), tsk_descr varchar(100), tsk_posiz int, tsk_livello int,
-  tsk_uidpadre int, tsk_summary varchar(1), tsk_prevgrup varchar(1), tsk_progdate varchar(1), tsk_startdate datetime,
-  tsk_finishdate datetime, tsk_actstart datetime, tsk_actfinish datetime, tsk_basestart datetime,
-  tsk_basefinish datetime, tsk_ultagg datetime, tsk_datins datetime, tsk_opnomeo varchar(20), tsk_opnome varchar(20),
-  tsk_deadline datetime, tsk_basecostun decimal(18,6), tsk_baseprzun decimal(18,6), tsk_baseprz decimal(18,6),
-  tsk_work decimal(18,6), tsk_actwork decimal(18,6), tsk_basework decimal(18,6), tsk_remwork decimal(18,6),
-  tsk_qta decimal(18,6), tsk_actqta decimal(18,6), tsk_baseqta decimal(18,6), tsk_remqta decimal(18,6),
-  tsk_flevas varchar(1), tsk_cost decimal(18,6), tsk_actcost decimal(18,6), tsk_basecost decimal(18,6),
-  tsk_remcost decimal(18,6), tsk_pctworkcomp decimal(18,6), tsk_prevnum int, tsk_prevrev int, tsk_varid int,
-  tsk_progprev int, tsk_codforn int, tsk_codinca int, tsk_coddestin int, tsk_success varchar(20),
-  tsk_relsucc varchar(20), tsk_codttas varchar(20), tsk_codart varchar(50), tsk_codlavo int, tsk_contoca int,
-  tsk_codcent varchar(20), tsk_codcena varchar(20), tsk_darave varchar(1), tsk_codcfam varchar(20),
-  tsk_escompca varchar(20), tsk_ump varchar(20), tsk_umwork varchar(20), tsk_datini datetime, tsk_datfin datetime,
-  tsk_data1 datetime, tsk_data2 datetime, tsk_data3 datetime, tsk_data4 datetime, tsk_data5 datetime,
-  tsk_stato varchar(20), tsk_note1 varchar(255), tsk_note2 varchar(255), tsk_offcost decimal(18,6),
-  tsk_ordcost decimal(18,6), tsk_offflevas varchar(1), tsk_ordflevas varchar(1), tsk_offremcost decimal(18,6),
-  tsk_ordremcost decimal(18,6), tsk_tipotask varchar(1), tsk_gestcost varchar(1), tsk_sulcant varchar(20),
-  tsk_rdaem varchar(20), tsk_genrda varchar(20), tsk_ricprev varchar(20), tsk_percpz decimal(18,6),
-  tsk_percpr decimal(18,6), tsk_impbase decimal(18,6), tsk_rilasciato varchar(1), tsk_codrumod varchar(20),
-  tsk_codvcl varchar(20), tsk_perqta decimal(18,6), tsk_posiz0 int, tsk_uid0 int, tsk_posiz1 int, tsk_uid1 int,
-  tsk_posiz2 int, tsk_uid2 int, tsk_posiz3 int, tsk_uid3 int, tsk_nlayout int, tsk_diffwork decimal(18,6),
-  tsk_diffqta decimal(18,6), tsk_diffcost decimal(18,6), tsk_ordcostprg decimal(18,6), tsk_orddiffcost decimal(18,6),
-  tsk_offcostprg decimal(18,6), tsk_offdiffcost decimal(18,6), tsk_totcost decimal(18,6),
-  tsk_totdiffcost decimal(18,6), tsk_ordqta decimal(18,6), tsk_ordqtaprg decimal(18,6), tsk_orddiffqta decimal(18,6),
-  tsk_ordremqta decimal(18,6), tsk_ordwork decimal(18,6), tsk_ordworkprg decimal(18,6),
-  tsk_orddiffwork decimal(18,6), tsk_ordremwork decimal(18,6), tsk_totqta decimal(18,6),
-  tsk_totdiffqta decimal(18,6), tsk_totwork decimal(18,6), tsk_totdiffwork decimal(18,6), tsk_offqta decimal(18,6),
-  tsk_offqtaprg decimal(18,6), tsk_offdiffqta decimal(18,6), tsk_offremqta decimal(18,6), tsk_offwork decimal(18,6),
-  tsk_offworkprg decimal(18,6), tsk_offdiffwork decimal(18,6), tsk_offremwork decimal(18,6), tsk_ricdur varchar(20),
-  tsk_dur decimal(18,6), tsk_actdur decimal(18,6), tsk_remdur decimal(18,6), tsk_basedur decimal(18,6),
-  tsk_diffdur decimal(18,6), tsk_nfigli int, tsk_pctordcomp decimal(18,6), tsk_totactcost decimal(18,6),
-  tsk_totremcost decimal(18,6));
-
-CREATE TABLE tttasks (codditt varchar(12), instid int, tsk_commeca int, tsk_taskid int, tsk_codcapi varchar(20),
-  tsk_descapi varchar(100), tsk_codtarg varchar(20), tsk_destarg varchar(100), tsk_codctap varchar(20),
-  tsk_desctap varchar(100), tsk_codctas varchar(20), tsk_descr varchar(100), tsk_posiz int, tsk_livello int,
-  tsk_uidpadre int, tsk_summary varchar(1), tsk_prevgrup varchar(1), tsk_progdate varchar(1), tsk_startdate datetime,
-  tsk_finishdate datetime, tsk_actstart datetime, tsk_actfinish datetime, tsk_basestart datetime,
-  tsk_basefinish datetime, tsk_ultagg datetime, tsk_datins datetime, tsk_opnomeo varchar(20), tsk_opnome varchar(20),
-  tsk_deadline datetime, tsk_basecostun decimal(18,6), tsk_baseprzun decimal(18,6), tsk_baseprz decimal(18,6),
-  tsk_work decimal(18,6), tsk_actwork decimal(18,6), tsk_basework decimal(18,6), tsk_remwork decimal(18,6),
-  tsk_qta decimal(18,6), tsk_actqta decimal(18,6), tsk_baseqta decimal(18,6), tsk_remqta decimal(18,6),
-  tsk_flevas varchar(1), tsk_cost decimal(18,6), tsk_actcost decimal(18,6), tsk_basecost decimal(18,6),
-  tsk_remcost decimal(18,6), tsk_pctworkcomp decimal(18,6), tsk_prevnum int, tsk_prevrev int, tsk_varid int,
-  tsk_progprev int, tsk_codforn int, tsk_codinca int, tsk_coddestin int, tsk_success varchar(20),
-  tsk_relsucc varchar(20), tsk_codttas varchar(20), tsk_codart varchar(50), tsk_codlavo int, tsk_contoca int,
-  tsk_codcent varchar(20), tsk_codcena varchar(20), tsk_darave varchar(1), tsk_codcfam varchar(20),
-  tsk_escompca varchar(20), tsk_ump varchar(20), tsk_umwork varchar(20), tsk_datini datetime, tsk_datfin datetime,
-  tsk_data1 datetime, tsk_data2 datetime, tsk_data3 datetime, tsk_data4 datetime, tsk_data5 datetime,
-  tsk_stato varchar(20), tsk_note1 varchar(255), tsk_note2 varchar(255), tsk_offcost decimal(18,6),
-  tsk_ordcost decimal(18,6), tsk_offflevas varchar(1), tsk_ordflevas varchar(1), tsk_offremcost decimal(18,6),
-  tsk_ordremcost decimal(18,6), tsk_tipotask varchar(1), tsk_gestcost varchar(1), tsk_sulcant varchar(20),
-  tsk_rdaem varchar(20), tsk_genrda varchar(20), tsk_ricprev varchar(20), tsk_percpz decimal(18,6),
-  tsk_percpr decimal(18,6), tsk_impbase decimal(18,6), tsk_rilasciato varchar(1), tsk_codrumod varchar(20),
-  tsk_codvcl varchar(20), tsk_perqta decimal(18,6), tsk_posiz0 int, tsk_uid0 int, tsk_posiz1 int, tsk_uid1 int,
-  tsk_posiz2 int, tsk_uid2 int, tsk_posiz3 int, tsk_uid3 int, tsk_nlayout int, tsk_diffwork decimal(18,6),
-  tsk_diffqta decimal(18,6), tsk_diffcost decimal(18,6), tsk_ordcostprg decimal(18,6), tsk_orddiffcost decimal(18,6),
-  tsk_offcostprg decimal(18,6), tsk_offdiffcost decimal(18,6), tsk_totcost decimal(18,6),
-  tsk_totdiffcost decimal(18,6), tsk_ordqta decimal(18,6), tsk_ordqtaprg decimal(18,6), tsk_orddiffqta decimal(18,6),
-  tsk_ordremqta decimal(18,6), tsk_ordwork decimal(18,6), tsk_ordworkprg decimal(18,6),
-  tsk_orddiffwork decimal(18,6), tsk_ordremwork decimal(18,6), tsk_totqta decimal(18,6),
-  tsk_totdiffqta decimal(18,6), tsk_totwork decimal(18,6), tsk_totdiffwork decimal(18,6), tsk_offqta decimal(18,6),
-  tsk_offqtaprg decimal(18,6), tsk_offdiffqta decimal(18,6), tsk_offremqta decimal(18,6), tsk_offwork decimal(18,6),
-  tsk_offworkprg decimal(18,6), tsk_offdiffwork decimal(18,6), tsk_offremwork decimal(18,6), tsk_ricdur varchar(20),
-  tsk_dur decimal(18,6), tsk_actdur decimal(18,6), tsk_remdur decimal(18,6), tsk_basedur decimal(18,6),
-  tsk_diffdur decimal(18,6), tsk_nfigli int, tsk_pctordcomp decimal(18,6), tsk_totactcost decimal(18,6),
-  tsk_totremcost decimal(18,6));
-
-CREATE TABLE proeseb (codditt varchar(12), pes_commeca int, pes_esecid int, pes_taskid int,
+CREATE TABLE ttproesec (instid int, codditt varchar(12), pes_commeca int, pes_esecid int, pes_taskid int,
   pes_qtaesec decimal(18,6), pes_workesec decimal(18,6), pes_salcon varchar(1), pes_pctworkcomp decimal(18,6),
   pes_diffwork decimal(18,6), pes_remworkdop decimal(18,6), pes_diffqta decimal(18,6), pes_remqtadop decimal(18,6),
   pes_costesec decimal(18,6), pes_data datetime, pes_diffcost decimal(18,6), pes_remcostdop decimal(18,6),
-  pes_note varchar(255), pes_opnome varchar(20), pes_segno smallint, pes_tipork varchar(1), pes_ortipork varchar(1),
-  pes_oranno smallint, pes_orserie varchar(3), pes_ornum int, pes_orriga int, pes_mmtipork varchar(1),
-  pes_mmanno smallint, pes_mmserie varchar(3), pes_mmnum int, pes_mmriga int, pes_paprogr int, pes_olprogr int,
-  pes_elabor varchar(1));
+  pes_note varchar(255), pes_opnome varchar(20), pes_segno int, pes_tipork varchar(1), pes_ortipork varchar(1),
+  pes_oranno int, pes_orserie varchar(3), pes_ornum int, pes_orriga int, pes_mmtipork varchar(1), pes_mmanno int,
+  pes_mmserie varchar(3), pes_mmnum int, pes_mmriga int, pes_paprogr int, pes_olprogr int, pes_elabor varchar(1));
 
-CREATE TABLE ttproesec (codditt varchar(12), instid int, pes_commeca int, pes_esecid int, pes_taskid int,
-  pes_qtaesec decimal(18,6), pes_workesec decimal(18,6), pes_salcon varchar(1), pes_pctworkcomp decimal(18,6),
-  pes_diffwork decimal(18,6), pes_remworkdop decimal(18,6), pes_diffqta decimal(18,6), pes_remqtadop decimal(18,6),
-  pes_costesec decimal(18,6), pes_data datetime, pes_diffcost decimal(18,6), pes_remcostdop decimal(18,6),
-  pes_note varchar(255), pes_opnome varchar(20), pes_segno smallint, pes_tipork varchar(1), pes_ortipork varchar(1),
-  pes_oranno smallint, pes_orserie varchar(3), pes_ornum int, pes_orriga int, pes_mmtipork varchar(1),
-  pes_mmanno smallint, pes_mmserie varchar(3), pes_mmnum int, pes_mmriga int, pes_paprogr int, pes_olprogr int);
-
-CREATE TABLE priana (codditt varchar(12), pa_progr int, pa_commeca int, pa_pmtaskid int, pa_numreg int,
+CREATE TABLE ttprianax (codditt varchar(12), instid int, pa_progr int, pa_commeca int, pa_pmtaskid int, pa_numreg int,
   pa_datreg datetime, pa_darave varchar(1), pa_origine varchar(1), pa_quantda decimal(18,6),
   pa_importoda decimal(18,6), pa_pmqtadis decimal(18,6), pa_pmvaldis decimal(18,6), pa_pmsalcon varchar(1),
   pa_note varchar(255));
 
-CREATE TABLE ttprianax (codditt varchar(12), instid int, pa_progr int, pa_commeca int, pa_pmtaskid int,
-  pa_numreg int, pa_datreg datetime, pa_darave varchar(1), pa_origine varchar(1), pa_quantda decimal(18,6),
-  pa_importoda decimal(18,6), pa_pmqtadis decimal(18,6), pa_pmvaldis decimal(18,6), pa_pmsalcon varchar(1),
-  pa_note varchar(255));
-
-CREATE TABLE priana2 (codditt varchar(12), pa2_progr int, pa2_commeca int, pa2_idwbs int, pa2_numreg int,
-  pa2_datreg datetime, pa2_darave varchar(1), pa2_origine varchar(1), pa2_quantda decimal(18,6),
-  pa2_importoda decimal(18,6), pa2_pmqtadis decimal(18,6), pa2_pmvaldis decimal(18,6), pa2_pmsalcon varchar(1),
-  pa2_note varchar(255));
-
-CREATE TABLE movmag (codditt varchar(12), mm_tipork varchar(1), mm_anno smallint, mm_serie varchar(3), mm_numdoc int,
-  mm_riga int, mm_commeca int, mm_pmtaskid int, mm_causale int, mm_darave varchar(1), mm_quant decimal(18,6),
-  mm_valore decimal(18,6), mm_pmqtadis decimal(18,6), mm_pmvaldis decimal(18,6), mm_pmsalcon varchar(1),
-  mm_note varchar(255));
-
-CREATE TABLE movord (codditt varchar(12), mo_tipork varchar(1), mo_anno smallint, mo_serie varchar(3), mo_numord int,
-  mo_riga int, mo_commeca int, mo_pmtaskid int, mo_darave varchar(1), mo_quant decimal(18,6),
-  mo_valoremm decimal(18,6), mo_pmqtadis decimal(18,6), mo_pmvaldis decimal(18,6), mo_pmsalcon varchar(1),
-  mo_note varchar(255));
-
-CREATE TABLE lavcent (codditt varchar(12), lce_tipork varchar(1), lce_anno smallint, lce_serie varchar(3),
-  lce_numdoc int, lce_riga int, lce_rigaa int, lce_commeca int, lce_pmtaskid int, lce_tempese decimal(18,6),
-  lce_qtaes decimal(18,6), lce_valore decimal(18,6), lce_pmqtadis decimal(18,6), lce_pmqtadisq decimal(18,6),
-  lce_pmvaldis decimal(18,6), lce_pmsalcon varchar(1), lce_note varchar(255));
-
-CREATE TABLE tabcaum (tb_codcaum int, tb_testci varchar(1));
-
 CREATE TABLE analotti (codditt varchar(12), alo_lotto int, alo_codart varchar(50), alo_lottox varchar(50));
 
-CREATE TABLE scaden (codditt varchar(12), sc_conto int, sc_datdoc datetime, sc_datsca datetime, sc_dtprevip datetime,
+CREATE TABLE scadenec (codditt varchar(12), sc_conto int, sc_datdoc datetime, sc_datsca datetime, sc_dtprevip datetime,
   sc_darave varchar(1), sc_codstpg int, sc_integr varchar(1), sc_fldatprbl varchar(1), sc_flsaldato varchar(1));
-
-CREATE TABLE scadenec (codditt varchar(12), sc_conto int, sc_datdoc datetime, sc_datsca datetime,
-  sc_dtprevip datetime, sc_darave varchar(1), sc_codstpg int, sc_integr varchar(1), sc_fldatprbl varchar(1),
-  sc_flsaldato varchar(1));
-
-CREATE TABLE anagra (codditt varchar(12), an_conto int, an_codanag int, an_trating varchar(3));
 
 CREATE TABLE clistpg (codditt varchar(12), cts_conto int, cts_codstpg int, cts_ggritmed int);
 

@@ -87,14 +87,14 @@ Public Class TestB
 
     Private Sub Impostazioni(amb As Ambiente)
         Dim prc As CLE__APP.DBTIPO = CLE__APP.DBTIPO.DBPRC
-        amb.Esegui("INSERT INTO regdir VALUES ('BSVEBOLL', 'OPZIONI', '.', 'S', 'S', 'S')", prc)
-        amb.Esegui("INSERT INTO regdir VALUES ('OPZIONI', '.', '.', 'N', 'N', 'N')", prc)
-        amb.Esegui("INSERT INTO regprop VALUES ('BSVEBOLL', 'OPZIONI', '.', 'mario', 'PROVA', 'B', 'Stampa', 'mario-prova-B')", prc)
-        amb.Esegui("INSERT INTO regprop VALUES ('BSVEBOLL', 'OPZIONI', '.', 'anna', 'PROVA', 'B', 'Stampa', 'anna-prova-B')", prc)
-        amb.Esegui("INSERT INTO regprop VALUES ('BSVEBOLL', 'OPZIONI', '.', 'mario', 'ALTRA', 'B', 'Stampa', 'mario-altra-B')", prc)
-        amb.Esegui("INSERT INTO regprop VALUES ('BSVEBOLL', 'OPZIONI', '.', 'mario', 'PROVA', 'A', 'Stampa', 'mario-prova-A')", prc)
-        amb.Esegui("INSERT INTO regprop VALUES ('BSVEBOLL', 'OPZIONI', '.', 'mario', 'PROVA', 'B', 'Copie', '2')", prc)
-        amb.Esegui("INSERT INTO regprop VALUES ('OPZIONI', '.', '.', ' ', ' ', ' ', 'AttivaRuoliMultipli', '-1')", prc)
+        amb.Esegui("INSERT INTO regdir (rd_liv1, rd_liv2, rd_liv3, rd_diput, rd_dipaz, rd_diptdoc) VALUES ('BSVEBOLL', 'OPZIONI', '.', 'S', 'S', 'S')", prc)
+        amb.Esegui("INSERT INTO regdir (rd_liv1, rd_liv2, rd_liv3, rd_diput, rd_dipaz, rd_diptdoc) VALUES ('OPZIONI', '.', '.', 'N', 'N', 'N')", prc)
+        amb.Esegui("INSERT INTO regprop (rp_liv1, rp_liv2, rp_liv3, rp_idut, rp_idaz, rp_idtdoc, rp_nomprop, rp_valprop) VALUES ('BSVEBOLL', 'OPZIONI', '.', 'mario', 'PROVA', 'B', 'Stampa', 'mario-prova-B')", prc)
+        amb.Esegui("INSERT INTO regprop (rp_liv1, rp_liv2, rp_liv3, rp_idut, rp_idaz, rp_idtdoc, rp_nomprop, rp_valprop) VALUES ('BSVEBOLL', 'OPZIONI', '.', 'anna', 'PROVA', 'B', 'Stampa', 'anna-prova-B')", prc)
+        amb.Esegui("INSERT INTO regprop (rp_liv1, rp_liv2, rp_liv3, rp_idut, rp_idaz, rp_idtdoc, rp_nomprop, rp_valprop) VALUES ('BSVEBOLL', 'OPZIONI', '.', 'mario', 'ALTRA', 'B', 'Stampa', 'mario-altra-B')", prc)
+        amb.Esegui("INSERT INTO regprop (rp_liv1, rp_liv2, rp_liv3, rp_idut, rp_idaz, rp_idtdoc, rp_nomprop, rp_valprop) VALUES ('BSVEBOLL', 'OPZIONI', '.', 'mario', 'PROVA', 'A', 'Stampa', 'mario-prova-A')", prc)
+        amb.Esegui("INSERT INTO regprop (rp_liv1, rp_liv2, rp_liv3, rp_idut, rp_idaz, rp_idtdoc, rp_nomprop, rp_valprop) VALUES ('BSVEBOLL', 'OPZIONI', '.', 'mario', 'PROVA', 'B', 'Copie', '2')", prc)
+        amb.Esegui("INSERT INTO regprop (rp_liv1, rp_liv2, rp_liv3, rp_idut, rp_idaz, rp_idtdoc, rp_nomprop, rp_valprop) VALUES ('OPZIONI', '.', '.', ' ', ' ', ' ', 'AttivaRuoliMultipli', '-1')", prc)
     End Sub
 
     <Fact>
@@ -135,8 +135,8 @@ Public Class TestB
         ' A key the cache lacks gives the default, though the database holds it.
         Assert.Equal("def", amb.oLB.GetSettingBus("BSVEBOLL", "OPZIONI", ".", "Copie", "x", "B", "def"))
         ' Keys without OPZIONI are read from the database.
-        amb.Esegui("INSERT INTO regdir VALUES ('BSVEBOLL', 'STAMPA', '.', 'N', 'N', 'N')", CLE__APP.DBTIPO.DBPRC)
-        amb.Esegui("INSERT INTO regprop VALUES ('BSVEBOLL', 'STAMPA', '.', ' ', ' ', ' ', 'Modulo', 'M1')", CLE__APP.DBTIPO.DBPRC)
+        amb.Esegui("INSERT INTO regdir (rd_liv1, rd_liv2, rd_liv3, rd_diput, rd_dipaz, rd_diptdoc) VALUES ('BSVEBOLL', 'STAMPA', '.', 'N', 'N', 'N')", CLE__APP.DBTIPO.DBPRC)
+        amb.Esegui("INSERT INTO regprop (rp_liv1, rp_liv2, rp_liv3, rp_idut, rp_idaz, rp_idtdoc, rp_nomprop, rp_valprop) VALUES ('BSVEBOLL', 'STAMPA', '.', ' ', ' ', ' ', 'Modulo', 'M1')", CLE__APP.DBTIPO.DBPRC)
         Assert.Equal("M1", amb.oLB.GetSettingBus("BSVEBOLL", "STAMPA", ".", "Modulo", "x", "B", "def"))
     End Sub
 

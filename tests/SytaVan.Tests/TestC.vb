@@ -55,7 +55,8 @@ Public Class TestC
         Dim dtt As DataTable = Nothing
         Assert.True(amb.oLB.GetTableStructure("tabcove", False, dtt))
         Assert.Equal("TABCOVE", dtt.TableName)
-        Assert.Equal("codditt,tb_codcove,tb_descove,tb_concove", Colonne(dtt))
+        Assert.StartsWith("codditt,tb_codcove,tb_descove,tb_concove,tb_", Colonne(dtt))
+        Assert.DoesNotContain(",ts,", Colonne(dtt) & ",")
         Assert.Equal(0, dtt.Rows.Count)
         Assert.True(amb.oLB.GetTableStructure("Profil", True, dtt))
         Assert.Equal("PROFIL", dtt.TableName)
@@ -167,8 +168,8 @@ Public Class TestC
         dtt.Rows(1)("tb_descovp") = "Cassa PR bis"
         dtt.Rows(2).Delete()
         Assert.True(amb.oLB.ScriviTabellaSemplice("PROVA", "TABCOVP", dtt, "BSTBCOVP", "BSTBCOVP", "Contropartite"))
-        Assert.Equal("7|Standard-AZ|Cassa AZ;7|Standard-PR|Cassa PR bis", Righe(amb.Leggi("SELECT * FROM tabcovp ORDER BY tb_codcovp, tb_codpcon")))
-        Assert.Equal("8,'Standard-AZ'|tb_codcovp = 8§tb_codpcon = Standard-AZ§tb_descovp = Banca AZ§;7,'Standard-PR'|tb_codcovp = 7§tb_codpcon = Standard-PR§tb_descovp = Cassa PR§",
+        Assert.Equal("7|Standard-AZ|Cassa AZ;7|Standard-PR|Cassa PR bis", Righe(amb.Leggi("SELECT tb_codcovp, tb_codpcon, tb_descovp FROM tabcovp ORDER BY tb_codcovp, tb_codpcon")))
+        Assert.Equal("8,'Standard-AZ'|tb_codcovp = 8§tb_codpcon = Standard-AZ§tb_descovp = Banca AZ§tb_concove = §;7,'Standard-PR'|tb_codcovp = 7§tb_codpcon = Standard-PR§tb_descovp = Cassa PR§tb_concove = §",
                      Righe(amb.Leggi("SELECT al_key, al_dati FROM actlog ORDER BY al_progr")))
     End Sub
 
@@ -177,7 +178,7 @@ Public Class TestC
         Dim amb As Ambiente = AmbienteTabcove()
         Dim ds As DataSet = Nothing
         Assert.True(amb.oLB.LeggiTabellaSemplice("PROVA", "TABCOVE", ds))
-        Assert.Equal("PROVA|1|Cassa|101|;PROVA|2|Banca|102|;PROVA|3|Posta|103|", Righe(ds.Tables("TABCOVE")))
+        Assert.Equal("PROVA|1|Cassa|101|;PROVA|2|Banca|102|;PROVA|3|Posta|103|", Righe(ds.Tables("TABCOVE").DefaultView.ToTable(False, "codditt", "tb_codcove", "tb_descove", "tb_concove", "ts")))
         Assert.True(amb.oLB.LeggiTabellaSemplice("PROVA", "TABCOVE", ds, True, "tb_concove > 101"))
         Assert.Equal("tb_codcove,tb_descove", Colonne(ds.Tables("TABCOVE")))
         Assert.Equal("2|Banca;3|Posta", Righe(ds.Tables("TABCOVE")))

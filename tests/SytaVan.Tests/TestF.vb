@@ -10,24 +10,24 @@ Public Class TestF
     ''' <summary>The company tables the analytic postings read: fiscal years, causals, cost codes,
     ''' warehouses, cove codes (40 to 43 are the footer slots, 140 is 40 shifted by 100), accounts.</summary>
     Private Shared Sub Anagrafiche(amb As Ambiente)
-        amb.Esegui("INSERT INTO tabesco VALUES ('PROVA', 2026, ' ', '2026-01-01 00:00:00', '2026-12-31 00:00:00'), ('PROVA', 2025, 'N', '2025-01-01 00:00:00', '2025-12-31 00:00:00')")
-        amb.Esegui("INSERT INTO tabcaum VALUES (10, 'A', 30, 0), (11, ' ', 30, 0), (12, 'C', 0, 32)")
-        amb.Esegui("INSERT INTO tabcaca VALUES (30, 'S', 'N'), (31, 'N', 'N'), (32, 'S', 'S')")
-        amb.Esegui("INSERT INTO tabmaga VALUES ('PROVA', 1, 4, ' '), ('PROVA', 2, 5, ' ')")
-        amb.Esegui("INSERT INTO tabcove VALUES ('PROVA', 20, 0, 500, 600, 520), ('PROVA', 22, 0, 530, 630, 0), ('PROVA', 40, 0, 700, 800, 0), " &
+        amb.Esegui("INSERT INTO tabesco (codditt, tb_codesco, tb_gestcadp, tb_dtineser, tb_dtfieser) VALUES ('PROVA', 2026, ' ', '2026-01-01 00:00:00', '2026-12-31 00:00:00'), ('PROVA', 2025, 'N', '2025-01-01 00:00:00', '2025-12-31 00:00:00')")
+        amb.Esegui("INSERT INTO tabcaum (tb_codcaum, tb_testci, tb_codcacadd, tb_codcacalv) VALUES (10, 'A', 30, 0), (11, ' ', 30, 0), (12, 'C', 0, 32)")
+        amb.Esegui("INSERT INTO tabcaca (tb_codcaca, tb_dqta, tb_aqta) VALUES (30, 'S', 'N'), (31, 'N', 'N'), (32, 'S', 'S')")
+        amb.Esegui("INSERT INTO tabmaga (codditt, tb_codmaga, tb_codstab, tb_flclavo) VALUES ('PROVA', 1, 4, ' '), ('PROVA', 2, 5, ' ')")
+        amb.Esegui("INSERT INTO tabcove (codditt, tb_codcove, tb_concove, tb_concova, tb_concovag, tb_concova2) VALUES ('PROVA', 20, 0, 500, 600, 520), ('PROVA', 22, 0, 530, 630, 0), ('PROVA', 40, 0, 700, 800, 0), " &
                    "('PROVA', 41, 0, 703, 803, 0), ('PROVA', 42, 0, 701, 801, 0), ('PROVA', 43, 900, 702, 802, 0), ('PROVA', 140, 0, 710, 810, 0)")
-        amb.Esegui("INSERT INTO anagra VALUES ('PROVA', 900, 'S', 0), ('PROVA', 7001, ' ', 100)")
+        amb.Esegui("INSERT INTO anagra (codditt, an_conto, an_flci, an_agcontrop) VALUES ('PROVA', 900, 'S', 0), ('PROVA', 7001, ' ', 100)")
         For Each nConto As Integer In {400, 520, 540, 600, 630, 700, 701, 702, 710, 800, 801, 802, 810}
-            amb.Esegui("INSERT INTO anagca VALUES ('PROVA', " & nConto & ", 'H', " & If(nConto = 600, "'N'", "'S'") & ", 'S', 'S', 'S', 'S', 'S', 'S')")
+            amb.Esegui("INSERT INTO anagca (codditt, ac_conto, ac_unmis, ac_richcena, ac_richcfam, ac_richcomm, ac_richdivi, ac_richstab, ac_richarti, ac_richcli) VALUES ('PROVA', " & nConto & ", 'H', " & If(nConto = 600, "'N'", "'S'") & ", 'S', 'S', 'S', 'S', 'S', 'S')")
         Next
-        amb.Esegui("INSERT INTO tabpeve VALUES (1, 40, 41, 42, 43)")
-        amb.Esegui("INSERT INTO tabpeac VALUES (1, 40, 41, 42, 43)")
-        amb.Esegui("INSERT INTO tabtpbf VALUES ('PROVA', 3, 31)")
-        amb.Esegui("INSERT INTO tabpecx VALUES ('PROVA', 33)")
+        amb.Esegui("INSERT INTO tabpeve (tb_codpeve, tb_contrriac, tb_contrriin, tb_contrimba, tb_contrribo) VALUES (1, 40, 41, 42, 43)")
+        amb.Esegui("INSERT INTO tabpeac (tb_codpeac, tb_acontrriac, tb_acontrriin, tb_acontrimba, tb_acontrribo) VALUES (1, 40, 41, 42, 43)")
+        amb.Esegui("INSERT INTO tabtpbf (codditt, tb_codtpbf, tb_codcacadd) VALUES ('PROVA', 3, 31)")
+        amb.Esegui("INSERT INTO tabpecx (codditt, tb_cauqtapro) VALUES ('PROVA', 33)")
     End Sub
 
     Private Shared Sub Testata(amb As Ambiente, strTipork As String, lNumdoc As Integer, nMagimp As Integer, strSpese As String)
-        amb.Esegui("INSERT INTO testmag VALUES ('PROVA', '" & strTipork & "', 2026, 'A', " & lNumdoc & ", '2026-03-15 00:00:00', 7001, 7001, " & nMagimp &
+        amb.Esegui("INSERT INTO testmag (codditt, tm_tipork, tm_anno, tm_serie, tm_numdoc, tm_datdoc, tm_codcli, tm_conto, tm_magimp, tm_magaz, tm_tipobf, tm_speacc, tm_speinc, tm_speimb, tm_bolli, tm_codcena, tm_codcfam, tm_commeca, tm_subcommeca, tm_coddivi, tm_ultagg) VALUES ('PROVA', '" & strTipork & "', 2026, 'A', " & lNumdoc & ", '2026-03-15 00:00:00', 7001, 7001, " & nMagimp &
                    ", 1, 3, " & strSpese & ", 11, 'FAM', 0, ' ', 0, '2026-03-15 00:00:00')")
     End Sub
 
@@ -35,10 +35,10 @@ Public Class TestF
     ''' value, unit, article, phase, and the linked production row (type T riga) or 0.</summary>
     Private Shared Sub Riga(amb As Ambiente, strTipork As String, lNumdoc As Integer, nRiga As Integer, nCausale As Integer, nControp As Integer, nContocontr As Integer,
                             dQuant As Decimal, dValore As Decimal, strUnmis As String, strCodart As String, nFase As Integer, nPrriga As Integer)
-        amb.Esegui("INSERT INTO movmag VALUES ('PROVA', '" & strTipork & "', 2026, 'A', " & lNumdoc & ", " & nRiga & ", " & nCausale & ", 1, 0, " & nControp & ", " & nContocontr &
+        amb.Esegui("INSERT INTO movmag (codditt, mm_tipork, mm_anno, mm_serie, mm_numdoc, mm_riga, mm_causale, mm_magaz, mm_magaz2, mm_controp, mm_contocontr, mm_quant, mm_valore, mm_unmis, mm_codcena, mm_codcfam, mm_commeca, mm_subcommeca, mm_pmtaskid, mm_coddivi, mm_datini, mm_datfin, mm_codart, mm_fase, mm_ultagg, mm_prtipo, mm_pranno, mm_prserie, mm_prnum, mm_prriga) VALUES ('PROVA', '" & strTipork & "', 2026, 'A', " & lNumdoc & ", " & nRiga & ", " & nCausale & ", 1, 0, " & nControp & ", " & nContocontr &
                    ", " & dQuant & ", " & dValore & ", '" & strUnmis & "', 11, 'FAM', 0, ' ', 0, 0, '2026-03-10 00:00:00', '2026-03-14 00:00:00', '" & strCodart & "', " & nFase &
                    ", '2026-03-15 00:00:00', '" & If(nPrriga = 0, " ", "T") & "', 2026, 'A', " & lNumdoc & ", " & nPrriga & ")")
-        amb.Esegui("INSERT INTO keymag VALUES ('PROVA', '" & strTipork & "', 2026, 'A', " & lNumdoc & ", " & nRiga & ", " & nCausale & ", 1)")
+        amb.Esegui("INSERT INTO keymag (codditt, km_tipork, km_anno, km_serie, km_numdoc, km_riga, km_causale, km_magaz) VALUES ('PROVA', '" & strTipork & "', 2026, 'A', " & lNumdoc & ", " & nRiga & ", " & nCausale & ", 1)")
     End Sub
 
     Private Const SelPriana As String = "SELECT pa2_progr, pa2_rigarg, pa2_conto, pa2_darave, pa2_importo, pa2_quant, pa2_codcaca FROM priana2 ORDER BY pa2_progr, pa2_rigarg"
@@ -80,7 +80,7 @@ Public Class TestF
         Riga(amb, "U", 7, 2, 10, 20, 400, 1, 3, "KG", "COMP2", 0, 1)
         Riga(amb, "T", 7, 1, 12, 20, 0, 5, 0, "PZ", "PROD1", 1, 0)
         Riga(amb, "T", 7, 2, 12, 20, 0, 2, 0, "PZ", "PROD2", 1, 0)
-        amb.Esegui("INSERT INTO lavcent VALUES ('PROVA', 'T', 2026, 'A', 7, 1, 1, 22, 540, 80, 20, 0, 0, 1, 2, 15, 'LAV', 0, ' ', 0), " &
+        amb.Esegui("INSERT INTO lavcent (codditt, lce_tipork, lce_anno, lce_serie, lce_numdoc, lce_riga, lce_rigaa, lce_controp, lce_contocontr, lce_valore, lce_valmo, lce_qtaes, lce_qtascart, lce_tempatte, lce_tempese, lce_codcena, lce_codcfam, lce_commeca, lce_subcommeca, lce_pmtaskid) VALUES ('PROVA', 'T', 2026, 'A', 7, 1, 1, 22, 540, 80, 20, 0, 0, 1, 2, 15, 'LAV', 0, ' ', 0), " &
                    "('PROVA', 'T', 2026, 'A', 7, 1, 2, 22, 540, 0, 0, 0, 0, 0, 0, 15, 'LAV', 0, ' ', 0), " &
                    "('PROVA', 'T', 2026, 'A', 7, 2, 1, 22, 540, 5, 0, 0, 0, 0, 1, 15, 'LAV', 0, ' ', 0)")
 
@@ -126,9 +126,9 @@ Public Class TestF
         ' A purchase document, with the option on (stored without the trailing blank the code asks
         ' with, found as SQL Server finds it): the account's an_agcontrop 100 moves cove 40 to 140,
         ' while 42 stays (no 142). A purchase debits tb_concova and credits tb_concovag.
-        amb.Esegui("INSERT INTO regdir VALUES ('BSVEPNFA', 'OPZIONI', '.', 'N', 'N', 'N')", CLE__APP.DBTIPO.DBPRC)
-        amb.Esegui("INSERT INTO regprop VALUES ('BSVEPNFA', 'OPZIONI', '.', ' ', ' ', ' ', 'UsaAggContropAnagra', '1')", CLE__APP.DBTIPO.DBPRC)
-        amb.Esegui("INSERT INTO dalconf VALUES ('TABCOVE', 'tabcove', 'tb_codcove', ' ', 'N', 'S', 'D', 'tb_')", CLE__APP.DBTIPO.DBPRC)
+        amb.Esegui("INSERT INTO regdir (rd_liv1, rd_liv2, rd_liv3, rd_diput, rd_dipaz, rd_diptdoc) VALUES ('BSVEPNFA', 'OPZIONI', '.', 'N', 'N', 'N')", CLE__APP.DBTIPO.DBPRC)
+        amb.Esegui("INSERT INTO regprop (rp_liv1, rp_liv2, rp_liv3, rp_idut, rp_idaz, rp_idtdoc, rp_nomprop, rp_valprop) VALUES ('BSVEPNFA', 'OPZIONI', '.', ' ', ' ', ' ', 'UsaAggContropAnagra', '1')", CLE__APP.DBTIPO.DBPRC)
+        amb.Esegui("INSERT INTO dalconf (dl_nome, dl_nometab, dl_campichiave, dl_descampo, dl_tipocampichiave, dl_perditta, dl_db, dl_prefisso) VALUES ('TABCOVE', 'tabcove', 'tb_codcove', ' ', 'N', 'S', 'D', 'tb_')", CLE__APP.DBTIPO.DBPRC)
         amb.oApp.DbAp.dttDalconf = amb.Leggi("SELECT * FROM dalconf", CLE__APP.DBTIPO.DBPRC)
         Testata(amb, "A", 6, 1, "10, 0, 4, 0")
         Assert.True(amb.oLB.ScriviPriana2DaTestmag("PROVA", "A", 2026, "A", 6, "15/03/2026", Nothing, 3, False, False, False))
@@ -139,7 +139,7 @@ Public Class TestF
 
     Private Shared Sub Schema(amb As Ambiente, strCoddica As String, ParamArray strRighe() As String)
         For Each strRiga As String In strRighe
-            amb.Esegui("INSERT INTO caschebud VALUES ('E', 1, 2026, 1, 0, '" & strCoddica & "', " & strRiga & ")")
+            amb.Esegui("INSERT INTO caschebud (pb_tipork, pb_codgrua, pb_escompg, pb_rev, pb_codtcdc, pb_coddica, pb_riga, pb_ordin, pb_codscbg, pb_tipovoc, pb_tipoconsu, pb_darave) VALUES ('E', 1, 2026, 1, 0, '" & strCoddica & "', " & strRiga & ")")
         Next
     End Sub
 
@@ -147,7 +147,7 @@ Public Class TestF
     Private Shared Sub Budget(amb As Ambiente, strCoddica As String, nRev As Integer, ParamArray strRighe() As String)
         For Each strRiga As String In strRighe
             Dim s() As String = strRiga.Split(","c)
-            amb.Esegui("INSERT INTO cabudget VALUES ('PROVA', 'E', 1, 2026, " & nRev & ", 0, '" & strCoddica & "', ' ', " & s(0) & ", 3, 2026, " & s(1) &
+            amb.Esegui("INSERT INTO cabudget (codditt, bu_tipork, bu_codgrua, bu_escompg, bu_rev, bu_codtcdc, bu_coddica, bu_coddicv, bu_riga, bu_mese, bu_anno, bu_codcena, bu_codcfam, bu_commeca, bu_coddivi, bu_codstab, bu_codart, bu_fase, bu_codcli, bu_val, bu_qta, bu_valcon, bu_qtacon) VALUES ('PROVA', 'E', 1, 2026, " & nRev & ", 0, '" & strCoddica & "', ' ', " & s(0) & ", 3, 2026, " & s(1) &
                        ", ' ', 0, 0, 0, ' ', 0, 0, " & s(2) & ", " & s(3) & ", " & s(4) & ", " & s(5) & ")")
         Next
     End Sub
@@ -157,7 +157,7 @@ Public Class TestF
     <Fact>
     Public Sub AggTotaliBudgetCa2_SubtotaliETotaliDellaRevisione()
         Dim amb As New Ambiente
-        amb.Esegui("INSERT INTO tabscbg VALUES (1, 1), (2, 2)")
+        amb.Esegui("INSERT INTO tabscbg (tb_codscbg, tb_ordin) VALUES (1, 1), (2, 2)")
         ' riga, order, section, budget type, consumption type, side: 10 and 20 feed the subtotal 30 of
         ' section 1, 40 the total 50 of section 2.
         Schema(amb, "CA1", "10, 1, 1, 'V', 'V', 'D'", "20, 2, 1, 'V', 'V', 'A'", "30, 3, 1, 'S', 'S', 'D'", "40, 1, 2, 'V', 'V', 'D'", "50, 2, 2, 'T', 'T', 'D'")
@@ -177,7 +177,7 @@ Public Class TestF
     <Fact>
     Public Sub AggTotaliBudgetCa2_SegnoFiltroETotaleDopoSubtotale()
         Dim amb As New Ambiente
-        amb.Esegui("INSERT INTO tabscbg VALUES (1, 1)")
+        amb.Esegui("INSERT INTO tabscbg (tb_codscbg, tb_ordin) VALUES (1, 1)")
         ' 20 is a credit subtotal for the budget but a detail for consumption; 30 is a total right
         ' after a subtotal.
         Schema(amb, "CA2", "10, 1, 1, 'V', 'V', 'D'", "20, 2, 1, 'S', 'V', 'A'", "30, 3, 1, 'T', 'T', 'D'")
@@ -194,9 +194,9 @@ Public Class TestF
     <Fact>
     Public Sub CercaContrda_ProgrammiETipiDocumento()
         Dim amb As New Ambiente
-        amb.Esegui("INSERT INTO artico VALUES ('PROVA', 'ART1', 0), ('PROVA', 'ART2', 5)")
+        amb.Esegui("INSERT INTO artico (codditt, ar_codart, ar_sotgru) VALUES ('PROVA', 'ART1', 0), ('PROVA', 'ART2', 5)")
         ' Item rules (two windows hold 15/03), a generic rule of subgroup 5, a BSDBAVLA rule of centre 3.
-        amb.Esegui("INSERT INTO contrda VALUES ('PROVA', 'ART1', 100, 0, 0, 0, 10, '2026-01-01 00:00:00', '2026-06-30 00:00:00', 1, 2, 3, 4), " &
+        amb.Esegui("INSERT INTO contrda (codditt, cd_codart, cd_conto, cd_codsgme, cd_codcent, cd_fase, cd_codcaum, cd_dtinval, cd_dtfival, cd_codtcon, cd_codpcam, cd_codclaq, cd_codlivq) VALUES ('PROVA', 'ART1', 100, 0, 0, 0, 10, '2026-01-01 00:00:00', '2026-06-30 00:00:00', 1, 2, 3, 4), " &
                    "('PROVA', 'ART1', 100, 0, 0, 0, 10, '2026-03-01 00:00:00', '2026-12-31 00:00:00', 5, 6, 7, 8), " &
                    "('PROVA', ' ', 100, 5, 0, 0, 10, '2026-01-01 00:00:00', '2026-12-31 00:00:00', 9, 9, 9, 9), " &
                    "('PROVA', 'ART1', 100, 0, 3, 0, 0, '2026-01-01 00:00:00', '2026-12-31 00:00:00', 11, 12, 13, 14)")

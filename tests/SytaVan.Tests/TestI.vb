@@ -27,9 +27,9 @@ Public Class TestI
 
     ''' <summary>Process-database settings under Opzioni/./. (independent of user, company and document type).</summary>
     Private Shared Sub Imposta(amb As Ambiente, ParamArray arrNomeValore As String())
-        amb.Esegui("INSERT INTO regdir VALUES ('Opzioni', '.', '.', 'N', 'N', 'N')", CLE__APP.DBTIPO.DBPRC)
+        amb.Esegui("INSERT INTO regdir (rd_liv1, rd_liv2, rd_liv3, rd_diput, rd_dipaz, rd_diptdoc) VALUES ('Opzioni', '.', '.', 'N', 'N', 'N')", CLE__APP.DBTIPO.DBPRC)
         For i As Integer = 0 To arrNomeValore.Length - 1 Step 2
-            amb.Esegui("INSERT INTO regprop VALUES ('Opzioni', '.', '.', ' ', ' ', ' ', '" & arrNomeValore(i) & "', '" & arrNomeValore(i + 1) & "')", CLE__APP.DBTIPO.DBPRC)
+            amb.Esegui("INSERT INTO regprop (rp_liv1, rp_liv2, rp_liv3, rp_idut, rp_idaz, rp_idtdoc, rp_nomprop, rp_valprop) VALUES ('Opzioni', '.', '.', ' ', ' ', ' ', '" & arrNomeValore(i) & "', '" & arrNomeValore(i + 1) & "')", CLE__APP.DBTIPO.DBPRC)
         Next
     End Sub
 
@@ -106,19 +106,19 @@ Public Class TestI
     ''' <summary>A production order H 2026/A/9 known to the scheduler, with its picking orders Y,
     ''' activities and resources, touched by the stock documents T and U 2026/B/3.</summary>
     Private Shared Sub OrdineDiProduzioneMovimentato(amb As Ambiente)
-        amb.Esegui("INSERT INTO testord VALUES ('PROVA', 'H', 2026, 'A', 9, '2026-04-01 00:00:00'), ('PROVA', 'Y', 2026, 'A', 9, '2026-04-01 00:00:00')")
+        amb.Esegui("INSERT INTO testord (codditt, td_tipork, td_anno, td_serie, td_numord, td_datord) VALUES ('PROVA', 'H', 2026, 'A', 9, '2026-04-01 00:00:00'), ('PROVA', 'Y', 2026, 'A', 9, '2026-04-01 00:00:00')")
         amb.Esegui("INSERT INTO movord (codditt, mo_tipork, mo_anno, mo_serie, mo_numord, mo_riga, mo_descr, mo_codart, mo_fase, mo_commeca, mo_magaz, mo_quant, mo_quaeva, mo_flevas, mo_netpid, mo_tiporkor, mo_annoor, mo_serieor, mo_numordor, mo_rigaor) VALUES " &
                    "('PROVA', 'H', 2026, 'A', 9, 1, 'Telaio', 'TEL', 0, 0, 1, 10, 3, 'N', 'H26A0000000090001', ' ', 0, ' ', 0, 0), " &
                    "('PROVA', 'H', 2026, 'A', 9, 2, 'Ruota', 'RUO', 2, 0, 1, 4, 4, 'S', 'H26A0000000090002', ' ', 0, ' ', 0, 0), " &
                    "('PROVA', 'Y', 2026, 'A', 9, 1, 'Acciaio', 'ACC', 0, 0, 2, 20, 6, 'N', 'Y26A0000000090001', 'H', 2026, 'A', 9, 1), " &
                    "('PROVA', 'Y', 2026, 'A', 9, 2, 'Viti', 'VIT', 1, 0, 2, 40, 12, 'N', 'Y26A0000000090002', 'H', 2026, 'A', 9, 1)")
-        amb.Esegui("INSERT INTO artfasi VALUES ('PROVA', 'RUO', 2, 'Verniciatura')")
-        amb.Esegui("INSERT INTO movmag VALUES ('PROVA', 'T', 2026, 'B', 3, 1, 'TEL', 'H', 2026, 'A', 9, 1), ('PROVA', 'T', 2026, 'B', 3, 2, 'RUO', 'H', 2026, 'A', 9, 2), " &
+        amb.Esegui("INSERT INTO artfasi (codditt, af_codart, af_fase, af_descr) VALUES ('PROVA', 'RUO', 2, 'Verniciatura')")
+        amb.Esegui("INSERT INTO movmag (codditt, mm_tipork, mm_anno, mm_serie, mm_numdoc, mm_riga, mm_codart, mm_ortipo, mm_oranno, mm_orserie, mm_ornum, mm_orriga) VALUES ('PROVA', 'T', 2026, 'B', 3, 1, 'TEL', 'H', 2026, 'A', 9, 1), ('PROVA', 'T', 2026, 'B', 3, 2, 'RUO', 'H', 2026, 'A', 9, 2), " &
                    "('PROVA', 'U', 2026, 'B', 3, 1, 'ACC', 'Y', 2026, 'A', 9, 1), ('PROVA', 'U', 2026, 'B', 3, 2, 'VIT', 'Y', 2026, 'A', 9, 2)")
         amb.Esegui("INSERT INTO attivit (codditt, at_tipork, at_anno, at_serie, at_numord, at_riga, at_fase, at_codlavo, at_netpid, at_qtapr, at_qtaes) VALUES " &
                    "('PROVA', 'H', 2026, 'A', 9, 1, 10, 'TG', 'H26A0000000090001', 10, 3), ('PROVA', 'H', 2026, 'A', 9, 1, 20, 'SL', '', 10, 0)")
-        amb.Esegui("INSERT INTO tablavo VALUES ('PROVA', 'TG', 'Taglio'), ('PROVA', 'SL', 'Saldatura')")
-        amb.Esegui("INSERT INTO assris VALUES ('PROVA', 'H', 2026, 'A', 9, 1, 10, 7)")
+        amb.Esegui("INSERT INTO tablavo (codditt, tb_codlavo, tb_deslavo) VALUES ('PROVA', 'TG', 'Taglio'), ('PROVA', 'SL', 'Saldatura')")
+        amb.Esegui("INSERT INTO assris (codditt, as_tipork, as_anno, as_serie, as_numord, as_riga, as_fase, as_codcent) VALUES ('PROVA', 'H', 2026, 'A', 9, 1, 10, 7)")
     End Sub
 
     <Fact>
@@ -259,8 +259,8 @@ Public Class TestI
 
     ''' <summary>Accounts 1001 (declarations) and 1002 (none), with three declarations of 1001.</summary>
     Private Shared Sub Dichiarazioni(amb As Ambiente)
-        amb.Esegui("INSERT INTO anagra VALUES ('PROVA', 1001, 'Rossi', 'C', '', '12'), ('PROVA', 1002, 'Bianchi', 'C', ' ', NULL), ('PROVA', 1003, 'Verdi', 'F', '7', NULL)")
-        amb.Esegui("INSERT INTO dichint VALUES ('PROVA', 'C', 2025, 1, 1001, '1', '2025-01-01 00:00:00', '2025-12-31 00:00:00', 'S'), " &
+        amb.Esegui("INSERT INTO anagra (codditt, an_conto, an_descr1, an_tipo, an_numdic, an_numdicp) VALUES ('PROVA', 1001, 'Rossi', 'C', '', '12'), ('PROVA', 1002, 'Bianchi', 'C', ' ', NULL), ('PROVA', 1003, 'Verdi', 'F', '7', NULL)")
+        amb.Esegui("INSERT INTO dichint (codditt, di_tipo, di_anno, di_numero, di_conto, di_tipodich, di_datainval, di_datascad, di_chiusa) VALUES ('PROVA', 'C', 2025, 1, 1001, '1', '2025-01-01 00:00:00', '2025-12-31 00:00:00', 'S'), " &
                    "('PROVA', 'C', 2026, 2, 1001, '2', '2026-01-01 00:00:00', '2026-12-31 00:00:00', 'N'), " &
                    "('PROVA', 'C', 2026, 5, 1001, '3', '2026-07-01 00:00:00', '2026-12-31 00:00:00', 'N')")
     End Sub
@@ -269,14 +269,14 @@ Public Class TestI
     Public Sub DichiarazioniDIntento_SoggettoElencoEPlafond()
         Dim amb As New Ambiente
         Dichiarazioni(amb)
-        amb.Esegui("INSERT INTO moviva VALUES ('PROVA', '2026-03-01 00:00:00', 40, 1), ('PROVA', '2026-03-01 00:00:00', 40, 2), ('PROVA', '2026-04-01 00:00:00', 41, 1)")
-        amb.Esegui("INSERT INTO tabciva VALUES (30, '3'), (22, '1')")
-        amb.Esegui("INSERT INTO prinot VALUES ('PROVA', '2026-03-01 00:00:00', 40, 1, 1001, 30, 0, 0, 2026, 2), ('PROVA', '2026-03-01 00:00:00', 40, 2, 1001, 22, 0, 0, 2026, 2), " &
+        amb.Esegui("INSERT INTO moviva (codditt, mi_datreg, mi_numreg, mi_riga) VALUES ('PROVA', '2026-03-01 00:00:00', 40, 1), ('PROVA', '2026-03-01 00:00:00', 40, 2), ('PROVA', '2026-04-01 00:00:00', 41, 1)")
+        amb.Esegui("INSERT INTO tabciva (tb_codciva, tb_tipiva) VALUES (30, '3'), (22, '1')")
+        amb.Esegui("INSERT INTO prinot (codditt, pn_datreg, pn_numreg, pn_riga, pn_contocf, pn_codiva, pn_causale, pn_csriga, pn_dianno, pn_dinumero) VALUES ('PROVA', '2026-03-01 00:00:00', 40, 1, 1001, 30, 0, 0, 2026, 2), ('PROVA', '2026-03-01 00:00:00', 40, 2, 1001, 22, 0, 0, 2026, 2), " &
                    "('PROVA', '2026-04-01 00:00:00', 41, 1, 1001, 30, 0, 0, 2026, 2)")
-        amb.Esegui("INSERT INTO testmag VALUES ('PROVA', 'B', 2026, 'A', 10, 1001, 'N', 'N', ' ', 0, ' ', 0), ('PROVA', 'B', 2026, 'A', 11, 1001, 'N', 'N', 'D', 2026, 'A', 20), " &
+        amb.Esegui("INSERT INTO testmag (codditt, tm_tipork, tm_anno, tm_serie, tm_numdoc, tm_conto, tm_flfatt, tm_flcont, tm_tiporkfat, tm_annfat, tm_alffat, tm_numfat) VALUES ('PROVA', 'B', 2026, 'A', 10, 1001, 'N', 'N', ' ', 0, ' ', 0), ('PROVA', 'B', 2026, 'A', 11, 1001, 'N', 'N', 'D', 2026, 'A', 20), " &
                    "('PROVA', 'B', 2026, 'A', 12, 1001, 'N', 'N', 'D', 2026, 'A', 21), ('PROVA', 'U', 2026, 'A', 13, 1001, 'N', 'N', ' ', 0, ' ', 0), " &
                    "('PROVA', 'D', 2026, 'A', 20, 1001, 'S', 'S', ' ', 0, ' ', 0), ('PROVA', 'D', 2026, 'A', 21, 1001, 'S', 'N', ' ', 0, ' ', 0)")
-        amb.Esegui("INSERT INTO testmagc VALUES ('PROVA', 'B', 2026, 'A', 10, 2026, 2), ('PROVA', 'B', 2026, 'A', 11, 2026, 2), ('PROVA', 'B', 2026, 'A', 12, 2026, 2), ('PROVA', 'U', 2026, 'A', 13, 2026, 2)")
+        amb.Esegui("INSERT INTO testmagc (codditt, tm_tipork, tm_anno, tm_serie, tm_numdoc, tm_dianno, tm_dinumero) VALUES ('PROVA', 'B', 2026, 'A', 10, 2026, 2), ('PROVA', 'B', 2026, 'A', 11, 2026, 2), ('PROVA', 'B', 2026, 'A', 12, 2026, 2), ('PROVA', 'U', 2026, 'A', 13, 2026, 2)")
 
         Assert.True(amb.oLB.IsSoggettoconDichiarazioni("PROVA", 1001))
         Assert.True(amb.oLB.IsSoggettoconDichiarazioni("PROVA", 1003))
@@ -335,7 +335,7 @@ Public Class TestI
     <Fact>
     Public Sub CollegaMGDI_SoloNDisattiva()
         Dim amb As New Ambiente
-        amb.Esegui("INSERT INTO anaditac VALUES ('PROVA', 'N'), ('ALTRA', 'S'), ('TERZA', NULL)")
+        amb.Esegui("INSERT INTO anaditac (codditt, ac_mgdi) VALUES ('PROVA', 'N'), ('ALTRA', 'S'), ('TERZA', NULL)")
         Assert.False(amb.oLB.CollegaMGDI("PROVA"))
         Assert.True(amb.oLB.CollegaMGDI("ALTRA"))
         Assert.True(amb.oLB.CollegaMGDI("TERZA"))
