@@ -421,9 +421,7 @@ Partial Public Class CLDLBBASE
                                " AND rp_idaz = CASE WHEN rd_dipaz = 'S' THEN @idaz ELSE ' ' END " &
                                " AND rp_idtdoc = CASE WHEN rd_diptdoc = 'S' THEN @idtdoc ELSE ' ' END ORDER BY rp_nomprop"
         Try
-            Using dbCmd As Common.DbCommand = oCldBase.GetConnection(CLE__APP.DBTIPO.DBPRC).CreateCommand()
-                dbCmd.CommandText = strSql
-                If oCldBase.IsInTrans AndAlso oCldBase.traDb.Connection Is dbCmd.Connection Then dbCmd.Transaction = oCldBase.traDb
+            Using dbCmd As Common.DbCommand = oCldBase.CreaComando(strSql, CLE__APP.DBTIPO.DBPRC, Nothing)
                 Dim strValori As String() = {strLiv1.ToUpper, strLiv2.ToUpper, strLiv3.ToUpper, oApp.User.Nome, strDitta, strTipoDoc}
                 Dim strNomi As String() = {"@liv1", "@liv2", "@liv3", "@idut", "@idaz", "@idtdoc"}
                 For i As Integer = 0 To strNomi.Length - 1

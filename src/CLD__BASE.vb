@@ -52,7 +52,8 @@ Public Class CLD__BASE
         Return dbConn
     End Function
 
-    Private Function CreaComando(strSql As String, tipoDb As CLE__APP.DBTIPO, dbConn As DbConnection) As DbCommand
+    ''' <summary>A command on dbConn, or on the connection GetConnection gives, in the open transaction when it is on it.</summary>
+    Public Function CreaComando(strSql As String, tipoDb As CLE__APP.DBTIPO, dbConn As DbConnection) As DbCommand
         If dbConn Is Nothing Then dbConn = GetConnection(tipoDb)
         Dim dbCmd As DbCommand = dbConn.CreateCommand()
         dbCmd.CommandText = strSql
