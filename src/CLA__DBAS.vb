@@ -14,9 +14,6 @@ Public Class CLA__DBAS
     Public dttDalconf As DataTable
     Public dttOrderTbl As DataTable
 
-    Public Sub New()
-    End Sub
-
     Public Sub New(strTipo As String, strServerDB As String, strRelease As String, oFactory As DbProviderFactory, strConnectionString As String)
         Tipo = strTipo
         ServerDB = strServerDB
