@@ -89,8 +89,6 @@ Public NotInheritable Class TSql
         s = RewriteCalls(s, "DATEADD", AddressOf DateAdd)
         s = RewriteCalls(s, "LEFT", Function(a) "substr(" & a(0) & ", 1, " & a(1) & ")")
         s = RewriteCalls(s, "RIGHT", Function(a) "substr(" & a(0) & ", -(" & a(1) & "))")
-        s = RewriteCalls(s, "LEN", Function(a) "length(rtrim(" & a(0) & "))")
-        s = RewriteCalls(s, "CHARINDEX", Function(a) "instr(" & a(1) & ", " & a(0) & ")")
         s = RewriteTop(s)
         If Regex.IsMatch(s, "^\s*UPDATE\s", Opt) Then s = RewriteUpdate(s)
         If Regex.IsMatch(s, "^\s*CREATE\s+TABLE\s", Opt) Then s = RewriteCreateTable(s)
