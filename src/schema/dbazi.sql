@@ -484,3 +484,14 @@ CREATE TABLE clistpg (codditt varchar(12), cts_conto int, cts_codstpg int, cts_g
 CREATE TABLE tabrtst (codditt varchar(12), tb_codstpg int, tb_trating varchar(3), tb_ggritmed int, tb_ggritmedpag int);
 
 CREATE TABLE tabstpg (tb_codstpg int, tb_ggmedinc int, tb_ggmedpag int);
+
+-- A new installation's catalogue of the code tables and work tables above.
+INSERT INTO ordertbl (ot_nometab, ot_perditta, ot_instid) VALUES
+  ('tabmaga', 'S', 0), ('tabumis', 'S', 0), ('tabesco', 'S', 0), ('tabtpbf', 'S', 0), ('tabcauc', 'N', 0),
+  ('tabcove', 'S', 0), ('tabcovp', 'N', 0), ('tabling', 'N', 0), ('tabstab', 'S', 0), ('tabpaga', 'N', 0),
+  ('tabcovg', 'N', 0), ('tabvalu', 'N', 0), ('tabciva', 'N', 0), ('tabpcon', 'N', 0), ('tabgruc', 'N', 0),
+  ('tabclas', 'N', 0), ('tabmast', 'N', 0), ('tabcope', 'S', 0), ('tabtaco', 'S', 0), ('tabtchi', 'S', 0),
+  ('tablavo', 'S', 0), ('tabcaum', 'N', 0), ('tabcaca', 'N', 0), ('tabpeve', 'N', 0), ('tabpeac', 'N', 0),
+  ('tabscbg', 'N', 0), ('tabstpg', 'N', 0),
+  ('ttkeys', 'S', 0), ('ttanconf', 'S', 0), ('tttasks', 'S', 0), ('ttprevent', 'S', 0), ('ttproesec', 'S', 0),
+  ('ttprianax', 'S', 0);

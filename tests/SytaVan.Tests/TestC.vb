@@ -13,11 +13,9 @@ Public Class TestC
         amb.oApp.DbAp.dttDalconf = amb.Leggi("SELECT * FROM dalconf", PRC)
     End Sub
 
-    ''' <summary>The generic TAB declaration and the per-company tabcove with its rows.</summary>
+    ''' <summary>The per-company tabcove, declared by the schema, with its rows.</summary>
     Private Shared Function AmbienteTabcove() As Ambiente
         Dim amb As New Ambiente
-        Dichiara(amb, "'TAB', 'TAB', 'tb_cod', 'tb_des', 'N', 'S', 'D', 'tb_'")
-        amb.Esegui("INSERT INTO ordertbl (ot_nometab, ot_perditta) VALUES ('tabcove', 'S')")
         amb.Esegui("INSERT INTO tabcove (codditt, tb_codcove, tb_descove, tb_concove) VALUES ('PROVA', 2, 'Banca', 102), ('PROVA', 1, 'Cassa', 101), ('PROVA', 3, 'Posta', 103), ('ALTRA', 1, 'Altro', 201)")
         Return amb
     End Function
@@ -69,16 +67,19 @@ Public Class TestC
     <Fact>
     Public Sub IsPerDittaEIsDbMultiDitta()
         Dim amb As New Ambiente
-        amb.Esegui("INSERT INTO ordertbl (ot_nometab, ot_perditta) VALUES ('tabcove', 'S'), ('tabling', 'N')")
         amb.Esegui("INSERT INTO ordertbl (ot_nometab, ot_perditta) VALUES ('profil', 'S'), ('abi', 'N')", PRC)
+        ' A new installation's ordertbl says which code tables are per company.
         Assert.True(amb.oLB.IsPerDitta(True, "TABCOVE"))
         Assert.False(amb.oLB.IsPerDitta(True, "tabling"))
         Assert.False(amb.oLB.IsPerDitta(True, "profil"))
         Assert.True(amb.oLB.IsPerDitta(False, "profil"))
         Assert.False(amb.oLB.IsPerDitta(False, "abi"))
-        ' The company's ordertbl loaded when the database was opened is read before the table.
-        amb.oApp.Db.dttOrderTbl.Rows.Add("tabling", "S")
-        Assert.True(amb.oLB.IsPerDitta(True, "tabling"))
+        ' The company's ordertbl loaded when the database was opened is read first; the table only
+        ' for a name that copy lacks.
+        amb.Esegui("UPDATE ordertbl SET ot_perditta = 'S' WHERE ot_nometab = 'tabling'")
+        amb.Esegui("INSERT INTO ordertbl (ot_nometab, ot_perditta) VALUES ('ttnuova', 'S')")
+        Assert.False(amb.oLB.IsPerDitta(True, "tabling"))
+        Assert.True(amb.oLB.IsPerDitta(True, "ttnuova"))
 
         Dim strDitta As String = "x"
         Assert.False(amb.oLB.IsDbMultiDitta(strDitta))
@@ -126,10 +127,14 @@ Public Class TestC
         Assert.True(amb.oLB.ValCodiceDb("6", "PROVA", "ATTPREVC", "N", strDes))
         Assert.Equal("", strDes)
         Assert.False(amb.oLB.ValCodiceDb("7", "PROVA", "ATTPREVC", "N", strDes))
-        ' A four-letter name stands for TABxxxx, here resolved through the generic TAB declaration.
+        ' A four-letter name stands for TABxxxx; the schema declares the code tables.
         Assert.True(amb.oLB.ValCodiceDb("2", "PROVA", "COVE", "N", strDes))
         Assert.Equal("Banca", strDes)
         Assert.False(amb.oLB.ValCodiceDb("4", "PROVA", "TABCOVE", "N", strDes))
+        amb.Esegui("INSERT INTO tabstab (codditt, tb_codstab, tb_desstab) VALUES ('PROVA', 1, 'Milano'), ('ALTRA', 2, 'Roma')")
+        Assert.True(amb.oLB.ValCodiceDb("1", "PROVA", "TABSTAB", "N", strDes))
+        Assert.Equal("Milano", strDes)
+        Assert.False(amb.oLB.ValCodiceDb("2", "PROVA", "TABSTAB", "N", strDes))
     End Sub
 
     <Fact>
@@ -152,7 +157,6 @@ Public Class TestC
     Public Sub TabellaDichiarataConPiuChiavi()
         Dim amb As New Ambiente
         Setting(amb, "BSTBCOVP", "-1")
-        Dichiara(amb, "'TABCOVP', 'tabcovp', 'tb_codcovp;tb_codpcon', 'tb_descovp', 'N;S', 'N', 'D', 'tb_'")
         amb.Esegui("INSERT INTO tabcovp (tb_codcovp, tb_codpcon, tb_descovp) VALUES (8, 'Standard-AZ', 'Banca AZ'), (7, 'Standard-PR', 'Cassa PR'), (7, 'Standard-AZ', 'Cassa AZ')")
         ' ValCodiceDb pairs the keys, in order, with the code and strFilter1.
         Dim strDes As String = ""
@@ -203,11 +207,15 @@ Public Class TestC
     <Fact>
     Public Sub TabelleTab_PerDittaSecondoOrdertbl()
         Dim amb As Ambiente = AmbienteTabcove()
+        ' The generic TAB declaration in place of tabcove's own.
+        amb.Esegui("DELETE FROM dalconf WHERE dl_nome = 'TABCOVE'", PRC)
+        Dichiara(amb, "'TAB', 'TAB', 'tb_cod', 'tb_des', 'N', 'S', 'D', 'tb_'")
         Dim ds As DataSet = Nothing
         Dim strDes As String = ""
         Assert.False(amb.oLB.ValCodiceDb("3", "ALTRA", "TABCOVE", "N", strDes))
         ' ordertbl, not the generic declaration, says whether a TAB table is per company.
         amb.Esegui("UPDATE ordertbl SET ot_perditta = 'N' WHERE ot_nometab = 'tabcove'")
+        amb.oApp.Db.dttOrderTbl = amb.Leggi("SELECT * FROM ordertbl")
         amb.oLB.LeggiTabellaSemplice("PROVA", "TABCOVE", ds)
         Assert.Equal(4, ds.Tables("TABCOVE").Rows.Count)
         Assert.True(amb.oLB.ValCodiceDb("3", "", "TABCOVE", "N", strDes))

@@ -189,18 +189,21 @@ Public Class TestD
     <Fact>
     Public Sub D10_IdIstanzaAziendaEProcessoConGiro()
         Dim amb As New Ambiente
-        amb.Esegui("INSERT INTO ordertbl (ot_nometab, ot_perditta, ot_instid) VALUES ('TTANCONF', 'S', 41)")
+        ' A new installation's work tables start from 0.
+        Assert.Equal(1, amb.oLB.GetTblInstId("TTKEYS", False))
+        Assert.Equal(2, amb.oLB.GetTblInstId("ttkeys", False))
+        amb.Esegui("UPDATE ordertbl SET ot_instid = 41 WHERE ot_nometab = 'ttanconf'")
         amb.Esegui("INSERT INTO ttanconf (instid, codditt, an_conto) VALUES (42, 'PROVA', 1), (42, 'PROVA', 2), (7, 'PROVA', 3), (1, 'PROVA', 4)")
         Assert.Equal(42, amb.oLB.GetTblInstId("TTANCONF", False))
         Assert.Equal("7,1", String.Join(",", amb.Leggi("SELECT instid FROM ttanconf ORDER BY an_conto").Rows.Cast(Of DataRow)().Select(Function(r) r(0).ToString)))
         Assert.Equal(42L, CLng(Valore(amb, "SELECT ot_instid FROM ordertbl WHERE ot_nometab = 'TTANCONF'")))
         ' After 1,000,000 the id wraps to 1, and the rows left under it are deleted.
-        amb.Esegui("UPDATE ordertbl SET ot_instid = 1000000")
+        amb.Esegui("UPDATE ordertbl SET ot_instid = 1000000 WHERE ot_nometab = 'ttanconf'")
         Assert.Equal(1, amb.oLB.GetTblInstId("ttanconf", False, amb.oCldBase.GetConnection(CLE__APP.DBTIPO.DBAZI)))
         Assert.Equal(1L, CLng(Valore(amb, "SELECT COUNT(*) FROM ttanconf")))
         Assert.True(amb.oLB.ResetTblInstId("TTANCONF", False, 7))
         Assert.Equal(0L, CLng(Valore(amb, "SELECT COUNT(*) FROM ttanconf")))
-        Assert.Equal(1L, CLng(Valore(amb, "SELECT ot_instid FROM ordertbl")))
+        Assert.Equal(1L, CLng(Valore(amb, "SELECT ot_instid FROM ordertbl WHERE ot_nometab = 'ttanconf'")))
         ' The process database keeps its own counter.
         amb.Esegui("CREATE TABLE ttprova (instid int, xx_dato varchar(10))", CLE__APP.DBTIPO.DBPRC)
         amb.Esegui("INSERT INTO ordertbl (ot_nometab, ot_perditta, ot_instid) VALUES ('TTPROVA', 'N', 5)", CLE__APP.DBTIPO.DBPRC)
@@ -209,7 +212,7 @@ Public Class TestD
         Assert.Equal(2L, CLng(Valore(amb, "SELECT COUNT(*) FROM ttprova", CLE__APP.DBTIPO.DBPRC)))
         Assert.True(amb.oLB.ResetTblInstId("TTPROVA", True, 3))
         Assert.Equal(0L, CLng(Valore(amb, "SELECT COUNT(*) FROM ttprova", CLE__APP.DBTIPO.DBPRC)))
-        Assert.Equal(1L, CLng(Valore(amb, "SELECT ot_instid FROM ordertbl")))
+        Assert.Equal(1L, CLng(Valore(amb, "SELECT ot_instid FROM ordertbl WHERE ot_nometab = 'ttanconf'")))
     End Sub
 
     <Fact>

@@ -128,8 +128,6 @@ Public Class TestF
         ' while 42 stays (no 142). A purchase debits tb_concova and credits tb_concovag.
         amb.Esegui("INSERT INTO regdir (rd_liv1, rd_liv2, rd_liv3, rd_diput, rd_dipaz, rd_diptdoc) VALUES ('BSVEPNFA', 'OPZIONI', '.', 'N', 'N', 'N')", CLE__APP.DBTIPO.DBPRC)
         amb.Esegui("INSERT INTO regprop (rp_liv1, rp_liv2, rp_liv3, rp_idut, rp_idaz, rp_idtdoc, rp_nomprop, rp_valprop) VALUES ('BSVEPNFA', 'OPZIONI', '.', ' ', ' ', ' ', 'UsaAggContropAnagra', '1')", CLE__APP.DBTIPO.DBPRC)
-        amb.Esegui("INSERT INTO dalconf (dl_nome, dl_nometab, dl_campichiave, dl_descampo, dl_tipocampichiave, dl_perditta, dl_db, dl_prefisso) VALUES ('TABCOVE', 'tabcove', 'tb_codcove', ' ', 'N', 'S', 'D', 'tb_')", CLE__APP.DBTIPO.DBPRC)
-        amb.oApp.DbAp.dttDalconf = amb.Leggi("SELECT * FROM dalconf", CLE__APP.DBTIPO.DBPRC)
         Testata(amb, "A", 6, 1, "10, 0, 4, 0")
         Assert.True(amb.oLB.ScriviPriana2DaTestmag("PROVA", "A", 2026, "A", 6, "15/03/2026", Nothing, 3, False, False, False))
         Assert.Equal("1 1 710 D 10 0 31; 1 2 810 A -10 0 31; 2 1 701 D 4 0 31; 2 2 801 A -4 0 31", Righe(amb, SelPriana))
