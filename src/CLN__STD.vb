@@ -94,10 +94,9 @@ Public Module CLN__STD
         Return Math.Round(dValue, nDec, MidpointRounding.AwayFromZero)
     End Function
 
-    ''' <summary>Rounds up, away from zero, to nDec decimals: any excess moves to the next unit.</summary>
+    ''' <summary>Rounds up, toward plus infinity, to nDec decimals: any excess moves to the next unit above.</summary>
     Public Function ArrDblEcc(dValue As Decimal, nDec As Integer) As Decimal
         Dim dFatt As Decimal = CDec(Math.Pow(10, nDec))
-        If dValue < 0 Then Return -Math.Ceiling(-dValue * dFatt) / dFatt
         Return Math.Ceiling(dValue * dFatt) / dFatt
     End Function
 

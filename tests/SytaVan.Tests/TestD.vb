@@ -54,6 +54,7 @@ Public Class TestD
         amb.oApp.oGvar.strTipoArrotondamentoIvaEuro = "E"
         Assert.Equal(2.21D, amb.oLB.CalcolaIva(10.01D, 22))
         Assert.Equal(22D, amb.oLB.CalcolaIva(100D, 22))
+        Assert.Equal(-22D, amb.oLB.CalcolaIva(-100D, 22))
         Assert.Equal(0D, amb.oLB.CalcolaIva(0D, 22))
         Dim dImponibile, dImposta As Decimal
         amb.oLB.Scorporo(122D, 22, dImponibile, dImposta)
