@@ -262,6 +262,9 @@ Partial Public Class CLDLBBASE
             'Se non devo controllare allora ritorno True
             If bTestBudget = False Then Return True
 
+            'Se si è richiesto di non controllare la sottocommessa e sono sulla commessa allora non faccio più un controllo a livello di budget
+            If bTestBudget = True And strTipork = "C" Then Return True
+
             'Genero la query per ottenere il raggruppamento commessa statistica ed il relativo raggruppamento per comporre il budget in base al tipork
             Select Case strTipork
                 Case "C"

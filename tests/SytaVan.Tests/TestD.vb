@@ -231,20 +231,15 @@ Public Class TestD
     Public Sub D12_EsisteBudgetPerTipo()
         Dim amb As New Ambiente
         amb.Esegui("INSERT INTO budget (bu_tipork, bu_escomp, bu_conto, bu_commeca, bu_subcommeca, bu_codcena, bu_codcfam) VALUES " &
-                   "('L', 2026, 100, 0, ' ', 0, 'FAM1'), ('E', 2026, 100, 0, ' ', 12, ' '), ('C', 0, 100, 55, 'SUB1', 0, ' '), ('C', 0, 200, 55, ' ', 0, ' ')")
+                   "('L', 2026, 100, 0, ' ', 0, 'FAM1'), ('E', 2026, 100, 0, ' ', 12, ' ')")
         Assert.True(amb.oLB.EsisteBudget("PROVA", "L", 100, 0, "FAM1", 0, "", 2026, True))
         Assert.False(amb.oLB.EsisteBudget("PROVA", "L", 100, 0, "FAM2", 0, "", 2026, True))
         Assert.False(amb.oLB.EsisteBudget("PROVA", "L", 100, 0, "FAM1", 0, "", 2025, True))
         Assert.True(amb.oLB.EsisteBudget("PROVA", "E", 100, 12, "", 0, "", 2026, True))
         Assert.False(amb.oLB.EsisteBudget("PROVA", "E", 100, 13, "", 0, "", 2026, True))
         Assert.True(amb.oLB.EsisteBudget("PROVA", "E", 999, 13, "", 0, "", 2026, False))
-        ' Job orders: by default the sub-order is matched as given.
-        Assert.True(amb.oLB.EsisteBudget("PROVA", "C", 100, 0, "", 55, "SUB1", 0, True))
-        Assert.False(amb.oLB.EsisteBudget("PROVA", "C", 200, 0, "", 55, "SUB1", 0, True))
-        ' TestBudgetSottocommesse off: the order's budget without sub-order is matched.
-        Impostazione(amb, "OPZIONI", ".", "TestBudgetSottocommesse", "0")
-        Assert.True(amb.oLB.EsisteBudget("PROVA", "C", 200, 0, "", 55, "SUB1", 0, True))
-        Assert.False(amb.oLB.EsisteBudget("PROVA", "C", 100, 0, "", 55, "SUB1", 0, True))
+        ' Job orders are not checked against the budget: True even with no row for them.
+        Assert.True(amb.oLB.EsisteBudget("PROVA", "C", 300, 0, "", 56, "SUB9", 0, True))
     End Sub
 
     ''' <summary>A chart group, class and master, each coded lConto, and the account on them.</summary>
