@@ -5,8 +5,8 @@
  * marshals those VB declarations (no CharSet) as char* strings in UTF-8, Integer as int, and
  * returns int; 0 means success. It really connects over TCP to host:port and writes one text line
  * per call: "LOGON <user> <password>" and "<trxCode> <params>" (for example "IMPORD #BATCH=123").
- * One connection per process, as the DLL's calls take no handle. Built by .ci/run with gcc into
- * libNPAccess.so, which Mono finds for "NPAccess.dll" on LD_LIBRARY_PATH.
+ * One connection per process, as the DLL's calls take no handle. Built with gcc by the test project
+ * (tests/SytaVan.Tests) into libNPAccess.so beside the library, where Mono finds it for "NPAccess.dll".
  */
 #include <netdb.h>
 #include <stdio.h>
