@@ -160,9 +160,9 @@ Partial Public Class CLDLBBASE
             dBaseWorkTasks = 0
             dBaseCostoTasks = 0
 
-            ' Recalculates the copied task against the executions of instance lIITtproesec,
-            ' leaving out execution lEsecidDaEscludere.
-            If Not AggTasksCompleteDao(strDitta, "TTPROESEC", lIITtproesec, "TTTASKS", lIItttasks, lCommeca, lTaskid, lEsecidDaEscludere, True, _
+            ' Recalculates the copied task against the executions of strNometabProesec (instance
+            ' lIITtproesec), leaving out execution lEsecidDaEscludere.
+            If Not AggTasksCompleteDao(strDitta, strNometabProesec, lIITtproesec, "TTTASKS", lIItttasks, lCommeca, lTaskid, lEsecidDaEscludere, True, _
                                         False, False, IntSetDate("31/12/2099"), Nothing, lTaskUidpadre, dBaseQutaTasks, dBaseWorkTasks, dBaseCostoTasks) Then
                 LegTasksCompleteDao = False
                 Exit Function

@@ -57,15 +57,18 @@ Public Class TestG
         Assert.Equal(New Decimal() {7.5D, 30, 670, 1000, 10, 40}, Residui(amb, "ttproesec", 3, 5, 10, 4, False, strGest))
         Assert.Equal("5", strGest)
         Assert.Equal(New Decimal() {1, 31, 1, 1000, 10, 40}, Residui(amb, "TTPROESEC", 3, 5, 10, 4, True, strGest))
-        ' Any other table: the task is copied into TTTASKS and its executions replayed; the R/S
-        ' variations raise the baselines.
-        Assert.Equal(New Decimal() {7.5D, 30, 670, 1020, 10.5D, 42}, Residui(amb, "PROESEB", 3, 5, 10, 4, False, strGest))
+        ' Any other table: the task is copied into TTTASKS and the executions of that table (here
+        ' instance 3's, in PROESEB) replayed; the R/S variations raise the baselines.
+        amb.Esegui("INSERT INTO proeseb (codditt, pes_commeca, pes_esecid, pes_taskid, pes_tipork, pes_segno, pes_qtaesec, pes_workesec, pes_costesec, pes_diffqta, pes_diffwork," &
+                   " pes_diffcost, pes_salcon, pes_data) SELECT codditt, pes_commeca, pes_esecid, pes_taskid, pes_tipork, pes_segno, pes_qtaesec, pes_workesec, pes_costesec," &
+                   " pes_diffqta, pes_diffwork, pes_diffcost, pes_salcon, pes_data FROM ttproesec WHERE instid = 3")
+        Assert.Equal(New Decimal() {7.5D, 30, 670, 1020, 10.5D, 42}, Residui(amb, "PROESEB", 0, 5, 10, 4, False, strGest))
         Dim dtt As DataTable = amb.Leggi("SELECT instid, tsk_actcost, tsk_remcost, tsk_ordcost, tsk_ordremcost, tsk_flevas FROM tttasks")
         Assert.Equal(1, dtt.Rows.Count)
         Assert.Equal(New Decimal() {5, 400, 670, 999, 1}, Enumerable.Range(0, 5).Select(Function(i) NTSCDec(dtt.Rows(0)(i))).ToArray)
         Assert.Equal("C", dtt.Rows(0)("tsk_flevas"))
         ' In order mode the order-remaining columns are read.
-        Assert.Equal(New Decimal() {1, 31, 1, 1020, 10.5D, 42}, Residui(amb, "PROESEB", 3, 5, 10, 4, True, strGest))
+        Assert.Equal(New Decimal() {1, 31, 1, 1020, 10.5D, 42}, Residui(amb, "PROESEB", 0, 5, 10, 4, True, strGest))
     End Sub
 
     <Fact>
@@ -113,8 +116,8 @@ Public Class TestG
                                      New Decimal() {0, 32, 700, 1000, 0, 40}, New Decimal() {8, 32, 700, 1000, 10, 40}}
         For nModo As Integer = 1 To 5
             Task(amb, 20 + nModo, 0, nModo.ToString, 1000, 10, 40)
-            Esec(amb, "TTPROESEC", 3, nModo, 20 + nModo, "M", 1, 2, 8, 300, 0, 0, 0)
-            Assert.Equal(attesi(nModo - 1), Residui(amb, "PROESEB", 3, 5, 20 + nModo, 0, False, strGest))
+            Esec(amb, "PROESEB", 0, nModo, 20 + nModo, "M", 1, 2, 8, 300, 0, 0, 0)
+            Assert.Equal(attesi(nModo - 1), Residui(amb, "PROESEB", 0, 5, 20 + nModo, 0, False, strGest))
         Next
         ' Group 'F': the parent's baseline less the executions of all its children (in PROESEB).
         Task(amb, 30, 0, "5", 2000, 20, 80)
@@ -124,9 +127,10 @@ Public Class TestG
         Esec(amb, "PROESEB", 0, 12, 32, "R", 1, 2, 5, 200, 1, 2, 30)
         Assert.Equal(New Decimal() {16, 67, 1580, 2030, 21, 82}, Residui(amb, "PROESEB", 0, 5, 31, 0, False, strGest))
         Assert.Equal(New Decimal() {21, 82, 2030, 2030, 21, 82}, Residui(amb, "PROESEB", 0, 5, 31, 0, True, strGest))
-        ' A parent in mode 2 gives only the cost; hours and quantity stay the task's own.
+        ' A parent in mode 2 gives only the cost; hours and quantity stay the task's own, less its
+        ' execution 11.
         amb.Esegui("UPDATE tasks SET tsk_gestcost = '2' WHERE tsk_taskid = 30")
-        Assert.Equal(New Decimal() {1, 1, 1580, 2030, 2, 3}, Residui(amb, "PROESEB", 0, 5, 31, 0, False, strGest))
+        Assert.Equal(New Decimal() {-2, -9, 1580, 2030, 2, 3}, Residui(amb, "PROESEB", 0, 5, 31, 0, False, strGest))
         ' A missing task or parent gives False; the procedure path has no row and throws.
         Dim bOk As Boolean
         Task(amb, 33, 99, "5", 100, 1, 1, "F")
