@@ -125,14 +125,13 @@ Partial Public Class CLDLBBASE
                         , CostoTotaleRimanente, CostoTotaleProgrammato, CostoTotaleDifferenza, CostoIndirettoTotale, CostoIndirettoEffettivo, CostoIndirettoProgrammato, RicavoDefinitivoPrevisto, RicavoDefinitivoEffettivo, RicavoDefinitivoRimanente, RicavoDefinitivoDifferenza _
                         , RicavoAccontoPrevisto, RicavoAccontoEffettivo, RicavoAccontoRimanente, RicavoAccontoDifferenza, strDitta, dbConn)
 
+                        ' The agreed price counts only for a recalculated row, so the markup below
+                        ' compares the agreed prices and the costs of the same rows.
+                        dPrezzoconcordatocommessa += CLN__STD.NTSCDec(.Item("pre_przconc"))
                     End If
 
                     dCostototalecommessa += CostoTotale
                     dPrezzototalecommessa += Prezzototale
-                    ' The agreed price is added for every row, whether or not it was recalculated.
-                    ' The markup below therefore compares all agreed prices against the costs of
-                    ' the recalculated rows only.
-                    dPrezzoconcordatocommessa += CLN__STD.NTSCDec(.Item("pre_przconc"))
                     dCostoeffettivocommessa += CostoEffettivo
                     dCostorimanentecommessa += CostoRimanente
                     dCostoprogrammatocommessa += CostoProgrammato

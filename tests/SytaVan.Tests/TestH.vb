@@ -176,9 +176,10 @@ Public Class TestH
         dtr = Preventivo(amb, 2)
         Assert.Equal(New Decimal() {500, 550, 20, 600, 200}, {Dec(dtr("pre_costotot")), Dec(dtr("pre_prztot")), Dec(dtr("pre_ricar")), Dec(dtr("pre_basefattdef")), Dec(dtr("pre_actfattdef"))})
         Assert.True(IsDBNull(Preventivo(amb, 3)("pre_costotot")))
-        ' Job: cost 1500, price 1750; markup from every agreed price (2100) against that cost = 40.
+        ' Job: cost 1500, price 1750; markup from the agreed prices of 1 and 2 (1800) against that
+        ' cost = 20.
         dtr = Preventivo(amb, 999999999)
-        Assert.Equal(New Decimal() {1500, 1750, 40, 150, 600, 200}, {Dec(dtr("pre_costotot")), Dec(dtr("pre_prztot")), Dec(dtr("pre_ricar")), Dec(dtr("pre_actcost")), Dec(dtr("pre_basefattdef")), Dec(dtr("pre_actfattdef"))})
+        Assert.Equal(New Decimal() {1500, 1750, 20, 150, 600, 200}, {Dec(dtr("pre_costotot")), Dec(dtr("pre_prztot")), Dec(dtr("pre_ricar")), Dec(dtr("pre_actcost")), Dec(dtr("pre_basefattdef")), Dec(dtr("pre_actfattdef"))})
         ' The chapters were refreshed first.
         dtr = Riga(amb, "SELECT * FROM tasks WHERE tsk_taskid = 1")
         Assert.Equal(New Decimal() {1000, 1200}, {Dec(dtr("tsk_basecost")), Dec(dtr("tsk_baseprz"))})
