@@ -140,25 +140,13 @@ Partial Public Class CLDLBBASE
             For Each dtr As DataRow In dttOut.Select("xx_operat1 <> '' OR xx_operat2 <> '' OR xx_operat3 <> '' OR xx_operat4 <> '' OR xx_operat5 <> '' OR xx_operat6 <> '' OR xx_operat7 <> '' OR xx_operat8 <> ''")
 
 
-                ' The divisor counts the main operator plus slots 1 to 4. Slot 2 counts only when
-                ' slot 1 is set, and slot 4 only when slot 3 is set. Slots 5 to 8 get their own
-                ' row but never add to the divisor. Example: with slots 1, 2 and 3 set, i = 4, so
-                ' a ca_temppr of 120 becomes 30 on the original row and on each of its three
-                ' copies.
+                ' The divisor counts the main operator plus every slot that gets its own row
+                ' below. Example: with slots 1, 2 and 3 set, i = 4, so a ca_temppr of 120 becomes
+                ' 30 on the original row and on each of its three copies.
                 i = 1
-                If NTSCStr(dtr("xx_operat1")) <> "" Then
-                    i = i + 1
-                    If NTSCStr(dtr("xx_operat2")) <> "" Then
-                        i = i + 1
-                    End If
-
-                End If
-                If NTSCStr(dtr("xx_operat3")) <> "" Then
-                    i = i + 1
-                    If NTSCStr(dtr("xx_operat4")) <> "" Then
-                        i = i + 1
-                    End If
-                End If
+                For nSlot As Integer = 1 To 8
+                    If NTSCStr(dtr("xx_operat" & nSlot)).Trim <> "" Then i = i + 1
+                Next
 
                 ' Both durations are divided before any copy is made, so every copy carries the
                 ' value that is already split.

@@ -106,9 +106,9 @@ Public Class TestH
         Dim dtt As DataTable = Nothing
         Assert.True(amb.oLB.GetDataAgendaSTD("PROVA", "2026-03-01", "2026-03-31", "mario", True, True, True, False, dtt))
         ' Activity 10 (90 minutes, slots 1 and 3) gives one row per operator with a third each;
-        ' 11 has mario in slot 2 only, which does not count in the divisor; 20 is planned in
-        ' March, 21 executed in March; 12 is in April, 13 unconfirmed, 22 cancelled, 23-24 luigi's.
-        Assert.Equal("10:anna:30:D 10:luigi:30:D 10:mario:30:D 11:luigi:60:E 11:mario:60:E 14:mario:0:E 20:mario:45:D 21:mario:30:E",
+        ' 11 has mario in slot 2 only, a half each; 20 is planned in March, 21 executed in March;
+        ' 12 is in April, 13 unconfirmed, 22 cancelled, 23-24 luigi's.
+        Assert.Equal("10:anna:30:D 10:luigi:30:D 10:mario:30:D 11:luigi:30:E 11:mario:30:E 14:mario:0:E 20:mario:45:D 21:mario:30:E",
                      Elenco(dtt))
         Dim dtr As DataRow = dtt.Select("ca_codcrac = 10 AND xx_operat = 'anna'")(0)
         Assert.Equal("nota10", NTSCStr(dtr("ca_note")))
@@ -132,7 +132,7 @@ Public Class TestH
         ' The same list from the agenda: not the user alone, so the visibility rule still drops
         ' luigi's action 23.
         Assert.True(amb.oLB.GetDataAgendaSTD("PROVA", "2026-03-01", "2026-03-31", "'mario', 'luigi'", True, True, True, True, dtt))
-        Assert.Equal("10:anna:30:D 10:luigi:30:D 10:mario:30:D 11:luigi:60:E 11:mario:60:E 14:mario:0:E 20:mario:45:D 21:mario:30:E 22:mario:15:A",
+        Assert.Equal("10:anna:30:D 10:luigi:30:D 10:mario:30:D 11:luigi:30:E 11:mario:30:E 14:mario:0:E 20:mario:45:D 21:mario:30:E 22:mario:15:A",
                      Elenco(dtt))
         amb.Esegui("DROP TABLE cractopp")
         Dim ex As NTSException = Assert.Throws(Of NTSException)(Function() amb.oLB.GetDataAgendaSTD("PROVA", "2026-03-01", "2026-03-31", "mario", True, True, True, True, dtt))
