@@ -223,7 +223,7 @@ Partial Public Class CLDLBBASE
                                 CDblSQL(NTSCDec(rsServiziDoc.Item("at_qtapr"))) & ", " & CDblSQL(NTSCDec(rsServiziDoc.Item("at_qtaes"))) & ", " & _
                                 CDblSQL(NTSCDec(rsServiziDoc.Item("at_tempattpr"))) & ", " & CDblSQL(NTSCDec(rsServiziDoc.Item("at_tempesepr"))) & ", " & _
                                 CDataOraSQL(NTSCDate(rsServiziDoc.Item("at_dtpianini"))) & ", " & _
-                                CDataOraSQL(NTSCDate(rsServiziDoc.Item("at_dtrichini"))) & ")"
+                                CDataOraSQL(NTSCDate(rsServiziDoc.Item("at_dtpianfin"))) & ")"
 
                         oCldBase.Execute(strSQL, CLE__APP.DBTIPO.DBAZI, dbConn)
                     Next rsServiziDoc

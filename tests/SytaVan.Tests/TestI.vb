@@ -70,9 +70,9 @@ Public Class TestI
         Tab(ds, "CORPOIMP", "ec_tiporkor ec_annoor ec_serieor ec_numordor ec_rigaor ec_netpid ec_codart ec_fase ec_magaz ec_riga ec_quant ec_quaeva ec_dtpianfin",
             {"H", 2026, "A", 7, 1, "", "ACC", 0, 2, 1, 20D, 0D, New Date(2026, 5, 15)},
             {"H", 2026, "A", 7, 1, "Y26A0000000070002", "VIT", 3, 2, 2, 40D, 5D, New Date(2026, 5, 15)})
-        Tab(ds, "ATTIVIT", "at_tipork at_anno at_serie at_numord at_riga at_fase at_netpid xx_codlavo at_qtapr at_qtaes at_tempattpr at_tempesepr at_dtpianini at_dtrichini",
-            {"H", 2026, "A", 7, 1, 10, "", "Taglio", 10D, 0D, 1.5D, 3D, New Date(2026, 5, 11), New Date(2026, 5, 12)},
-            {"H", 2026, "A", 7, 1, 20, "", "Saldatura", 10D, 0D, 0.5D, 2D, New Date(2026, 5, 13), New Date(2026, 5, 14)})
+        Tab(ds, "ATTIVIT", "at_tipork at_anno at_serie at_numord at_riga at_fase at_netpid xx_codlavo at_qtapr at_qtaes at_tempattpr at_tempesepr at_dtpianini at_dtrichini at_dtpianfin",
+            {"H", 2026, "A", 7, 1, 10, "", "Taglio", 10D, 0D, 1.5D, 3D, New Date(2026, 5, 11), New Date(2026, 5, 12), New Date(2026, 5, 16)},
+            {"H", 2026, "A", 7, 1, 20, "", "Saldatura", 10D, 0D, 0.5D, 2D, New Date(2026, 5, 13), New Date(2026, 5, 14), New Date(2026, 5, 18)})
         Tab(ds, "ASSRIS", "as_tipork as_anno as_serie as_numord as_riga as_fase as_codcent",
             {"H", 2026, "A", 7, 1, 10, 5}, {"H", 2026, "A", 7, 1, 10, 6})
         Dim dbConn As DbConnection = Nothing
@@ -91,6 +91,9 @@ Public Class TestI
         ' One job per phase; the first resource assignment gives the centre, none gives 0.
         Assert.Equal("H26A0000000070001|INS|10|Taglio|5|1.5|3 ; H26A0000000070001|INS|20|Saldatura|0|0.5|2",
                      Righe(amb.Leggi("SELECT * FROM NETPRO.DBO.fxjobs ORDER BY foperatn"), "forder", "faction", "foperatn", "fdescr", "fasswrkcnt", "fmacsettime", "fmacwrktime"))
+        ' A job is planned from the phase's planned start to its planned end.
+        Assert.Equal({New Date(2026, 5, 11), New Date(2026, 5, 16), New Date(2026, 5, 13), New Date(2026, 5, 18)},
+                     amb.Leggi("SELECT fplstdate, fplduedate FROM NETPRO.DBO.fxjobs ORDER BY foperatn").Rows.Cast(Of DataRow).SelectMany(Function(r) r.ItemArray.Select(Function(v) NTSCDate(v))))
         Assert.Equal("H26A0000000070001|INS|0|ACC|2|1|20 ; Y26A0000000070002|INS|0|VIT.3|2|2|40",
                      Righe(amb.Leggi("SELECT * FROM NETPRO.DBO.fxdemands ORDER BY fsequence"), "forder", "faction", "foperatn", "fpnumb", "fstorage", "fsequence", "frqqty"))
         Dim dttBatch As DataTable = amb.Leggi("SELECT * FROM NETPRO.DBO.fxbatches")
