@@ -117,7 +117,7 @@ Partial Public Class CLDLBBASE
                                 j = nPos2 + 2
                             Else
                                 If InStr(j, strSqlwhere, ",") <> 0 Then
-                                    xArWhere(nKey) = Mid(strSqlwhere, j, InStr(j + 1, strSqlwhere, ",") - j)
+                                    xArWhere(nKey) = Mid(strSqlwhere, j, InStr(j, strSqlwhere, ",") - j)
                                     j = InStr(j, strSqlwhere, ",") + 1
                                 Else
                                     xArWhere(nKey) = Mid(strSqlwhere, j)
@@ -165,7 +165,7 @@ Partial Public Class CLDLBBASE
                                 j = cPos + 2
                             Else
                                 If InStr(j, strSqlwhere, ",") <> 0 Then
-                                    xArWhere(nKey) = Mid(strSqlwhere, j, InStr(j + 1, strSqlwhere, ",") - j)
+                                    xArWhere(nKey) = Mid(strSqlwhere, j, InStr(j, strSqlwhere, ",") - j)
                                     j = InStr(j, strSqlwhere, ",") + 1
                                 Else
                                     xArWhere(nKey) = Mid(strSqlwhere, j)
@@ -184,6 +184,9 @@ Partial Public Class CLDLBBASE
                             QKeyLog = "SELECT TOP 1 " & NTSCStr(dRowAppo.Item("cb_sqlselect")) & " FROM " & dRowAppo.Item("cb_nomtab").ToString & " WHERE "
                             For nIndexCampiKey = 0 To xArCodici.Length - 1
                                 If xArCodici(nIndexCampiKey) <> "" Then
+                                    ' A key with no value in strSqlwhere leaves the record unknown:
+                                    ' nothing is read.
+                                    If xArWhere(nIndexCampiKey) = "" Then QKeyLog = "" : Exit For
                                     QKeyLog = QKeyLog & IIf(nIndexCampiKey <> 0, " AND ", "").ToString & xArCodici(nIndexCampiKey).ToString & " = " & xArWhere(nIndexCampiKey).ToString
                                 End If
                             Next
@@ -201,6 +204,9 @@ Partial Public Class CLDLBBASE
                             QKeyLog = "SELECT TOP 1 * FROM " & strNomtab & " WHERE "
                             For nIndexCampiKey = 0 To xArCodici.Length - 1
                                 If xArCodici(nIndexCampiKey) <> "" Then
+                                    ' A key with no value in strSqlwhere leaves the record unknown:
+                                    ' nothing is read.
+                                    If xArWhere(nIndexCampiKey) = "" Then QKeyLog = "" : Exit For
                                     QKeyLog = QKeyLog & IIf(nIndexCampiKey <> 0, " AND ", "").ToString & xArCodici(nIndexCampiKey).ToString & " = " & xArWhere(nIndexCampiKey).ToString
                                 End If
                             Next
@@ -309,6 +315,7 @@ Partial Public Class CLDLBBASE
                 ' per ciascuna elemento secondario...
                 dRowAppo = dtbForeignDb.Rows(nXProgr)
                 strKeyLog = ""
+                xArCodici = Nothing
 
                 If NTSCStr(dRowAppo.Item("cb_sqlselect")) <> "" And NTSCStr(dRowAppo.Item("cb_descaselect")) <> "" And _
                         NTSCStr(dRowAppo.Item("cb_sqlkey")) <> "" Then
@@ -351,9 +358,11 @@ Partial Public Class CLDLBBASE
                     For nIndexCampiKey = 0 To xArCodici.Length - 1
                         ' Keys with an empty value are left out of the WHERE clause.
                         If xArWhere(nIndexCampiKey) <> "" Then
-                            QKeyLog = QKeyLog & IIf(nIndexCampiKey <> 0, " AND ", "").ToString & xArCodici(nIndexCampiKey).ToString & " = " & xArWhere(nIndexCampiKey).ToString
+                            QKeyLog = QKeyLog & IIf(QKeyLog.EndsWith(" WHERE "), "", " AND ").ToString & xArCodici(nIndexCampiKey).ToString & " = " & xArWhere(nIndexCampiKey).ToString
                         End If
                     Next
+                    ' With no key value at all, no secondary record is read.
+                    If QKeyLog.EndsWith(" WHERE ") Then QKeyLog = ""
                 Else
                     QKeyLog = ""
                 End If

@@ -294,6 +294,12 @@ Public Class TestC
         Assert.Equal("1|PROVA|BSANAGRA|ANAGRA|S|Modifica cliente|mario|BSANAGRA|M|'PROVA',101|Ragione sociale = Rossi§Tipo = C§|0;" &
                      "2|PROVA|BSANAGRA|destdiv|N|Modifica cliente|mario|BSANAGRA|M|'PROVA',101|Destinazione = 1§Nome = Sede§|1;" &
                      "3|PROVA|BSANAGRA|destdiv|N|Modifica cliente|mario|BSANAGRA|M|'PROVA',101|Destinazione = 2§Nome = Magazzino§|1", Righe(dtt))
+        ' With no company value the primary record is not read, and the destinations are read by
+        ' the account alone; with no value at all, only the primary row is written.
+        Assert.True(amb.oLB.ScriviActLog("PROVA", "BSANAGRA", "BSANAGRA", "ANAGRA", ",101", "M", "D", "Senza ditta", False))
+        Assert.True(amb.oLB.ScriviActLog("PROVA", "BSANAGRA", "BSANAGRA", "ANAGRA", "", "M", "D", "Senza chiave", False))
+        Assert.Equal("4|ANAGRA||0;5|destdiv|Destinazione = 1§Nome = Sede§|4;6|destdiv|Destinazione = 2§Nome = Magazzino§|4;7|ANAGRA||0",
+                     Righe(amb.Leggi("SELECT al_progr, al_nomtab, al_dati, al_progrpadr FROM actlog WHERE al_progr > 3 ORDER BY al_progr")))
         Assert.Equal(0, amb.Leggi("SELECT * FROM actlog", PRC).Rows.Count)
     End Sub
 
