@@ -371,10 +371,12 @@ Partial Public Class CLDLBBASE
                                 ' values. A nullable column whose text is empty gets the literal
                                 ' null instead, but still keeps its place in the list.
                                 Case "System.String"
-                                    ' The lookup uses the mapped table name and the column name in
-                                    ' its original case. This lets the work tables TESTA, TESTAC
-                                    ' and CORPO find the entries of their real tables.
-                                    If oApp.DTTNvarchar.Select("tabella = '" & strTableName & "' AND colonna = '" & dtcColonna.ColumnName & "'").Length > 0 Then
+                                    ' The lookup uses the mapped table name and the physical
+                                    ' column name that GetQueryInsertField writes. This lets the
+                                    ' work tables TESTA, TESTAC and CORPO and the views find the
+                                    ' entries of their real tables.
+                                    Dim strCampoDb As String = If(dtrRows IsNot Nothing AndAlso dtrRows.Length > 0, dtrRows(0).Item("database").ToString, If(strColonna.Substring(0, nAliasPrefixLength) = strAliasPrefissoCampo, strPrefissoCampo & strColonna.Substring(nAliasPrefixLength), strColonna))
+                                    If oApp.DTTNvarchar.Select("tabella = '" & strTableName & "' AND colonna = '" & strCampoDb & "'").Length > 0 Then
                                         ' A match means the column is listed as nvarchar, so the
                                         ' literal gets the N prefix to keep Unicode text.
                                         strFields.Append("N" & CStrSQL(dtrRiga.Item(dtcColonna.ColumnName)))

@@ -107,7 +107,7 @@ Partial Public Class CLDLBBASE
                                                 Dim strDataType As String = .DataType.ToString
                                                 Select Case strDataType
                                                     Case "System.String"
-                                                        If oApp.DTTNvarchar.Select("tabella = '" & strTmpTableName & "' AND colonna = '" & .ColumnName & "'").Length > 0 Then
+                                                        If oApp.DTTNvarchar.Select("tabella = '" & strTmpTableName & "' AND colonna = '" & strTmpCampo & "'").Length > 0 Then
                                                             strSQL.Append("N" & CStrSQL(dtrRiga(.ColumnName)))
                                                         Else
                                                             strSQL.Append(CStrSQL(dtrRiga(.ColumnName)))

@@ -50,6 +50,10 @@ Public Class TestA
         ' A column listed as nvarchar gets the N prefix.
         amb.oApp.DTTNvarchar.Rows.Add("TABPROV", "tb_desprov")
         Assert.Contains("N'L''uno'", amb.oLB.GetQueryInsertValue(dtt, dtr, "tb_"))
+        ' A view's column is looked up under the physical name it is written to.
+        amb.oApp.DTTNvarchar.Rows.Add("TABPROV", "tb_vero")
+        Assert.Equal(" ( 'PROVA', N'x' ) ", amb.oLB.GetQueryInsertValue(dtt, dtr, "tb_", "", "xx_", dttAlias))
+        Assert.Equal("codditt = 'PROVA', tb_vero = N'x'", amb.oLB.GetQueryUpdate(dtt, dtr, "tb_", "", "xx_", dttAlias).Trim)
         Assert.False(amb.oLB.EsclusioneDefault("getdate()"))
     End Sub
 
