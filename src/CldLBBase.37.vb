@@ -45,11 +45,15 @@ Partial Public Class CLDLBBASE
             strMessPwd = GetSettingBus("Opzioni", ".", ".", "MESPWD_" & strDitta, "<password>", " ", "<password>").Trim
 
             If strMessUser = "" Then Return True
-            ' NPLogOff and NPClose are reached only when both connect and logon return 0.
+            ' NPLogOff is reached only when both connect and logon return 0; a connection whose
+            ' logon fails is closed.
             rc = NPConnect(strMessHost, NTSCInt(lMessPort))
             If rc <> 0 Then Return True
             rc = NPLogOn(strMessUser, strMessPwd)
-            If rc <> 0 Then Return True
+            If rc <> 0 Then
+                NPClose()
+                Return True
+            End If
             ' Only "ORD" sends the IMPORD command. Any other operation code sends IMPORT with the
             ' same batch parameter.
             If strOperaz = "ORD" Then
