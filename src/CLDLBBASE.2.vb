@@ -104,7 +104,7 @@ Partial Public Class CLDLBBASE
             dtsTabAnaz.Dispose()
             Return bMultiDitta
         Catch ex As Exception
-            Throw New ArgumentException
+            Throw New NTSException(CLN__STD.GestError(ex, Me, strSQL, oApp.InfoError))
         End Try
 
     End Function
