@@ -48,7 +48,7 @@ Partial Public Class CLDLBBASE
                      " anagra.an_latitud = anagen.ag_latitud, anagra.an_longitud = anagen.ag_longitud " & _
                      " FROM anagra, anagen " & _
                      " WHERE anagra.an_codanag = anagen.ag_codanag And anagra.an_codanag = " & lCodanag.ToString & strAddWhere
-            oCldBase.Execute(strSQL, CLE__APP.DBTIPO.CLIENTE, dbConn)
+            oCldBase.Execute(strSQL, CLE__APP.DBTIPO.DBAZI, dbConn)
 
             ' This and the insert below carry no origin filter, so the originating customer's own
             ' addresses are refreshed too. Rows match on company, account and address code.
@@ -69,7 +69,7 @@ Partial Public Class CLDLBBASE
                        " AND anagra.an_codanag = destgen.dd_codanag " & _
                        " AND destdiv.dd_coddest = destgen.dd_coddest " & _
                        " AND anagra.an_codanag = " & lCodanag
-            oCldBase.Execute(strSQL, CLE__APP.DBTIPO.CLIENTE, dbConn)
+            oCldBase.Execute(strSQL, CLE__APP.DBTIPO.DBAZI, dbConn)
 
             ' Adds only the shared addresses the account does not have yet. Zone, agents and
             ' carriers start at 0, and DISTINCT keeps one row per company, account and address.
@@ -86,7 +86,7 @@ Partial Public Class CLDLBBASE
                        " FROM destgen inner join anagra on destgen.dd_codanag = anagra.an_codanag " & _
                        " WHERE dd_codanag = " & lCodanag.ToString & _
                        " AND dd_coddest NOT IN (SELECT dd_coddest FROM destdiv WHERE codditt = anagra.codditt AND dd_conto = an_conto AND destdiv.dd_coddest = destgen.dd_coddest)"
-            oCldBase.Execute(strSQL, CLE__APP.DBTIPO.CLIENTE, dbConn)
+            oCldBase.Execute(strSQL, CLE__APP.DBTIPO.DBAZI, dbConn)
             Return True
 
         Catch ex As Exception
@@ -131,7 +131,7 @@ Partial Public Class CLDLBBASE
                     " WHERE tabanaz.tb_azcodanag = anagen.ag_codanag " & _
                     " And tabanaz.tb_azcodanag = " & lCodanag.ToString & strAddWhere
 
-            oCldBase.Execute(strSQL, CLE__APP.DBTIPO.CLIENTE, dbConn)
+            oCldBase.Execute(strSQL, CLE__APP.DBTIPO.DBAZI, dbConn)
 
             ' No origin filter here: unit rows of every company linked to lCodanag, including the
             ' originating one, are refreshed when their address code matches.
@@ -151,7 +151,7 @@ Partial Public Class CLDLBBASE
                        " AND anazul.ul_coddest = destgen.dd_coddest " & _
                        " AND tabanaz.tb_azcodanag = destgen.dd_codanag " & _
                        " And tabanaz.tb_azcodanag = " & lCodanag
-            oCldBase.Execute(strSQL, CLE__APP.DBTIPO.CLIENTE, dbConn)
+            oCldBase.Execute(strSQL, CLE__APP.DBTIPO.DBAZI, dbConn)
 
             ' Adds the shared addresses missing from each linked company's units, one row per
             ' company and address code.
@@ -168,7 +168,7 @@ Partial Public Class CLDLBBASE
                        " WHERE dd_codanag = " & lCodanag.ToString & _
                        " AND dd_coddest NOT IN (SELECT ul_coddest FROM anazul " & _
                        " WHERE anazul.codditt = tabanaz.codditt AND anazul.ul_coddest = destgen.dd_coddest)"
-            oCldBase.Execute(strSQL, CLE__APP.DBTIPO.CLIENTE, dbConn)
+            oCldBase.Execute(strSQL, CLE__APP.DBTIPO.DBAZI, dbConn)
             Return True
 
         Catch ex As Exception
@@ -196,7 +196,7 @@ Partial Public Class CLDLBBASE
                         " FROM (destdiv INNER JOIN anagra ON destdiv.codditt = anagra.codditt AND destdiv.dd_conto = anagra.an_conto) " & _
                         " INNER JOIN leads ON anagra.codditt = leads.codditt AND anagra.an_conto = leads.le_conto" & _
                         " WHERE an_tipo <> 'S' AND dd_codlead = 0 AND le_coddest = 0 AND an_codanag = " & lCodanag.ToString
-            dtAnagen = oCldBase.OpenRecordset(strSQL, CLE__APP.DBTIPO.CLIENTE, dbConn)
+            dtAnagen = oCldBase.OpenRecordset(strSQL, CLE__APP.DBTIPO.DBAZI, dbConn)
 
             If dtAnagen.Rows.Count > 0 Then
 
@@ -204,7 +204,7 @@ Partial Public Class CLDLBBASE
                 ' of type 'L' are added for new leads only if the table already holds at least one
                 ' such row.
                 strSQL = "SELECT TOP 1 ax_tipork FROM anaext WHERE ax_tipork = 'L'"
-                dtAnaext = oCldBase.OpenRecordset(strSQL, CLE__APP.DBTIPO.CLIENTE, dbConn)
+                dtAnaext = oCldBase.OpenRecordset(strSQL, CLE__APP.DBTIPO.DBAZI, dbConn)
                 If dtAnaext.Rows.Count > 0 Then bAnaext = True
                 dtAnaext.Clear()
 
@@ -220,18 +220,18 @@ Partial Public Class CLDLBBASE
                 ' so the dd_codlead = 0 filter above will not select it again on a later call.
                 strSQL = "UPDATE destdiv SET dd_codlead = " & iCodLead.ToString & " WHERE codditt = " & CStrSQL(dtAnagen.Rows(i)("codditt")) & " AND dd_conto = " & NTSCInt(dtAnagen.Rows(i)("dd_conto")).ToString & _
                             " AND dd_coddest = " & NTSCInt(dtAnagen.Rows(i)("dd_coddest")).ToString
-                oCldBase.Execute(strSQL, CLE__APP.DBTIPO.CLIENTE, dbConn)
+                oCldBase.Execute(strSQL, CLE__APP.DBTIPO.DBAZI, dbConn)
 
                 ''Modifica del 02-12-2011: aggiunto utente predefinito per la visualizzazione e la modifica lead e opportunità
                 strSQL = "SELECT opcr_codlead FROM acclead WHERE codditt = " & CStrSQL(dtAnagen.Rows(i)("codditt")) & " AND opcr_codlead = " & iCodLead
                 ' The access row is written only if the lead has none yet. The user comes from the
                 ' UtentePredefinitoCrm setting, default "Admin", with both access flags set to
                 ' 'S'.
-                If oCldBase.OpenRecordset(strSQL, CLE__APP.DBTIPO.CLIENTE, dbConn).Rows.Count = 0 Then
+                If oCldBase.OpenRecordset(strSQL, CLE__APP.DBTIPO.DBAZI, dbConn).Rows.Count = 0 Then
                     strSQL = "INSERT INTO acclead (codditt, opcr_codlead, opcr_opnome, opcr_crmmod, opcr_crmvis) VALUES (" & _
                             CStrSQL(dtAnagen.Rows(i)("codditt")) & ", " & iCodLead & ", " & _
                             CStrSQL(GetSettingBus("BS--CLIE", "OPZIONI", ".", "UtentePredefinitoCrm", "Admin", " ", "Admin")) & ", 'S', 'S')"
-                    oCldBase.Execute(strSQL, CLE__APP.DBTIPO.CLIENTE, dbConn)
+                    oCldBase.Execute(strSQL, CLE__APP.DBTIPO.DBAZI, dbConn)
                 End If
 
                 ' Only the name, account, address and le_opinc are set here. The address update at
@@ -240,7 +240,7 @@ Partial Public Class CLDLBBASE
                             " VALUES (" & CStrSQL(dtAnagen.Rows(i)("codditt").ToString) & ", " & iCodLead.ToString & ", " & _
                             CStrSQL(dtAnagen.Rows(i)("an_descr1").ToString) & ", " & NTSCInt(dtAnagen.Rows(i)("dd_conto")).ToString & ", " & _
                             NTSCInt(dtAnagen.Rows(i)("dd_coddest")).ToString & ", " & NTSCInt(dtAnagen.Rows(i)("le_opinc")).ToString & ") "
-                oCldBase.Execute(strSQL, CLE__APP.DBTIPO.CLIENTE, dbConn)
+                oCldBase.Execute(strSQL, CLE__APP.DBTIPO.DBAZI, dbConn)
 
                 If bAnaext Then
                     ' The row is tied to the lead only; account and address are 0, article and
@@ -249,7 +249,7 @@ Partial Public Class CLDLBBASE
                     strSQL = "INSERT INTO anaext (codditt, ax_conto, ax_coddest, ax_codlead, ax_tipork, ax_codart, ax_matric, ax_ultagg, ax_opnome) " & _
                             " VALUES (" & CStrSQL(dtAnagen.Rows(i)("codditt").ToString) & ", 0, 0, " & iCodLead.ToString & ", " & _
                             "'L', ' ', ' ', getdate(), " & CStrSQL(oApp.User.Nome) & ") "
-                    oCldBase.Execute(strSQL, CLE__APP.DBTIPO.CLIENTE, dbConn)
+                    oCldBase.Execute(strSQL, CLE__APP.DBTIPO.DBAZI, dbConn)
                 End If
 
             Next
@@ -267,7 +267,7 @@ Partial Public Class CLDLBBASE
                      "le_latitud = an_latitud, le_longitud = an_longitud, le_servdtua = " & CDataOraSQL(Me.DataGMT) & _
                        " FROM anagra INNER JOIN leads ON anagra.codditt = leads.codditt AND anagra.an_conto = leads.le_conto" & _
                        " WHERE anagra.an_codanag = " & lCodanag.ToString & " AND anagra.an_tipo = 'C' AND leads.le_coddest = 0 AND anagra.an_conto <> 0"
-            oCldBase.Execute(strSQL, CLE__APP.DBTIPO.CLIENTE, dbConn)
+            oCldBase.Execute(strSQL, CLE__APP.DBTIPO.DBAZI, dbConn)
 
             ' Refreshes address-level leads of 'C' accounts. A null name becomes a single space
             ' and the second name keeps its first 30 characters, so a 40-character value is cut
@@ -280,7 +280,7 @@ Partial Public Class CLDLBBASE
                       " FROM (destdiv INNER JOIN leads ON destdiv.codditt = leads.codditt AND destdiv.dd_conto = leads.le_conto AND destdiv.dd_coddest = leads.le_coddest) " & _
                       " INNER JOIN anagra ON anagra.codditt = destdiv.codditt AND anagra.an_conto = destdiv.dd_conto " & _
                       " WHERE anagra.an_codanag = " & lCodanag.ToString & " AND anagra.an_tipo = 'C' AND anagra.an_conto <> 0"
-            oCldBase.Execute(strSQL, CLE__APP.DBTIPO.CLIENTE, dbConn)
+            oCldBase.Execute(strSQL, CLE__APP.DBTIPO.DBAZI, dbConn)
 
             Return True
 
@@ -322,7 +322,7 @@ Partial Public Class CLDLBBASE
                         "FROM anagra INNER JOIN tabpcon ON anagra.an_codpcon = tabpcon.tb_codpcon " &
                         "WHERE codditt IN ( " & strFiltrodittegruppo & " ) "
             ' Runs with no caller connection, unlike the synchronisation methods above.
-            oCldBase.Execute(strSQL, CLE__APP.DBTIPO.CLIENTE, Nothing)
+            oCldBase.Execute(strSQL, CLE__APP.DBTIPO.DBAZI, Nothing)
 
             'aggiorniamo voci automatiche (se necessario) dal sottoconto
             strSQL = "UPDATE ttanconf " &
@@ -340,7 +340,7 @@ Partial Public Class CLDLBBASE
                         "FROM (ttanconf INNER JOIN anagpc ON ttanconf.an_funzion = anagpc.pc_conto AND ttanconf.an_pdcbase = anagpc.pc_codpcon) " &
                         "INNER JOIN anagra ON ttanconf.codditt = anagra.codditt AND ttanconf.an_conto = anagra.an_conto " &
                         "WHERE ttanconf.codditt IN ( " & strFiltrodittegruppo & " ) And ttanconf.an_funzion <> 0 And instid = " & INSTID.ToString
-            oCldBase.Execute(strSQL, CLE__APP.DBTIPO.CLIENTE, Nothing)
+            oCldBase.Execute(strSQL, CLE__APP.DBTIPO.DBAZI, Nothing)
 
             Return True
 

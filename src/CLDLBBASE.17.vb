@@ -87,7 +87,7 @@ Partial Public Class CLDLBBASE
             ' Clearing this instid first is required. Both the min(ke_progr) read and the two
             ' PRIANA2 inserts select by instid, so leftover rows would be numbered and posted
             ' again.
-            oCldBase.Execute(strSQL, DBTIPO.Database, dbConn)
+            oCldBase.Execute(strSQL, DBTIPO.DBAZI, dbConn)
 
             '***
             '*** in prima battuta cerco l'esercizio della data documento e verifico
@@ -97,7 +97,7 @@ Partial Public Class CLDLBBASE
                         "WHERE codditt = " & CStrSQL(strDitta) & " AND " & _
                         "tb_dtineser <= " & CDataSQL(strDatdoc) & " AND " & _
                         "tb_dtfieser >= " & CDataSQL(strDatdoc)
-            Rec = oCldBase.OpenRecordset(strSQL, DBTIPO.Database, dbConn)
+            Rec = oCldBase.OpenRecordset(strSQL, DBTIPO.DBAZI, dbConn)
             ' No fiscal year contains the document date. The caller's earlier check already logs
             ' this, so the function returns True without a log.
             If Rec.Rows.Count = 0 Then
@@ -176,7 +176,7 @@ Partial Public Class CLDLBBASE
             ' ke_conto the contra account, ke_lead the cost code, ke_datreg the document date,
             ' ke_olprogr the customer, and ke_numrata the plant. Rows with zero quantity and zero
             ' value are left out.
-            nNumRigaScritte = oCldBase.Execute(strSQL, DBTIPO.Database, dbConn)
+            nNumRigaScritte = oCldBase.Execute(strSQL, DBTIPO.DBAZI, dbConn)
             ' With no qualifying rows, no protocol numbers are reserved and no PRIANA2 lines are
             ' written.
             If nNumRigaScritte > 0 Then ' ci sono righe da marchiare
@@ -186,7 +186,7 @@ Partial Public Class CLDLBBASE
                 strSQL = "SELECT min(ke_progr) as progr FROM ttkeys " & _
                                 "WHERE codditt = " & CStrSQL(strDitta) & " AND " & _
                                 "instid = " & lIITtkeys
-                Rec = oCldBase.OpenRecordset(strSQL, DBTIPO.Database, dbConn)
+                Rec = oCldBase.OpenRecordset(strSQL, DBTIPO.DBAZI, dbConn)
                 ' A row always comes back here because the insert above wrote at least one. This
                 ' minimum is the base that maps each ke_progr onto a reserved number.
                 nProgrTtkey = NTSCInt(Rec.Rows(0).Item("progr"))
@@ -205,7 +205,7 @@ Partial Public Class CLDLBBASE
                                 nLubNuma + nNumRigaScritte & _
                             " WHERE codditt = " & CStrSQL(strDitta) & _
                                 " AND tb_numtipo = '" & "PX" & "'"
-                oCldBase.Execute(strSQL, DBTIPO.Database, dbConn)
+                oCldBase.Execute(strSQL, DBTIPO.DBAZI, dbConn)
 
                 '***
                 '*** 1 riga        conto sulle movmag, dare
@@ -260,7 +260,7 @@ Partial Public Class CLDLBBASE
                 ' mm_valore 50 with ke_vers -1 gives importo -50 and importoda 50. Quantity and
                 ' unit are filled only when the cost code's tb_dqta or tb_aqta flag allows that
                 ' side. For "U" rows, dates, article and phase come from the linked row mmT.
-                oCldBase.Execute(strSQL, DBTIPO.Database, dbConn)
+                oCldBase.Execute(strSQL, DBTIPO.DBAZI, dbConn)
                 '***
                 '*** 2 riga        conto di contropartita movmag, avere
                 '***
@@ -309,13 +309,13 @@ Partial Public Class CLDLBBASE
                 ' This is the contra-account line, joined through ke_conto. It mirrors the line
                 ' above with ke_vers negated, so every protocol number balances to zero. Unlike
                 ' the first line, article and phase are always taken from the row itself.
-                oCldBase.Execute(strSQL, DBTIPO.Database, dbConn)
+                oCldBase.Execute(strSQL, DBTIPO.DBAZI, dbConn)
 
                 ' The range passed here is exactly the block reserved above. Example: 100 to 102
                 ' for 3 rows.
                 strSQL = "bussp_aggpria2comp " & CStrSQL(strDitta) & ", " & _
                             nLubNuma.ToString & ", " & (nLubNuma + nNumRigaScritte - 1).ToString & ", " & TrovaNdec(0)
-                oCldBase.Execute(strSQL, DBTIPO.Database, dbConn)
+                oCldBase.Execute(strSQL, DBTIPO.DBAZI, dbConn)
 
             End If
 

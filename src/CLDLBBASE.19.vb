@@ -49,7 +49,7 @@ Partial Public Class CLDLBBASE
                              " AND tm_anno = " & nAnno & _
                              " AND tm_serie = " & CStrSQL(strSerie) & _
                              " AND tm_numdoc = " & lNumdoc
-                oRs = oCldBase.OpenRecordset(strSQL, DBTIPO.base, dbConn)
+                oRs = oCldBase.OpenRecordset(strSQL, DBTIPO.DBAZI, dbConn)
                 ' Only the first matching row is used. With no row, lAggControp stays 0, which
                 ' leaves codes unchanged.
                 If oRs.Rows.Count > 0 Then lAggControp = NTSCInt(oRs.Rows(0)("an_agcontrop"))
@@ -67,14 +67,14 @@ Partial Public Class CLDLBBASE
             End If
             ' The loop reads Rows(0) without a count check, so a settings row with code 1 must
             ' exist.
-            oRs = oCldBase.OpenRecordset(strSQL, DBTIPO.base, dbConn)
+            oRs = oCldBase.OpenRecordset(strSQL, DBTIPO.DBAZI, dbConn)
 
             ' Both PRIANA2 inserts read every ttkeys row for this company and instid, so rows left
             ' from an earlier run must go before staging.
             strSQL = "DELETE FROM ttkeys" & _
                      " WHERE codditt = " & CStrSQL(strDitta) & _
                        " AND instid = " & lIITtkeys
-            Call oCldBase.Execute(strSQL, DBTIPO.base, dbConn)
+            Call oCldBase.Execute(strSQL, DBTIPO.DBAZI, dbConn)
 
             ' Indexes follow the footer charge slots. Only 0, 1, 2 and 7 are posted here.
             For nIndexCod = 0 To 7
@@ -118,7 +118,7 @@ Partial Public Class CLDLBBASE
                           " FROM tabcove LEFT JOIN anagra ON tabcove.codditt = anagra.codditt AND tabcove.tb_concove = anagra.an_conto " & _
                          " WHERE tabcove.codditt = " & CStrSQL(strDitta) & _
                            " AND tb_codcove = " & nConto
-                oRsTemp = oCldBase.OpenRecordset(strSQL, DBTIPO.base, dbConn)
+                oRsTemp = oCldBase.OpenRecordset(strSQL, DBTIPO.DBAZI, dbConn)
 
                 If oRsTemp.Rows.Count > 0 Then
                     ' A charge is staged when tb_concove is 0 and tb_concova is set, or when
@@ -177,7 +177,7 @@ Partial Public Class CLDLBBASE
                         oRsTemp.Clear()
                         ' lRecs sums the rows staged over all slots and sizes the block of numbers
                         ' reserved below.
-                        lRecs += oCldBase.Execute(strSQL, DBTIPO.base, dbConn)
+                        lRecs += oCldBase.Execute(strSQL, DBTIPO.DBAZI, dbConn)
                     End If
                 End If
 
@@ -193,7 +193,7 @@ ProssimoCove:
                           " FROM ttkeys" & _
                           " WHERE codditt = " & CStrSQL(strDitta) & _
                             " AND instid = " & lIITtkeys
-                oRs = oCldBase.OpenRecordset(strSQL, DBTIPO.base, dbConn)
+                oRs = oCldBase.OpenRecordset(strSQL, DBTIPO.DBAZI, dbConn)
                 ' Rebasing on the min maps the staged rows onto the reserved block, starting at
                 ' lNumupgrprog.
                 lProgrMIN = NTSCInt(oRs.Rows(0)("progr"))
@@ -208,7 +208,7 @@ ProssimoCove:
                 strSQL = "UPDATE tabnuma SET tb_numprog = " & lNumupgrprog + lRecs & _
                           " WHERE codditt = " & CStrSQL(strDitta) & _
                             " AND tb_numtipo = 'PX'"
-                Call oCldBase.Execute(strSQL, DBTIPO.base, dbConn)
+                Call oCldBase.Execute(strSQL, DBTIPO.DBAZI, dbConn)
 
                 'Scrittura delle linee di prima nota di analitica su PriAna
                 strSQL = "INSERT INTO PRIANA2 " & _
@@ -246,7 +246,7 @@ ProssimoCove:
                 ' Sales give rigarg 2, 'A' and a negated amount, pointing at rigarg 1. Purchases
                 ' give rigarg 1, 'D' and a positive amount, pointing at rigarg 2. Example: sales
                 ' stamp duty of 50 gives pa2_importo -50 and pa2_importoda 50.
-                Call oCldBase.Execute(strSQL, DBTIPO.base, dbConn)
+                Call oCldBase.Execute(strSQL, DBTIPO.DBAZI, dbConn)
 
                 strSQL = "INSERT INTO PRIANA2 " & _
                         "(codditt, pa2_progr, pa2_rigarg, pa2_escomp, pa2_conto, pa2_codcena, " & _
@@ -282,7 +282,7 @@ ProssimoCove:
                 ' Counter line of the pair, on the account carried in ke_conto (tb_concovag). It
                 ' shares the same progr, with rigarg, side and sign swapped, so both lines point
                 ' at each other through pa2_idrigacontrop.
-                Call oCldBase.Execute(strSQL, DBTIPO.base, dbConn)
+                Call oCldBase.Execute(strSQL, DBTIPO.DBAZI, dbConn)
             End If
             Return True
 

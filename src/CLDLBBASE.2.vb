@@ -12,9 +12,9 @@ Partial Public Class CLDLBBASE
             strSQL = "SELECT top 0 * FROM " & strTabella
 
             If bArcproc Then
-                dttOut = oCldBase.OpenRecordset(strSQL, CLE__APP.DBTIPO.PROC, dbConn)
+                dttOut = oCldBase.OpenRecordset(strSQL, CLE__APP.DBTIPO.DBPRC, dbConn)
             Else
-                dttOut = oCldBase.OpenRecordset(strSQL, CLE__APP.DBTIPO.DB, dbConn)
+                dttOut = oCldBase.OpenRecordset(strSQL, CLE__APP.DBTIPO.DBAZI, dbConn)
             End If
             ' TableName is always upper case, whatever casing the caller passes.
             dttOut.TableName = strTabella.ToUpper
@@ -56,10 +56,10 @@ Partial Public Class CLDLBBASE
                         Return False
                     End If
                 Else
-                    dtsPerDitta = oCldBase.OpenRecordset(strSQL, CLE__APP.DBTIPO.DB, strNomeTabella, , dbConn)
+                    dtsPerDitta = oCldBase.OpenRecordset(strSQL, CLE__APP.DBTIPO.DBAZI, strNomeTabella, , dbConn)
                 End If
             Else
-                dtsPerDitta = oCldBase.OpenRecordset(strSQL, CLE__APP.DBTIPO.PROC, strNomeTabella, , dbConn)
+                dtsPerDitta = oCldBase.OpenRecordset(strSQL, CLE__APP.DBTIPO.DBPRC, strNomeTabella, , dbConn)
             End If
             If dtsPerDitta.Tables(strNomeTabella).Rows.Count = 0 Then Return False
 
@@ -85,7 +85,7 @@ Partial Public Class CLDLBBASE
                 dtsTabAnaz.Tables.Add(oApp.DSShared.Tables("TABANAZ").Copy)
             Else
                 strSQL = "SELECT codditt FROM tabanaz"
-                dtsTabAnaz = oCldBase.OpenRecordset(strSQL, CLE__APP.DBTIPO.DB, "TABANAZ")
+                dtsTabAnaz = oCldBase.OpenRecordset(strSQL, CLE__APP.DBTIPO.DBAZI, "TABANAZ")
             End If
             ' Zero rows means one company, with its code taken from oApp.Ditta. One row means one
             ' company, with its code read from codditt. More rows means several companies, and

@@ -32,7 +32,7 @@ Partial Public Class CLDLBBASE
             If Not lEsecidDaEscludere = 0 Then
                 sSQL = sSQL & " and pes_esecid <> " & lEsecidDaEscludere & " "
             End If
-            dt = oCldBase.OpenRecordset(sSQL, CLE__APP.DBTIPO.DBAZIENDA, dbConn)
+            dt = oCldBase.OpenRecordset(sSQL, CLE__APP.DBTIPO.DBAZI, dbConn)
             For Each r In dt.Rows
                 ' Each execution is updated before its values are added. AggTasksDao returns
                 ' True or throws, so the False branch below never runs: on the first failure the

@@ -43,7 +43,7 @@ Partial Public Class CLDLBBASE
                 strSQL = strSQL & " and instid = " & lIIin
             End If
 
-            Tb = oCldBase.OpenRecordset(strSQL, CLE__APP.DBTIPO.DEFAULT, dbConn)
+            Tb = oCldBase.OpenRecordset(strSQL, CLE__APP.DBTIPO.DBAZI, dbConn)
 
             ' A missing report raises an error here. The Catch below wraps it again, and the task
             ' is not touched.
@@ -57,7 +57,7 @@ Partial Public Class CLDLBBASE
             & " and tsk_taskid = " & Tb.Rows(0).Item("pes_taskid").ToString()
             If lIIout <> 0 Then strSQL = strSQL & " and instid = " & lIIout
 
-            TbTask = oCldBase.OpenRecordset(strSQL, CLE__APP.DBTIPO.DEFAULT, dbConn)
+            TbTask = oCldBase.OpenRecordset(strSQL, CLE__APP.DBTIPO.DBAZI, dbConn)
 
             ' The task must exist under the same job and the taskid carried by the report.
             If TbTask.Rows.Count = 0 Then
@@ -342,7 +342,7 @@ Partial Public Class CLDLBBASE
             ' Without an instance id, every row matching company, job and task gets these values.
             If lIIout <> 0 Then strSQL = strSQL & " AND instid = " & lIIout
 
-            oCldBase.Execute(strSQL, CLE__APP.DBTIPO.DEFAULT, dbConn)
+            oCldBase.Execute(strSQL, CLE__APP.DBTIPO.DBAZI, dbConn)
 
             TbTask.Clear()
             Tb.Clear()

@@ -67,7 +67,7 @@ Partial Public Class CLDLBBASE
             ' An instance id of 0 means no instid filter, so rows of any instance can match.
             If lInstidin <> 0 Then strSQL &= " and instid = " & lInstidin & " "
 
-            dtsObj = oCldBase.OpenRecordset(strSQL, CLE__APP.DBTIPO.DBI, dbConn)
+            dtsObj = oCldBase.OpenRecordset(strSQL, CLE__APP.DBTIPO.DBAZI, dbConn)
 
             ' When no row matches, the function returns False. Only the description and darave
             ' outputs are emptied here and on the early returns above. strTipoTask, strGestcost,
@@ -118,7 +118,7 @@ Partial Public Class CLDLBBASE
 
         Try
             strSQL = "SELECT tsk_uidpadre from TASKS where codditt = " & CStrSQL(strDitta) & " And tsk_commeca = " & lCommeca & " and tsk_taskid = " & lTaskid
-            dtsObj = oCldBase.OpenRecordset(strSQL, CLE__APP.DBTIPO.DBI, Nothing)
+            dtsObj = oCldBase.OpenRecordset(strSQL, CLE__APP.DBTIPO.DBAZI, Nothing)
             If dtsObj.Rows.Count > 0 Then
                 lPadressid = CLN__STD.NTSCInt(dtsObj.Rows(0).Item("tsk_uidpadre"))
             End If
@@ -129,7 +129,7 @@ Partial Public Class CLDLBBASE
             ' with tsk_uidpadre 3 returns tsk_gestcost of task 3.
             If lPadressid <> 0 Then
                 strSQL = "SELECT tsk_gestcost from TASKS WHERE codditt = " & CStrSQL(strDitta) & " And tsk_commeca=" & lCommeca & " and tsk_taskid=" & lPadressid
-                dtsObj = oCldBase.OpenRecordset(strSQL, CLE__APP.DBTIPO.DBI, Nothing)
+                dtsObj = oCldBase.OpenRecordset(strSQL, CLE__APP.DBTIPO.DBAZI, Nothing)
                 If dtsObj.Rows.Count > 0 Then
                     strGestCost = NTSCStr(dtsObj.Rows(0).Item("tsk_gestcost"))
                 End If
@@ -162,7 +162,7 @@ Partial Public Class CLDLBBASE
 
             strSQL = _
             "SELECT tsk_taskid FROM TASKS WHERE codditt = " & CLN__STD.CStrSQL(strDitta) & " and tsk_commeca = " & lCommeca & " and tsk_taskid = " & lTaskID
-            dtsObj = Me.oCldBase.OpenRecordset(strSQL, CLE__APP.DBTIPO.DBI, Nothing)
+            dtsObj = Me.oCldBase.OpenRecordset(strSQL, CLE__APP.DBTIPO.DBAZI, Nothing)
 
             ' Only existence is checked, and any number of matching rows counts as found.
             If dtsObj.Rows.Count > 0 Then
@@ -209,7 +209,7 @@ Partial Public Class CLDLBBASE
             strSQL = "SELECT tsk_uidpadre FROM tasks WHERE codditt = " & CStrSQL(strDitta) & _
                     " And tsk_commeca = " & lCommeca & _
                     " and tsk_taskid = " & lTaskid
-            dtsObj = oCldBase.OpenRecordset(strSQL, CLE__APP.DBTIPO.DBI, dbConn)
+            dtsObj = oCldBase.OpenRecordset(strSQL, CLE__APP.DBTIPO.DBAZI, dbConn)
             ' If the task itself is not found, the parent stays 0. The sibling query then looks at
             ' tasks whose tsk_uidpadre is 0.
             If dtsObj.Rows.Count > 0 Then
@@ -224,7 +224,7 @@ Partial Public Class CLDLBBASE
                     " and tsk_uidpadre = " & lTaskidPadre & _
                     " and tsk_taskid <> " & lTaskid & _
                     " ORDER BY tsk_taskid"
-            dtsObj = oCldBase.OpenRecordset(strSQL, CLE__APP.DBTIPO.DBI, dbConn)
+            dtsObj = oCldBase.OpenRecordset(strSQL, CLE__APP.DBTIPO.DBAZI, dbConn)
             ' With no sibling, the result is True with an empty message. Finally still clears the
             ' tables.
             If dtsObj.Rows.Count = 0 Then
@@ -404,7 +404,7 @@ Partial Public Class CLDLBBASE
                     " And tttasks.tsk_commeca = tasks.tsk_commeca " & _
                     " And tttasks.tsk_taskid = tasks.tsk_taskid)"
 
-                    lRighetttasks = oCldBase.Execute(strSQL, CLE__APP.DBTIPO.DBI, dbConn)
+                    lRighetttasks = oCldBase.Execute(strSQL, CLE__APP.DBTIPO.DBAZI, dbConn)
 
                     ' A result of 0 means the row was already there, and 1 means it was copied.
                     ' Any other count stops the loop with an error message.
@@ -448,7 +448,7 @@ Partial Public Class CLDLBBASE
                         " and tsk_commeca = " & lCommeca & _
                         " and tsk_taskid = " & rowScorriFigli("tsk_taskid").ToString()
 
-                    dtsTasksTTTasks = oCldBase.OpenRecordset(strSQL, CLE__APP.DBTIPO.DBI, dbConn)
+                    dtsTasksTTTasks = oCldBase.OpenRecordset(strSQL, CLE__APP.DBTIPO.DBAZI, dbConn)
 
                     ' When the task row is not found in the work table, nothing is appended and
                     ' the task is not reported.

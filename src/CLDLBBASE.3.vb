@@ -104,7 +104,7 @@ Partial Public Class CLDLBBASE
                     strFiltroCondSql = "tb_numsmel = " & CDblSQL(strCodice) & " AND tb_codsmel = " & CStrSQL(strFilter1) & " AND codditt = " & CStrSQL(strCodditt)
 
 #Region "Aziendali"
-                ' bPerAzi sends the query to the installation database (TAZI) and skips the shared
+                ' bPerAzi sends the query to the process database (DBPRC) and skips the shared
                 ' cache.
                 Case "ABI"
                     bPerAzi = True
@@ -390,7 +390,7 @@ Partial Public Class CLDLBBASE
                 strQuery = "SELECT * FROM " & strNomeTab & " WHERE " & strFiltroCondSql
             End If
             If bPerAzi Then
-                rsRecordset = oCldBase.OpenRecordset(strQuery, CLE__APP.DBTIPO.TAZI, strNomeTab, Nothing, dbConn)
+                rsRecordset = oCldBase.OpenRecordset(strQuery, CLE__APP.DBTIPO.DBPRC, strNomeTab, Nothing, dbConn)
             Else
                 ' The shared cache is used only when it is enabled, no connection is passed and
                 ' the table is cached under its upper-case name. A caller that supplies its own
@@ -418,7 +418,7 @@ Partial Public Class CLDLBBASE
                         Return True
                     End If
                 Else
-                    rsRecordset = oCldBase.OpenRecordset(strQuery, CLE__APP.DBTIPO.DBDI, strNomeTab, Nothing, dbConn)
+                    rsRecordset = oCldBase.OpenRecordset(strQuery, CLE__APP.DBTIPO.DBAZI, strNomeTab, Nothing, dbConn)
                 End If
             End If
             ' The result is read under the table name passed to OpenRecordset.

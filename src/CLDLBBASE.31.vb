@@ -51,7 +51,7 @@ Partial Public Class CLDLBBASE
             ' sibling sums gathered from rows sorted before them, and the group check expects a
             ' group's children to come right after its summary row.
             sQuery = sQuery & " ORDER BY tsk_posiz0, tsk_uid0, tsk_posiz1, tsk_uid1, tsk_posiz2, tsk_uid2, tsk_posiz3, tsk_uid3 "
-            dsTasks = oCldBase.OpenRecordset(sQuery, CLE__APP.DBTIPO.BASE, "TASKS")
+            dsTasks = oCldBase.OpenRecordset(sQuery, CLE__APP.DBTIPO.DBAZI, "TASKS")
 
             ' With no rows, the totals stay at the values passed in and are still written.
             If dsTasks.Tables("TASKS").Rows.Count <> 0 Then
@@ -139,7 +139,7 @@ Partial Public Class CLDLBBASE
                                             sQuery = sQuery & " ORDER BY tsk_posiz0, tsk_uid0, tsk_posiz1, tsk_uid1, tsk_posiz2, tsk_uid2, tsk_posiz3, tsk_uid3"
 
                                     End Select
-                                    dsTasks1 = oCldBase.OpenRecordset(sQuery, CLE__APP.DBTIPO.BASE, "TASKS")
+                                    dsTasks1 = oCldBase.OpenRecordset(sQuery, CLE__APP.DBTIPO.DBAZI, "TASKS")
                                     dPercRic = 0
                                     j = 0
                                     ' Walks the level list from the top and stops at this task's
@@ -427,7 +427,7 @@ Partial Public Class CLDLBBASE
                 sQuery = sQuery & " and instid = " & lInstidTTprevent
             End If
 
-            oCldBase.Execute(sQuery, CLE__APP.DBTIPO.BASE)
+            oCldBase.Execute(sQuery, CLE__APP.DBTIPO.DBAZI)
 
             Return True
         Catch ex As Exception

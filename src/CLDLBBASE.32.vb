@@ -55,7 +55,7 @@ Partial Public Class CLDLBBASE
             ' task. The branch tracking above and the preceding-row sum below both depend on
             ' this order, so the same ORDER BY must be used in every query here.
             sSQL = sSQL & " ORDER BY tsk_posiz0, tsk_uid0, tsk_posiz1, tsk_uid1, tsk_posiz2, tsk_uid2, tsk_posiz3, tsk_uid3"
-            oDS = oCldBase.OpenRecordset(sSQL, DBTIPO.APERTURA, "TASKS", Nothing, dbConn)
+            oDS = oCldBase.OpenRecordset(sSQL, DBTIPO.DBAZI, "TASKS", Nothing, dbConn)
 
             ' Under Option Strict Off the row count acts as a Boolean. With no rows the totals
             ' stay at the passed values, and the quote is still updated with them.
@@ -141,7 +141,7 @@ Partial Public Class CLDLBBASE
                                         sSQL = sSQL & IIf(lInstidTTTasks0 <> 0, " AND instid = " & lInstidTTTasks0, "").ToString
                                         sSQL = sSQL & " ORDER BY tsk_posiz0, tsk_uid0, tsk_posiz1, tsk_uid1, tsk_posiz2, tsk_uid2, tsk_posiz3, tsk_uid3"
                                 End Select
-                                oDS1 = oCldBase.OpenRecordset(sSQL, DBTIPO.APERTURA, "TASKS", Nothing, dbConn)
+                                oDS1 = oCldBase.OpenRecordset(sSQL, DBTIPO.DBAZI, "TASKS", Nothing, dbConn)
                                 'ESEGUO IL CICLO PER CONTROLLARE SE ESISTONO I TERMINI DI LAVORAZIONE ASSOCIATI AL RAMO
                                 dPercpr = 0
                                 J = 0
@@ -419,7 +419,7 @@ Partial Public Class CLDLBBASE
             sSQL = sSQL & " AND pre_varid = " & nVar
             ' The instid filter applies only to the header table, as in the task queries.
             sSQL = sSQL & IIf(lInstidTTprevent <> 0, " AND instid = " & lInstidTTprevent, "").ToString
-            oCldBase.Execute(sSQL, DBTIPO.APERTURA, dbConn)
+            oCldBase.Execute(sSQL, DBTIPO.DBAZI, dbConn)
 
             EseguiRicalcolo = True
 

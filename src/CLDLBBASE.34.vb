@@ -82,7 +82,7 @@ Partial Public Class CLDLBBASE
                    IIf(lInstidTTTasks0 <> 0, " AND tttasks.instid = " & lInstidTTTasks0, "").ToString &
                    IIf(lInstidTTprevent <> 0, " AND ttprevent.instid = " & lInstidTTprevent, "").ToString
 
-      rstTaskPadri = oCldBase.OpenRecordset(strSQLTask, CLE__APP.DBTIPO.ODBC, "TASKS", , dbConn)
+      rstTaskPadri = oCldBase.OpenRecordset(strSQLTask, CLE__APP.DBTIPO.DBAZI, "TASKS", , dbConn)
       bFlevasPadreS = IIf(strFlevas = "S", True, False)
       bFlevasPadreQ = IIf(strFlevas = "Q", True, False)
       bOrdFlevasPadreS = IIf(strOrdFlevas = "S", True, False)
@@ -102,7 +102,7 @@ Partial Public Class CLDLBBASE
                        " AND tsk_uidpadre = " & NTSCInt(rstTaskPadri.Tables("TASKS").Rows(l)("tsk_taskid")) & " AND pre_stato <> '5'" &
                        IIf(lInstidTTTasks0 <> 0, " AND tttasks.instid = " & lInstidTTTasks0, "").ToString &
                        IIf(lInstidTTprevent <> 0, " AND ttprevent.instid = " & lInstidTTprevent, "").ToString
-          rstTaskFigli = oCldBase.OpenRecordset(strSQLTask, CLE__APP.DBTIPO.ODBC, "TASKS", , dbConn)
+          rstTaskFigli = oCldBase.OpenRecordset(strSQLTask, CLE__APP.DBTIPO.DBAZI, "TASKS", , dbConn)
 
           ' A child's stored values count only while it has no children. Otherwise they are
           ' replaced by the values derived from its children.
@@ -124,7 +124,7 @@ Partial Public Class CLDLBBASE
                            IIf(lInstidTTTasks0 <> 0, " AND tttasks.instid = " & lInstidTTTasks0, "").ToString &
                            IIf(lInstidTTprevent <> 0, " AND ttprevent.instid = " & lInstidTTprevent, "").ToString
 
-              rstTaskFigliDiTaskFig = oCldBase.OpenRecordset(strSQLTask, CLE__APP.DBTIPO.ODBC, "TASKS", , dbConn)
+              rstTaskFigliDiTaskFig = oCldBase.OpenRecordset(strSQLTask, CLE__APP.DBTIPO.DBAZI, "TASKS", , dbConn)
 
               bFlevasS = IIf(NTSCStr(rstTaskFigli.Tables("TASKS").Rows(k)("tsk_flevas")) = "S", True, False)
               bFlevasQ = IIf(NTSCStr(rstTaskFigli.Tables("TASKS").Rows(k)("tsk_flevas")) = "Q", True, False)

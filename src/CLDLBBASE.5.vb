@@ -269,7 +269,7 @@ Partial Public Class CLDLBBASE
                 End Select
             End If
 
-            dsOut = oCldBase.OpenRecordset(strSQL, IIf(drwSql(0)("dl_db").ToString() = "D", CLE__APP.DBTIPO.DB_DITTA, CLE__APP.DBTIPO.DB_APPL), strNomeTabella, Nothing, Nothing)
+            dsOut = oCldBase.OpenRecordset(strSQL, IIf(drwSql(0)("dl_db").ToString() = "D", CLE__APP.DBTIPO.DBAZI, CLE__APP.DBTIPO.DBPRC), strNomeTabella, Nothing, Nothing)
 
             Return True
 

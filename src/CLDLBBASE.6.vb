@@ -168,9 +168,9 @@ Partial Public Class CLDLBBASE
                 If bPerDitta = True Or strCampiChiave.Length > 0 Then strQuery = strQuery.Substring(0, strQuery.Length - 4)
 
                 strSQL = strQuery
-                ' Writes go to DBDIZ when dl_db is "D" and to DBDIP otherwise. The activity log
+                ' Writes go to DBAZI when dl_db is "D" and to DBPRC otherwise. The activity log
                 ' flag follows the same rule.
-                oCldBase.Execute(strSQL, CType(IIf(strLetteraClie = "D", CLE__APP.DBTIPO.DBDIZ, CLE__APP.DBTIPO.DBDIP), CLE__APP.DBTIPO), dbConn)
+                oCldBase.Execute(strSQL, CType(IIf(strLetteraClie = "D", CLE__APP.DBTIPO.DBAZI, CLE__APP.DBTIPO.DBPRC), CLE__APP.DBTIPO), dbConn)
                 If Not oScriptE Is Nothing Then
                     oScriptE.Exec("ScriviTabellaSemplice_DELETE", oApp, Me, drDaModif(j))
                 End If
@@ -193,7 +193,7 @@ Partial Public Class CLDLBBASE
                 strValori = GetQueryInsertValue(dttTable, drDaModif(j), strPrefisso, "")
 
                 strSQL = strQuery & " VALUES " & strValori
-                oCldBase.Execute(strSQL, CType(IIf(strLetteraClie = "D", CLE__APP.DBTIPO.DBDIZ, CLE__APP.DBTIPO.DBDIP), CLE__APP.DBTIPO), dbConn)
+                oCldBase.Execute(strSQL, CType(IIf(strLetteraClie = "D", CLE__APP.DBTIPO.DBAZI, CLE__APP.DBTIPO.DBPRC), CLE__APP.DBTIPO), dbConn)
                 If Not oScriptE Is Nothing Then
                     oScriptE.Exec("ScriviTabellaSemplice_INSERT", oApp, Me, drDaModif(j))
                 End If
@@ -258,7 +258,7 @@ Partial Public Class CLDLBBASE
                 If bPerDitta = True Or strCampiChiave.Length > 0 Then strQuery = strQuery.Substring(0, strQuery.Length - 4)
 
                 strSQL = strQuery
-                oCldBase.Execute(strSQL, CType(IIf(strLetteraClie = "D", CLE__APP.DBTIPO.DBDIZ, CLE__APP.DBTIPO.DBDIP), CLE__APP.DBTIPO), dbConn)
+                oCldBase.Execute(strSQL, CType(IIf(strLetteraClie = "D", CLE__APP.DBTIPO.DBAZI, CLE__APP.DBTIPO.DBPRC), CLE__APP.DBTIPO), dbConn)
                 If Not oScriptE Is Nothing Then
                     oScriptE.Exec("ScriviTabellaSemplice_UPDATE", oApp, Me, drDaModif(j))
                 End If

@@ -56,7 +56,7 @@ Partial Public Class CLDLBBASE
                       & CStrSQL(IIf(strNomtab = "", " ", strNomtab)) & " AND cb_tabprim = 'S'"
 
 
-            dtbForeignDb = oCldBase.OpenRecordset(QKeyLog, DBTIPO.APP)
+            dtbForeignDb = oCldBase.OpenRecordset(QKeyLog, DBTIPO.DBPRC)
 
             ' For type "E" the primary entry is discarded, so the description lookup is skipped
             ' and al_dati stays empty.
@@ -227,12 +227,12 @@ Partial Public Class CLDLBBASE
                     ' through that transaction's connection.
                     If Not fLocale Then
                         If oCldBase.IsInTrans = True Then
-                            dtbForeignDb = oCldBase.OpenRecordset(QKeyLog, DBTIPO.PUBBLICO, oCldBase.traDb.Connection)
+                            dtbForeignDb = oCldBase.OpenRecordset(QKeyLog, DBTIPO.DBAZI, oCldBase.traDb.Connection)
                         Else
-                            dtbForeignDb = oCldBase.OpenRecordset(QKeyLog, DBTIPO.PUBBLICO)
+                            dtbForeignDb = oCldBase.OpenRecordset(QKeyLog, DBTIPO.DBAZI)
                         End If
                     Else
-                        dtbForeignDb = oCldBase.OpenRecordset(QKeyLog, DBTIPO.APP)
+                        dtbForeignDb = oCldBase.OpenRecordset(QKeyLog, DBTIPO.DBPRC)
                     End If
 
                     If dtbForeignDb.Rows.Count > 0 Then
@@ -270,15 +270,15 @@ Partial Public Class CLDLBBASE
             ' same database as the data.
             If Not fLocale Then
                 If oCldBase.IsInTrans Then
-                    oCldBase.Execute(QKeyLog, DBTIPO.PUBBLICO, oCldBase.traDb.Connection)
+                    oCldBase.Execute(QKeyLog, DBTIPO.DBAZI, oCldBase.traDb.Connection)
                 Else
-                    oCldBase.Execute(QKeyLog, DBTIPO.PUBBLICO)
+                    oCldBase.Execute(QKeyLog, DBTIPO.DBAZI)
                 End If
             Else
                 If oCldBase.IsInTrans Then
-                    oCldBase.Execute(QKeyLog, DBTIPO.APP, oCldBase.traDb.Connection)
+                    oCldBase.Execute(QKeyLog, DBTIPO.DBPRC, oCldBase.traDb.Connection)
                 Else
-                    oCldBase.Execute(QKeyLog, DBTIPO.APP)
+                    oCldBase.Execute(QKeyLog, DBTIPO.DBPRC)
                 End If
             End If
 
@@ -289,15 +289,15 @@ Partial Public Class CLDLBBASE
             If Not fLocale Then
                 ' ritorno un datatable con CHIAVE ELEMENTO PRIMARIO
                 If oCldBase.IsInTrans Then
-                    dtbForeignDb = oCldBase.OpenRecordset(QKeyLog, DBTIPO.PUBBLICO, oCldBase.traDb.Connection)
+                    dtbForeignDb = oCldBase.OpenRecordset(QKeyLog, DBTIPO.DBAZI, oCldBase.traDb.Connection)
                 Else
-                    dtbForeignDb = oCldBase.OpenRecordset(QKeyLog, DBTIPO.PUBBLICO)
+                    dtbForeignDb = oCldBase.OpenRecordset(QKeyLog, DBTIPO.DBAZI)
                 End If
             Else
                 If oCldBase.IsInTrans Then
-                    dtbForeignDb = oCldBase.OpenRecordset(QKeyLog, DBTIPO.APP, oCldBase.traDb.Connection)
+                    dtbForeignDb = oCldBase.OpenRecordset(QKeyLog, DBTIPO.DBPRC, oCldBase.traDb.Connection)
                 Else
-                    dtbForeignDb = oCldBase.OpenRecordset(QKeyLog, DBTIPO.APP)
+                    dtbForeignDb = oCldBase.OpenRecordset(QKeyLog, DBTIPO.DBPRC)
                 End If
             End If
 
@@ -308,7 +308,7 @@ Partial Public Class CLDLBBASE
             '' ORA NEL MAGICO DB APPLICATIVO CERCO TUTTI I SECONDARI
             QKeyLog = "SELECT * FROM STRUCTLOG WHERE cb_nomogglog = " & CStrSQL(strNomogglog) & _
                      " AND cb_tabprim = 'N'" & " AND not cb_sqlselect is null"
-            dtbForeignDb = oCldBase.OpenRecordset(QKeyLog, DBTIPO.APP)
+            dtbForeignDb = oCldBase.OpenRecordset(QKeyLog, DBTIPO.DBPRC)
 
 
             For nXProgr = 0 To dtbForeignDb.Rows.Count - 1
@@ -373,15 +373,15 @@ Partial Public Class CLDLBBASE
                             ' The results go into dtbAppo so that dtbForeignDb keeps the STRUCTLOG
                             ' rows this loop reads through, including the cb_nomtab used in the
                             ' INSERT.
-                            dtbAppo = oCldBase.OpenRecordset(QKeyLog, DBTIPO.PUBBLICO, oCldBase.traDb.Connection)
+                            dtbAppo = oCldBase.OpenRecordset(QKeyLog, DBTIPO.DBAZI, oCldBase.traDb.Connection)
                         Else
-                            dtbAppo = oCldBase.OpenRecordset(QKeyLog, DBTIPO.PUBBLICO)
+                            dtbAppo = oCldBase.OpenRecordset(QKeyLog, DBTIPO.DBAZI)
                         End If
                     Else
                         If oCldBase.IsInTrans = True Then
-                            dtbAppo = oCldBase.OpenRecordset(QKeyLog, DBTIPO.APP, oCldBase.traDb.Connection)
+                            dtbAppo = oCldBase.OpenRecordset(QKeyLog, DBTIPO.DBPRC, oCldBase.traDb.Connection)
                         Else
-                            dtbAppo = oCldBase.OpenRecordset(QKeyLog, DBTIPO.APP)
+                            dtbAppo = oCldBase.OpenRecordset(QKeyLog, DBTIPO.DBPRC)
                         End If
                     End If
 
@@ -411,15 +411,15 @@ Partial Public Class CLDLBBASE
 
                         If Not fLocale Then
                             If oCldBase.IsInTrans = True Then
-                                oCldBase.Execute(QKeyLog, DBTIPO.PUBBLICO, oCldBase.traDb.Connection)
+                                oCldBase.Execute(QKeyLog, DBTIPO.DBAZI, oCldBase.traDb.Connection)
                             Else
-                                oCldBase.Execute(QKeyLog, DBTIPO.PUBBLICO)
+                                oCldBase.Execute(QKeyLog, DBTIPO.DBAZI)
                             End If
                         Else
                             If oCldBase.IsInTrans = True Then
-                                oCldBase.Execute(QKeyLog, DBTIPO.APP, oCldBase.traDb.Connection)
+                                oCldBase.Execute(QKeyLog, DBTIPO.DBPRC, oCldBase.traDb.Connection)
                             Else
-                                oCldBase.Execute(QKeyLog, DBTIPO.APP)
+                                oCldBase.Execute(QKeyLog, DBTIPO.DBPRC)
                             End If
                         End If
 

@@ -19,7 +19,7 @@ Partial Public Class CLDLBBASE
 
         Try
             strSQL = "SELECT * FROM tabvalu WHERE tb_codvalu = " & nCodVal
-            Dset = Me.oCldBase.OpenRecordset(strSQL, DBTIPO.GENERIC_OLEDB, "TABVALU")
+            Dset = Me.oCldBase.OpenRecordset(strSQL, DBTIPO.DBAZI, "TABVALU")
             ' An unknown currency code returns 0. Currencies flagged tb_ue = "S" return 1 without
             ' reading CAMBI.
             If Dset.Tables("TABVALU").Rows.Count = 0 Then
@@ -53,7 +53,7 @@ Partial Public Class CLDLBBASE
                          " AND wx_dtvalid = " & CDataSQL(dtDataValidita)
             End If
 
-            Dset = Me.oCldBase.OpenRecordset(strSQL, DBTIPO.GENERIC_OLEDB, "CAMBI")
+            Dset = Me.oCldBase.OpenRecordset(strSQL, DBTIPO.DBAZI, "CAMBI")
 
             If Dset.Tables("CAMBI").Rows.Count = 0 Then
                 dblCambio = 0
@@ -99,7 +99,7 @@ Partial Public Class CLDLBBASE
 
         Try
             strSQL = "SELECT * FROM tabvalu WHERE tb_codvalu = " & nCodVal
-            Dset = Me.oCldBase.OpenRecordset(strSQL, DBTIPO.GENERIC_OLEDB, "TABVALU")
+            Dset = Me.oCldBase.OpenRecordset(strSQL, DBTIPO.DBAZI, "TABVALU")
             ' Unknown currencies and those flagged tb_ue = "S" never get a CAMBI row.
             If Dset.Tables("TABVALU").Rows.Count = 0 Then
                 Exit Sub
@@ -121,7 +121,7 @@ Partial Public Class CLDLBBASE
             strSQL = "SELECT top 1 * FROM CAMBI WHERE wx_codvalu = " & _
                 nCodVal & " AND wx_dtvalid = " & CDataSQL(dtDataValidita)
 
-            Dset = Me.oCldBase.OpenRecordset(strSQL, DBTIPO.GENERIC_OLEDB, "CAMBI")
+            Dset = Me.oCldBase.OpenRecordset(strSQL, DBTIPO.DBAZI, "CAMBI")
             If Dset.Tables("CAMBI").Rows.Count <> 0 Then
                 bEsiste = True
             End If
@@ -139,7 +139,7 @@ Partial Public Class CLDLBBASE
                 strSQL = "INSERT INTO cambi (wx_codvalu, wx_dtvalid, wx_cambio) " & _
                   "VALUES (" & nCodVal & ", " & CDataSQL(dtDataValidita) & ", " & CDblSQL(dCambio) & ")"
             End If
-            Me.oCldBase.Execute(strSQL, DBTIPO.GENERIC_OLEDB)
+            Me.oCldBase.Execute(strSQL, DBTIPO.DBAZI)
         Catch Err As Exception
             Throw New NTSException(GestError(Err, Me, "", Me.oApp.InfoError))
         End Try
@@ -153,7 +153,7 @@ Partial Public Class CLDLBBASE
 
         Try
             strSQL = "SELECT tb_aliq FROM TABCIVA WHERE tb_codciva = " + nCodiceIva.ToString()
-            Dset = Me.oCldBase.OpenRecordset(strSQL, DBTIPO.GENERIC_OLEDB, "TMP")
+            Dset = Me.oCldBase.OpenRecordset(strSQL, DBTIPO.DBAZI, "TMP")
 
             ' An unknown VAT code gives rate 0 rather than an error.
             If Dset.Tables("TMP").Rows.Count = 0 Then
@@ -178,7 +178,7 @@ Partial Public Class CLDLBBASE
             StrEmail = ""
 
             strSQL = "SELECT og_email FROM organig WHERE codditt = " & CStrSQL(strDitta) & " AND og_tipork = 'I' AND og_coperat = " & CStrSQL(strUser)
-            Dtbl = Me.oCldBase.OpenRecordset(strSQL, DBTIPO.GENERIC_OLEDB)
+            Dtbl = Me.oCldBase.OpenRecordset(strSQL, DBTIPO.DBAZI)
 
             ' Returns "" when the company has no internal (og_tipork = 'I') organig row for the
             ' user.
@@ -239,7 +239,7 @@ Partial Public Class CLDLBBASE
             '---------------------------------------------------------------------------------
 
             strSQL = "SELECT tb_aliq FROM TABCIVA WHERE tb_codciva = " & nCodiceIva.ToString
-            Dset = Me.oCldBase.OpenRecordset(strSQL, DBTIPO.GENERIC_OLEDB, "TMP")
+            Dset = Me.oCldBase.OpenRecordset(strSQL, DBTIPO.DBAZI, "TMP")
 
             If Dset.Tables("TMP").Rows.Count = 0 Then
                 dPerciva = 0
@@ -297,7 +297,7 @@ Partial Public Class CLDLBBASE
                 dImpval2 = dImpval
             Else
                 strSQL = "SELECT * FROM tabvalu WHERE tb_codvalu = " & nCodVal
-                Dset = Me.oCldBase.OpenRecordset(strSQL, DBTIPO.GENERIC_OLEDB, "TABVALU")
+                Dset = Me.oCldBase.OpenRecordset(strSQL, DBTIPO.DBAZI, "TABVALU")
 
                 If Dset.Tables("TABVALU").Rows.Count = 0 Then
                     ' An unknown currency code yields 0.
@@ -395,7 +395,7 @@ Partial Public Class CLDLBBASE
 
                 Case Else
                     strSQL = "SELECT  * FROM tabvalu WHERE tb_codvalu = " & nCodVal
-                    Dset = Me.oCldBase.OpenRecordset(strSQL, DBTIPO.GENERIC_OLEDB, "TABVALU")
+                    Dset = Me.oCldBase.OpenRecordset(strSQL, DBTIPO.DBAZI, "TABVALU")
 
                     If Dset.Tables("TABVALU").Rows.Count = 0 Then
                         Dset.Tables.Clear()
@@ -499,7 +499,7 @@ Partial Public Class CLDLBBASE
 
                     Else
                         strSQL = "SELECT tb_ndec FROM tabvalu WHERE tb_codvalu = " & nCodvaluta
-                        Dset = Me.oCldBase.OpenRecordset(strSQL, DBTIPO.GENERIC_OLEDB, "TABVALU")
+                        Dset = Me.oCldBase.OpenRecordset(strSQL, DBTIPO.DBAZI, "TABVALU")
                         If Dset.Tables("TABVALU").Rows.Count = 0 Then
                             nNdec = 2
 
@@ -576,7 +576,7 @@ Partial Public Class CLDLBBASE
             End If
 
 
-            Rs = Me.oCldBase.OpenRecordset(strSql, DBTIPO.GENERIC_OLEDB, "ANAGRA")
+            Rs = Me.oCldBase.OpenRecordset(strSql, DBTIPO.DBAZI, "ANAGRA")
             ' With several matches the first returned row is used. The query has no ORDER BY, so
             ' which row that is isn't fixed. No match returns 0.
             If Rs.Tables("ANAGRA").Rows.Count > 0 Then
@@ -629,7 +629,7 @@ Partial Public Class CLDLBBASE
                 'Determino il conto dal Piano dei Conti relativo al codice contropartita passato
                 strSQL = "SELECT tb_concove FROM tabcove WHERE tb_codcove = " & nCodcovg.ToString & _
                          " and codditt = " & CStrSQL(strCodditt)
-                Dset = Me.oCldBase.OpenRecordset(strSQL, DBTIPO.GENERIC_OLEDB, "TABCOVE")
+                Dset = Me.oCldBase.OpenRecordset(strSQL, DBTIPO.DBAZI, "TABCOVE")
 
                 If Dset.Tables("TABCOVE").Rows.Count > 0 Then
                     lConto = NTSCInt(Dset.Tables("TABCOVE").Rows(0).Item("tb_concove").ToString)
@@ -646,7 +646,7 @@ Partial Public Class CLDLBBASE
             Else
                 'Senza Dataset
                 strSQL = "SELECT tb_azcodpcon FROM tabanaz WHERE codditt = " & CStrSQL(strCodditt)
-                Dset = Me.oCldBase.OpenRecordset(strSQL, DBTIPO.GENERIC_OLEDB, "TABANAZ")
+                Dset = Me.oCldBase.OpenRecordset(strSQL, DBTIPO.DBAZI, "TABANAZ")
 
                 ' The company must have a tabanaz row. A missing row raises an exception here, and
                 ' also in the shared-dataset lookup, which is rethrown as NTSException.
@@ -669,7 +669,7 @@ Partial Public Class CLDLBBASE
                 'Determino il conto dal Piano dei Conti relativo al codice contropartita passato
                 strSQL = "SELECT tb_concove FROM tabcovp WHERE tb_codcovp = " & nCodcovg.ToString & _
                          " and tb_codpcon = " & CStrSQL(strPconto)
-                Dset = Me.oCldBase.OpenRecordset(strSQL, DBTIPO.GENERIC_OLEDB, "TABCOVP")
+                Dset = Me.oCldBase.OpenRecordset(strSQL, DBTIPO.DBAZI, "TABCOVP")
 
                 If Dset.Tables("TABCOVP").Rows.Count > 0 Then
                     lConto = NTSCInt(Dset.Tables("TABCOVP").Rows(0).Item("tb_concove").ToString)

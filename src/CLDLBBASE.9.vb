@@ -155,9 +155,9 @@ Partial Public Class CLDLBBASE
             End If
 
             sSQL = "SELECT ot_instid FROM ordertbl WHERE ot_nometab = '" & strNomtab.Replace("'", "''") & "' "
-            ' bArcproc chooses the archive database (DBARC) over the data database (DBDATI); the
+            ' bArcproc chooses the process database (DBPRC) over the company database (DBAZI); the
             ' counter read, the update and the delete all go to the same one.
-            dt = oCldBase.OpenRecordset(sSQL, IIf(bArcproc, DBTIPO.DBARC, DBTIPO.DBDATI), "ORDERTBL", , dbConn)
+            dt = oCldBase.OpenRecordset(sSQL, IIf(bArcproc, DBTIPO.DBPRC, DBTIPO.DBAZI), "ORDERTBL", , dbConn)
             ' A table with no ORDERTBL row has no counter, so this raises an error instead of
             ' returning an id.
             If dt.Tables("ORDERTBL").Rows.Count = 0 Then
@@ -176,14 +176,14 @@ Partial Public Class CLDLBBASE
                 sSQL = "UPDATE ordertbl SET ot_instid = " & nTblInstId _
                    & " WHERE ot_nometab = '" & strNomtab.Replace("'", "''") & "' "
 
-                oCldBase.Execute(sSQL, IIf(bArcproc, DBTIPO.DBARC, DBTIPO.DBDATI), dbConn)
+                oCldBase.Execute(sSQL, IIf(bArcproc, DBTIPO.DBPRC, DBTIPO.DBAZI), dbConn)
 
                 ' Runs after the counter update and removes any rows still tagged with the id just
                 ' issued, so a reused id starts with no leftover rows.
                 sSQL = "DELETE  FROM " & strNomtab & " " _
                        & "WHERE instid = " & nTblInstId
 
-                oCldBase.Execute(sSQL, IIf(bArcproc, DBTIPO.DBARC, DBTIPO.DBDATI), dbConn)
+                oCldBase.Execute(sSQL, IIf(bArcproc, DBTIPO.DBPRC, DBTIPO.DBAZI), dbConn)
 
 
                 Return nTblInstId
@@ -208,7 +208,7 @@ Partial Public Class CLDLBBASE
             ' connection. The counter in ORDERTBL is not changed.
             sSQL = "DELETE FROM " & strNomtab & " WHERE instid = " & instid
 
-            oCldBase.Execute(sSQL, IIf(bArcproc, DBTIPO.DBARC, DBTIPO.DBDATI))
+            oCldBase.Execute(sSQL, IIf(bArcproc, DBTIPO.DBPRC, DBTIPO.DBAZI))
 
             Return True
         Catch ex As Exception

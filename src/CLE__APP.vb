@@ -4,36 +4,10 @@
 ''' </summary>
 Public Class CLE__APP
 
-    ''' <summary>
-    ''' The two databases: DBAZI, the company database, and DBPRC, the process database (arcproc).
-    ''' Every other name is the same database under the name that a part of the code gives it.
-    ''' </summary>
+    ''' <summary>The two databases: DBAZI, the company database, and DBPRC, the process database (arcproc).</summary>
     Public Enum DBTIPO
         DBAZI = 0
         DBPRC = 1
-        ' company database
-        DB = DBAZI
-        DBDI = DBAZI
-        DB_DITTA = DBAZI
-        DBDIZ = DBAZI
-        DBAZIENDA = DBAZI
-        DBDATI = DBAZI
-        DBI = DBAZI
-        [Default] = DBAZI
-        Database = DBAZI
-        BASE = DBAZI
-        APERTURA = DBAZI
-        ODBC = DBAZI
-        CLIENTE = DBAZI
-        GENERIC_OLEDB = DBAZI
-        PUBBLICO = DBAZI
-        ' process database
-        TAZI = DBPRC
-        PROC = DBPRC
-        DB_APPL = DBPRC
-        DBDIP = DBPRC
-        APP = DBPRC
-        DBARC = DBPRC
     End Enum
 
     Public Class CLE__USER

@@ -89,7 +89,7 @@ Partial Public Class CLDLBBASE
                      " FROM anagra WHERE codditt = " & CStrSQL(strDittaCorrente) & _
                      " AND an_conto = " & lConto
 
-            oDtRecAnagra = oCldBase.OpenRecordset(strSQL, DBTIPO.DBAZIENDA, Nothing)
+            oDtRecAnagra = oCldBase.OpenRecordset(strSQL, DBTIPO.DBAZI, Nothing)
 
             If oDtRecAnagra.Rows.Count = 0 Then
 
@@ -152,7 +152,7 @@ Partial Public Class CLDLBBASE
             ' Newest declarations come first, by year and then by number.
             strSQL += " ORDER BY di_anno DESC, di_numero DESC"
 
-            dsHldi = oCldBase.OpenRecordset(strSQL, DBTIPO.DBAZIENDA, "DICHINT", Nothing, Nothing)
+            dsHldi = oCldBase.OpenRecordset(strSQL, DBTIPO.DBAZI, "DICHINT", Nothing, Nothing)
 
             Return True
 
@@ -175,7 +175,7 @@ Partial Public Class CLDLBBASE
             strSQL = " SELECT ac_mgdi FROM anaditac" & _
                      " WHERE codditt = " & CStrSQL(strDitta)
 
-            oDtRaca = oCldBase.OpenRecordset(strSQL, DBTIPO.DBAZIENDA, Nothing)
+            oDtRaca = oCldBase.OpenRecordset(strSQL, DBTIPO.DBAZI, Nothing)
 
             If oDtRaca.Rows.Count = 0 Then
                 oDtRaca.Clear()
@@ -221,7 +221,7 @@ Partial Public Class CLDLBBASE
 
             ' This call replaces ds, so it must run first. The later calls pass ds back in to add
             ' their tables to the same dataset.
-            ds = oCldBase.OpenRecordset(strSQL, DBTIPO.DBAZIENDA, "DICHINT", Nothing, Nothing)
+            ds = oCldBase.OpenRecordset(strSQL, DBTIPO.DBAZI, "DICHINT", Nothing, Nothing)
 
             If ds.Tables("DICHINT").Rows.Count = 0 Then
                 'se la dichiarazione non esiste
@@ -258,7 +258,7 @@ Partial Public Class CLDLBBASE
                         " AND pn_dianno = " & nAnno & _
                         " AND pn_dinumero = " & nNumero
 
-            ds = oCldBase.OpenRecordset(strSQL, DBTIPO.DBAZIENDA, "PRINOT", ds, Nothing)
+            ds = oCldBase.OpenRecordset(strSQL, DBTIPO.DBAZI, "PRINOT", ds, Nothing)
 
 
             'LEGGE TUTTA LA DOCUMENTAZIONE DI MAGAZZINO LEGATA AD UNA FATTURA DIFFERITA
@@ -288,7 +288,7 @@ Partial Public Class CLDLBBASE
                             " AND ( (testmag.tm_flcont = 'N' AND testmag_1.tm_flcont is null) OR " & _
                             "       (testmag_1.tm_flcont = 'N') )"
 
-                ds = oCldBase.OpenRecordset(strSQL, DBTIPO.DBAZIENDA, "TESTMAG", ds, Nothing)
+                ds = oCldBase.OpenRecordset(strSQL, DBTIPO.DBAZI, "TESTMAG", ds, Nothing)
 
             End If
 
