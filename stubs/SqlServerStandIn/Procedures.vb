@@ -45,7 +45,7 @@ Friend NotInheritable Class Procedures
     ''' <summary>bussp_LegTaskComp9 instProesec, instTttasks, commeca, taskid, excludedEsecid,
     ''' checkBaseCost 'S'/'N', fromOrders 'S'/'N', company.
     ''' Instead of the real procedure (server-side code this code base does not hold), it returns
-    ''' the one row LegTasksCompleteDao (src/CLDLBBASE.22.vb) reads: the task's own TASKS row, with
+    ''' the one row LegTasksCompleteDao reads: the task's own TASKS row, with
     ''' the remaining quantity/work/cost taken as its baseline less the executions booked on it in
     ''' TTPROESEC (instance instProesec unless 0, leaving out excludedEsecid; only 'O' executions
     ''' when fromOrders is 'S', all others otherwise), each signed by pes_segno and corrected by its
@@ -69,10 +69,11 @@ Friend NotInheritable Class Procedures
     End Function
 
     ''' <summary>bussp_aggpria2comp company, firstProgr, lastProgr, decimals.
-    ''' Instead of the real procedure (server-side code this code base does not hold; its callers in
-    ''' src/CLDLBBASE.17.vb and .18.vb run it after writing the PRIANA2 line pairs pa2_progr
-    ''' firstProgr..lastProgr and read nothing back from it), it does nothing: the PRIANA2 rows stay
-    ''' as the callers wrote them. It only checks that it got its four arguments.</summary>
+    ''' Instead of the real procedure (server-side code this code base does not hold; its callers,
+    ''' ScriviPriana2DaTestmag and ScriviPriana2DaTestmag_Lavorazioni, run it after writing the
+    ''' PRIANA2 line pairs pa2_progr firstProgr..lastProgr and read nothing back from it), it does
+    ''' nothing: the PRIANA2 rows stay as the callers wrote them. It only checks
+    ''' that it got its four arguments.</summary>
     Private Shared Function AggPria2Comp(a As List(Of String)) As String
         Return "SELECT 0 WHERE 0"
     End Function
