@@ -16,10 +16,11 @@
 
 static int fdSocket = -1;
 
-static int ScriviRiga(const char *a, const char *b, const char *c)
+static int ScriviRiga(const char *szComando, const char *szArg1, const char *szArg2)
 {
     char riga[4096];
-    int n = snprintf(riga, sizeof riga, "%s%s%s%s%s\n", a, b ? " " : "", b ? b : "", c ? " " : "", c ? c : "");
+    int n = snprintf(riga, sizeof riga, "%s%s%s%s%s\n", szComando, szArg1 ? " " : "", szArg1 ? szArg1 : "",
+                     szArg2 ? " " : "", szArg2 ? szArg2 : "");
     if (fdSocket < 0 || n < 0 || n >= (int)sizeof riga) return 1;
     for (int fatti = 0; fatti < n;) {
         ssize_t k = send(fdSocket, riga + fatti, n - fatti, MSG_NOSIGNAL);

@@ -1,4 +1,4 @@
-Public Class TestE
+Public Class TestCancellazioniOrganigrammaEBlocchi
 
     Private Shared Sub Ins(amb As Ambiente, ParamArray sqls() As String)
         For Each strSql As String In sqls
@@ -10,7 +10,6 @@ Public Class TestE
         Return String.Join(",", dtt.Rows.Cast(Of DataRow).Select(Function(r) r("og_progr").ToString))
     End Function
 
-    ' E1
     <Fact>
     Public Sub IsAnagDeletable_PrimoArchivioCheUsaIlConto()
         Dim amb As New Ambiente
@@ -48,7 +47,6 @@ Public Class TestE
         Assert.Equal("Non è possibile cancellare clienti/fornitori/sottoconti se è stato configurato il modulo GPV Disconnesso.", strMsg)
     End Sub
 
-    ' E2
     <Fact>
     Public Sub CercaLeadDaConto_SoloConIModuliCrm()
         Dim amb As New Ambiente
@@ -65,7 +63,6 @@ Public Class TestE
         Assert.Equal(0, amb.oLB.CercaLeadDaConto("PROVA", "C", 100, 3, 0, 0, 8))
     End Sub
 
-    ' E3
     <Fact>
     Public Sub IsArtiDeletable_PrimoArchivioCheUsaLArticolo()
         Dim amb As New Ambiente
@@ -82,7 +79,6 @@ Public Class TestE
         Assert.EndsWith("'Anagrafica matricole (parco)'.", strMsg)
     End Sub
 
-    ' E4
     <Fact>
     Public Sub IsCommecaDeletable_PrimoArchivioCheUsaLaCommessa()
         Dim amb As New Ambiente
@@ -99,7 +95,6 @@ Public Class TestE
         Assert.EndsWith("Operatori Commesse (COMOP).", strMsg)
     End Sub
 
-    ' E5
     <Fact>
     Public Sub IsDestdivDeletable_NominaDestinazioneEContoConILoroNomi()
         Dim amb As New Ambiente
@@ -121,7 +116,6 @@ Public Class TestE
         Assert.EndsWith(" --> 'Gestione Documenti'.", strMsg)
     End Sub
 
-    ' E6
     <Fact>
     Public Sub IsGescommUpdatable_ControllaGliArticoliDellaRadice()
         Dim amb As New Ambiente
@@ -159,7 +153,6 @@ Public Class TestE
         Assert.True(amb.oLB.IsGescommUpdatable("PROVA", "Z", False, "X", "N", strMsg))
     End Sub
 
-    ' E7
     <Fact>
     Public Sub GetOrganig_PerProgressivoContoRuoloEDestinazione()
         Dim amb As New Ambiente
@@ -193,7 +186,6 @@ Public Class TestE
         Assert.Equal("1,2,3", Progr(dtt))
     End Sub
 
-    ' E8
     <Fact>
     Public Sub IsDocRetailEIsDocRetailNew()
         Dim amb As New Ambiente
@@ -215,7 +207,6 @@ Public Class TestE
         Assert.Throws(Of NTSException)(Function() amb.oLB.IsDocRetailNew("PROVA", "!", 2026, "A", 5))
     End Sub
 
-    ' E9
     <Fact>
     Public Sub CaricaUmMis_PrimaArticoliPoiTabellaDistinguendoMaiuscole()
         Dim amb As New Ambiente
@@ -236,7 +227,6 @@ Public Class TestE
         Assert.True(dtt.Rows.Cast(Of DataRow).All(Function(r) r.RowState = DataRowState.Unchanged))
     End Sub
 
-    ' E10
     <Fact>
     Public Sub EscompFromDate_EsercizioCheContieneLaData()
         Dim amb As New Ambiente
@@ -255,7 +245,6 @@ Public Class TestE
         Assert.Equal(0, dtt.Rows.Count)
     End Sub
 
-    ' E11
     <Fact>
     Public Sub GetBusRelease_DaDatabaseODallaCacheCondivisa()
         Dim amb As New Ambiente
@@ -280,7 +269,6 @@ Public Class TestE
         Assert.Equal(22, CInt(dtt.Rows(0)("rel_maior")))
     End Sub
 
-    ' E12
     <Fact>
     Public Sub DocumentLock_AggiuntaControlloERimozione()
         Dim amb As New Ambiente
@@ -347,7 +335,6 @@ Public Class TestE
         Assert.Equal(4, amb.Leggi("SELECT * FROM ttkeys").Rows.Count)
     End Sub
 
-    ' E13
     <Fact>
     Public Sub CheckCausaleSplitPaymentFromTpbf_CausaleDiTipoP()
         Dim amb As New Ambiente

@@ -1,7 +1,7 @@
 Imports System.Data.Common
 
-''' <summary>Group H: agenda, job-order recalculation, chapter roll-ups.</summary>
-Public Class TestH
+''' <summary>Agenda, job-order recalculation, chapter roll-ups.</summary>
+Public Class TestAgendaERicalcoloCommesse
 
     ' ---- rows ------------------------------------------------------------------------------------
 
@@ -53,7 +53,7 @@ Public Class TestH
         Return Math.Round(NTSCDec(oValore), 4)
     End Function
 
-    ' ---- H1 GetDataAgendaSTD ---------------------------------------------------------------------
+    ' ---- GetDataAgendaSTD ------------------------------------------------------------------------
 
     ''' <summary>Operators 1 mario, 2 luigi, 3 anna; activities 10-14 and CRM actions 20-24 (see the tests).</summary>
     Private Shared Sub Agenda(amb As Ambiente)
@@ -139,7 +139,7 @@ Public Class TestH
         Assert.Contains("cractopp", ex.Message)
     End Sub
 
-    ' ---- H2 RicalcolaCommessa -------------------------------------------------------------------
+    ' ---- RicalcolaCommessa ----------------------------------------------------------------------
 
     ''' <summary>
     ''' Job 100: estimate 1 (state 3, agreed 1200) with chapter 1 over tasks 2 and 3; estimate 2
@@ -203,7 +203,7 @@ Public Class TestH
         Assert.True(IsDBNull(Preventivo(amb, 999999999, "ttprevent", " AND instid = 8")("pre_costotot")))
     End Sub
 
-    ' ---- H3 EseguiRicalcolo ---------------------------------------------------------------------
+    ' ---- EseguiRicalcolo ------------------------------------------------------------------------
 
     ''' <summary>
     ''' Job 200, estimate 1 (agreed 2000): cost 1 (1000), credit 2 (100), indirect 3 (200), 4 at 10 %
@@ -267,7 +267,7 @@ Public Class TestH
         Assert.True(IsDBNull(Preventivo(amb, 2, lComm:=210)("pre_costotot")))
     End Sub
 
-    ' ---- H4 AggiornaPadri -------------------------------------------------------------------------
+    ' ---- AggiornaPadri, AggiornaCostiCapitolo, AggiornaEvasioniCapitolo ---------------------------
 
     Private Shared Function Tsk(amb As Ambiente, lComm As Integer, lId As Integer, Optional strTab As String = "tasks", Optional strFiltro As String = "") As DataRow
         Return Riga(amb, "SELECT * FROM " & strTab & " WHERE tsk_commeca = " & lComm & " AND tsk_taskid = " & lId & strFiltro)

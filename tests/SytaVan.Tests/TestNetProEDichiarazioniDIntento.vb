@@ -3,7 +3,7 @@ Imports System.IO
 Imports System.Net
 Imports System.Net.Sockets
 
-Public Class TestI
+Public Class TestNetProEDichiarazioniDIntento
 
     ''' <summary>A caller's DataSet table: column types from the first row (String where it is Nothing).</summary>
     Private Shared Function Tab(ds As DataSet, strNome As String, strColonne As String, ParamArray righe As Object()()) As DataTable

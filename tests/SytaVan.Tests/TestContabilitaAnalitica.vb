@@ -1,4 +1,4 @@
-Public Class TestF
+Public Class TestContabilitaAnalitica
 
     ''' <summary>The rows of a query, one "a b c" per row, joined by "; " (numbers invariant).</summary>
     Private Shared Function Righe(amb As Ambiente, strSql As String) As String

@@ -1,7 +1,7 @@
 Imports System.Globalization
 
-''' <summary>Group G: tasks and their executions, lots, due dates (CLDLBBASE.22.vb to .28.vb).</summary>
-Public Class TestG
+''' <summary>Tasks and their executions, lots, due dates.</summary>
+Public Class TestTaskEsecuzioniLottiEScadenze
 
     Private Shared Function N(d As Decimal) As String
         Return d.ToString(CultureInfo.InvariantCulture)
@@ -39,7 +39,7 @@ Public Class TestG
         Return New Decimal() {dQ, dW, dC, dBc, dBq, dBw}
     End Function
 
-    ' G1 -------------------------------------------------------------------------------------------
+    ' LegTasksCompleteDao, AggTasksDao -------------------------------------------------------------
 
     <Fact>
     Public Sub LegTasksCompleteDao_ProceduraECopiaConRicalcolo()
@@ -145,7 +145,7 @@ Public Class TestG
         Assert.Throws(Of NTSException)(Function() amb.oLB.AggTasksCompleteDao("PROVA", "TTPROESEC", 4, "TASKS", 0, 7, 78, 0, True, False, False, "31/12/2099", Nothing, 0, d, d, d))
     End Sub
 
-    ' G2, G3 ---------------------------------------------------------------------------------------
+    ' LegTaskGr, LegGestCostPadreDao, LegTaskRk, ControllaSalconFratelliDao ------------------------
 
     <Fact>
     Public Sub LegTaskGr_LegGestCostPadre_LegTaskRk()
@@ -209,7 +209,7 @@ Public Class TestG
     End Sub
 
 
-    ' G4 -------------------------------------------------------------------------------------------
+    ' AggProeseb, AggProesebDaPrianaDao ------------------------------------------------------------
 
     ''' <summary>The caller's analytic rows (pa_ columns) of registration 15/03/2026 n. 5.</summary>
     Private Shared Function Righe(strNome As String, ParamArray valori()() As Decimal) As DataTable
@@ -288,7 +288,7 @@ Public Class TestG
         Assert.Equal(2, amb.Leggi("SELECT * FROM proeseb").Rows.Count)
     End Sub
 
-    ' G5, G6 ---------------------------------------------------------------------------------------
+    ' TrovaEsecIdDa..., AggProesebDa...Dao ---------------------------------------------------------
 
     Private Shared Sub EsecDoc(amb As Ambiente, lInstid As Integer, lEsecid As Integer, strTipork As String, strDoc As String, nRiga As Integer, Optional nOlprogr As Integer = 0)
         Dim strP As String = If(strTipork = "O", "pes_or", "pes_mm")
@@ -392,7 +392,7 @@ Public Class TestG
         Assert.Equal(6, amb.Leggi("SELECT * FROM ttproesec").Rows.Count)
     End Sub
 
-    ' G7, G8 ---------------------------------------------------------------------------------------
+    ' Lottox..., ScadenAggDtprevincpag -------------------------------------------------------------
 
     <Fact>
     Public Sub Lottox_CreaIdLeggiIdEUnivocita()

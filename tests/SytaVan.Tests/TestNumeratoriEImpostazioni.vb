@@ -1,4 +1,4 @@
-Public Class TestB
+Public Class TestNumeratoriEImpostazioni
 
     Private Function Prog(amb As Ambiente, strTipo As String, Optional strDitta As String = "PROVA") As Integer
         Return CInt(amb.Leggi("SELECT tb_numprog FROM tabnuma WHERE codditt = '" & strDitta & "' AND tb_numtipo = '" & strTipo & "'").Rows(0)(0))

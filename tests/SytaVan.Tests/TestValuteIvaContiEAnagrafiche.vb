@@ -1,5 +1,5 @@
-''' <summary>Group D: currency, VAT, accounts and registry (CLDLBBASE.8.vb to .10.vb).</summary>
-Public Class TestD
+''' <summary>Currency, VAT, accounts and registry.</summary>
+Public Class TestValuteIvaContiEAnagrafiche
 
     Private Shared Function Valore(amb As Ambiente, strSql As String, Optional tipoDb As CLE__APP.DBTIPO = CLE__APP.DBTIPO.DBAZI) As Object
         Return amb.Leggi(strSql, tipoDb).Rows(0)(0)
@@ -17,7 +17,7 @@ Public Class TestD
     End Sub
 
     <Fact>
-    Public Sub D1_CambioDelGiornoEMensile()
+    Public Sub CambioDelGiornoEMensile()
         Dim amb As New Ambiente
         Valute(amb)
         amb.oLB.AggiornaCambio(1, "2026-03-16", 1.0876543D, False)
@@ -43,7 +43,7 @@ Public Class TestD
     End Sub
 
     <Fact>
-    Public Sub D2_AliquotaCalcoloEScorporoIva()
+    Public Sub AliquotaCalcoloEScorporoIva()
         Dim amb As New Ambiente
         amb.Esegui("INSERT INTO tabciva (tb_codciva, tb_aliq) VALUES (22, 22), (10, 10)")
         Assert.Equal(22D, amb.oLB.AliquotaIva(22))
@@ -66,7 +66,7 @@ Public Class TestD
     End Sub
 
     <Fact>
-    Public Sub D3_ConversioniEuroValuta()
+    Public Sub ConversioniEuroValuta()
         Dim amb As New Ambiente
         Valute(amb)
         Dim dOggi As Date = Today, bCancel As Boolean
@@ -95,7 +95,7 @@ Public Class TestD
     End Sub
 
     <Fact>
-    Public Sub D4_DecimaliDellaValuta()
+    Public Sub DecimaliDellaValuta()
         Dim amb As New Ambiente
         Valute(amb)
         Assert.Equal({2, 2, 0, 2}, {amb.oLB.TrovaNdec(0), amb.oLB.TrovaNdec(99), amb.oLB.TrovaNdec(100), amb.oLB.TrovaNdec(1)})
@@ -104,7 +104,7 @@ Public Class TestD
     End Sub
 
     <Fact>
-    Public Sub D5_EmailUtenteInterno()
+    Public Sub EmailUtenteInterno()
         Dim amb As New Ambiente
         amb.Esegui("INSERT INTO organig (codditt, og_tipork, og_coperat, og_email) VALUES ('PROVA', 'I', 'mario', 'mario@prova.it'), " &
                    "('PROVA', 'E', 'luigi', 'luigi@fuori.it'), ('ALTRA', 'I', 'mario', 'mario@altra.it')")
@@ -114,7 +114,7 @@ Public Class TestD
     End Sub
 
     <Fact>
-    Public Sub D6_ContoDaPartitaIvaCodiceFiscaleAnagen()
+    Public Sub ContoDaPartitaIvaCodiceFiscaleAnagen()
         Dim amb As New Ambiente
         amb.Esegui("INSERT INTO anagra (codditt, an_conto, an_tipo, an_pariva, an_codfis, an_codanag) VALUES ('PROVA', 101, 'C', 'IT01', 'CF01', 7), " &
                    "('PROVA', 201, 'F', 'IT01', 'CF01', 7), ('ALTRA', 301, 'C', 'IT01', 'CF01', 7), ('PROVA', 102, 'C', 'IT02', 'CF02', 8)")
@@ -126,7 +126,7 @@ Public Class TestD
     End Sub
 
     <Fact>
-    Public Sub D7_ContoDaContropartitaAziendaPianoECache()
+    Public Sub ContoDaContropartitaAziendaPianoECache()
         Dim amb As New Ambiente
         amb.Esegui("INSERT INTO tabanaz (codditt, tb_azcodpcon) VALUES ('PROVA', 'PC1'), ('ALTRA', 'PC1')")
         amb.Esegui("INSERT INTO tabcove (codditt, tb_codcove, tb_concove) VALUES ('PROVA', 5, 1001), ('ALTRA', 6, 3006)")
@@ -151,7 +151,7 @@ Public Class TestD
     End Sub
 
     <Fact>
-    Public Sub D8_NumeroRegistrazionePerDataEPerAnno()
+    Public Sub NumeroRegistrazionePerDataEPerAnno()
         Dim amb As New Ambiente
         Assert.Equal(1, amb.oLB.LegAggRegcDitt("PROVA", "2026-03-15"))
         Assert.Equal(2, amb.oLB.LegAggRegcDitt("PROVA", "2026-03-15"))
@@ -169,7 +169,7 @@ Public Class TestD
     End Sub
 
     <Fact>
-    Public Sub D9_AnagraficaGeneraleEStorico()
+    Public Sub AnagraficaGeneraleEStorico()
         Dim amb As New Ambiente
         amb.Esegui("INSERT INTO anagen (ag_codanag, ag_descr1) VALUES (7, 'Rossi'), (8, 'Bianchi')")
         amb.Esegui("INSERT INTO anasto (as_codanag, as_datini, as_datfin) VALUES (7, '2023-01-01 00:00:00', '2025-12-31 00:00:00'), " &
@@ -188,7 +188,7 @@ Public Class TestD
     End Sub
 
     <Fact>
-    Public Sub D10_IdIstanzaAziendaEProcessoConGiro()
+    Public Sub IdIstanzaAziendaEProcessoConGiro()
         Dim amb As New Ambiente
         ' A new installation's work tables start from 0.
         Assert.Equal(1, amb.oLB.GetTblInstId("TTKEYS", False))
@@ -217,7 +217,7 @@ Public Class TestD
     End Sub
 
     <Fact>
-    Public Sub D11_InvalidaLiquidazioniIva()
+    Public Sub InvalidaLiquidazioniIva()
         Dim amb As New Ambiente
         amb.Esegui("INSERT INTO tablipe (codditt, tb_lipeanno, tb_lipemese, tb_lipecodatti, tb_prodef, tb_darielab) VALUES " &
                    "('PROVA', 2026, 4, 0, 'P', 'N'), ('PROVA', 2026, 5, 0, 'P', 'N'), ('PROVA', 2026, 13, 0, 'P', 'N'), ('PROVA', 2027, 1, 0, 'P', 'N'), " &
@@ -228,7 +228,7 @@ Public Class TestD
     End Sub
 
     <Fact>
-    Public Sub D12_EsisteBudgetPerTipo()
+    Public Sub EsisteBudgetPerTipo()
         Dim amb As New Ambiente
         amb.Esegui("INSERT INTO budget (bu_tipork, bu_escomp, bu_conto, bu_commeca, bu_subcommeca, bu_codcena, bu_codcfam) VALUES " &
                    "('L', 2026, 100, 0, ' ', 0, 'FAM1'), ('E', 2026, 100, 0, ' ', 12, ' ')")
@@ -251,7 +251,7 @@ Public Class TestD
     End Sub
 
     <Fact>
-    Public Sub D13_TipoContoPerOgniClasse()
+    Public Sub TipoContoPerOgniClasse()
         Dim amb As New Ambiente
         amb.Esegui("INSERT INTO tabpcon (tb_codpcon, tb_pcprof) VALUES ('PC1', 'N')")
         amb.Esegui("INSERT INTO tabanaz (codditt, tb_azcodpcon, tb_struttura) VALUES ('PROVA', 'PC1', 'N')")
@@ -270,7 +270,7 @@ Public Class TestD
     End Sub
 
     <Fact>
-    Public Sub D14_DataNellEsercizio()
+    Public Sub DataNellEsercizio()
         Dim amb As New Ambiente
         amb.Esegui("INSERT INTO tabanaz (codditt, tb_escomp) VALUES ('PROVA', 2026), ('ALTRA', 2025)")
         amb.Esegui("INSERT INTO tabesco (codditt, tb_codesco, tb_dtineser, tb_dtfieser) VALUES ('PROVA', 2026, '2025-07-01 00:00:00', '2026-06-30 00:00:00'), " &
@@ -288,7 +288,7 @@ Public Class TestD
     End Function
 
     <Fact>
-    Public Sub D15_AggiornaAnagenPerOrigine()
+    Public Sub AggiornaAnagenPerOrigine()
         Dim amb As New Ambiente
         amb.Esegui("INSERT INTO anagen (ag_codanag, ag_descr1, ag_indir, ag_citta, ag_email) VALUES (7, 'Rossi Spa', 'Via Nuova 1', 'Milano', 'r@rossi.it'), (8, 'Bianchi', 'Via B', 'Roma', 'b@b.it')")
         amb.Esegui("INSERT INTO anagra (codditt, an_conto, an_tipo, an_codanag, an_descr1, an_indir) VALUES ('PROVA', 101, 'C', 7, 'vecchio', 'v'), " &
@@ -322,7 +322,7 @@ Public Class TestD
     End Sub
 
     <Fact>
-    Public Sub D16_LeadsDaAnagen()
+    Public Sub LeadsDaAnagen()
         Dim amb As New Ambiente
         Impostazione(amb, "BS--CLIE", "OPZIONI", "UtentePredefinitoCrm", "anna")
         amb.Esegui("INSERT INTO anagra (codditt, an_conto, an_tipo, an_codanag, an_descr1, an_indir, an_email) VALUES ('PROVA', 101, 'C', 7, 'Rossi', 'Via 1', 'r@r.it'), " &
@@ -357,7 +357,7 @@ Public Class TestD
     End Sub
 
     <Fact>
-    Public Sub D17_RiempiTtanconfDalleDitteDelGruppo()
+    Public Sub RiempiTtanconfDalleDitteDelGruppo()
         Dim amb As New Ambiente
         amb.Esegui("INSERT INTO tabpcon (tb_codpcon, tb_pcprof) VALUES ('PCP', 'S'), ('PCA', 'N')")
         amb.Esegui("INSERT INTO anagra (codditt, an_conto, an_codpcon, an_funzion, an_opzgest, an_voceirap, an_indiidd, an_azcom, an_stsepro) VALUES " &

@@ -1,4 +1,4 @@
-Public Class TestA
+Public Class TestFunzioniSenzaDatabase
 
     <Fact>
     Public Sub Init_ControllaLaVersioneDelDatabaseAzienda()

@@ -1,6 +1,6 @@
 Imports System.Data.Common
 
-Public Class TestC
+Public Class TestTabelleCodiciEActLog
 
     Private Const PRC As CLE__APP.DBTIPO = CLE__APP.DBTIPO.DBPRC
 
