@@ -92,7 +92,7 @@ Partial Public Class CLDLBBASE
         ' The derived status replaces the values passed in, so the parent flags start clear.
         bFlevasPadreS = False : bFlevasPadreQ = False : bFlevasPadreC = False : bOrdFlevasPadreS = False : bOrdFlevasPadreQ = False : bOrdFlevasPadreC = False
 
-        For l = CInt(0) To rstTaskPadri.Tables("TASKS").Rows.Count - 1
+        For l = 0 To rstTaskPadri.Tables("TASKS").Rows.Count - 1
           strSQLTask = "SELECT tsk_taskid, tsk_flevas, tsk_ordflevas  " &
                        "FROM " & strTab & " INNER JOIN " & strPreve & " ON " & strTab & ".codditt = " & strPreve &
                        ".codditt AND " & strTab & ".tsk_commeca = " & strPreve & ".pre_commeca AND " & strTab &
@@ -113,7 +113,7 @@ Partial Public Class CLDLBBASE
           If rstTaskFigli.Tables("TASKS").Rows.Count <> 0 Then
             bFlevasFiglioS = False : bFlevasFiglioQ = False : bFlevasFiglioC = False : bOrdFlevasFiglioS = False : bOrdFlevasFiglioQ = False : bOrdFlevasFiglioC = False
 
-            For k = CInt(0) To rstTaskFigli.Tables("TASKS").Rows.Count - 1
+            For k = 0 To rstTaskFigli.Tables("TASKS").Rows.Count - 1
               strSQLTask = "SELECT tsk_flevas , tsk_ordflevas FROM " & strTab & " INNER JOIN " & strPreve & " ON " & strTab &
                            ".codditt = " & strPreve & ".codditt AND " & strTab & ".tsk_commeca = " & strPreve & ".pre_commeca AND " &
                            strTab & ".tsk_prevnum = " & strPreve & ".pre_prevnum AND " & strTab & ".tsk_prevrev = " & strPreve &
@@ -136,7 +136,7 @@ Partial Public Class CLDLBBASE
               ' C. Children Q, Q give C.
               If rstTaskFigliDiTaskFig.Tables("TASKS").Rows.Count <> 0 Then
                 bFlevasS = False : bFlevasQ = False : bFlevasC = False : bOrdFlevasS = False : bOrdFlevasQ = False : bOrdFlevasC = False
-                For i = CInt(0) To rstTaskFigliDiTaskFig.Tables("TASKS").Rows.Count - 1
+                For i = 0 To rstTaskFigliDiTaskFig.Tables("TASKS").Rows.Count - 1
                   With rstTaskFigliDiTaskFig.Tables("TASKS").Rows(i)
                     ' Once 'C' is seen it stays, because later 'Q' or 'S' rows check bFlevasC
                     ' before setting their flag.

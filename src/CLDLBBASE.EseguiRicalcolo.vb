@@ -190,7 +190,7 @@ Partial Public Class CLDLBBASE
                                                 .Item("tsk_impbase") = dCostototale
                                             End If
 
-                                            .Item("tsk_basecost") = NTSCDec((NTSCDec(.Item("tsk_impbase")) * NTSCDec(.Item("tsk_percpr"))) / 100)
+                                            .Item("tsk_basecost") = (NTSCDec(.Item("tsk_impbase")) * NTSCDec(.Item("tsk_percpr"))) / 100
 
 
                                             sTskRicPrev = NTSCStr(.Item("tsk_ricprev"))
@@ -236,7 +236,7 @@ Partial Public Class CLDLBBASE
                                             End If
 
                                             .Item("tsk_impbase") = dPercRic
-                                            .Item("tsk_basecost") = NTSCDec((dPercRic * NTSCDec(.Item("tsk_percpz"))) / 100)
+                                            .Item("tsk_basecost") = (dPercRic * NTSCDec(.Item("tsk_percpz"))) / 100
 
                                             sTskRicPrev = NTSCStr(.Item("tsk_ricprev"))
                                             If sTskRicPrev = "S" Then
@@ -392,7 +392,7 @@ Partial Public Class CLDLBBASE
             If dCostototale = 0 Then
                 sPreRicar = 0
             Else
-                sPreRicar = NTSCDec((NTSCDec(dPrezzoconcordato) - NTSCDec(dCostototale)) / NTSCDec(dCostototale) * 100)
+                sPreRicar = (dPrezzoconcordato - dCostototale) / dCostototale * 100
             End If
 
 

@@ -197,7 +197,7 @@ Partial Public Class CLDLBBASE
                                             Else
                                                 oDS.Tables("TASKS").Rows(i).Item("tsk_impbase") = dCostototale
                                             End If
-                                            oDS.Tables("TASKS").Rows(i).Item("tsk_basecost") = CLN__STD.NTSCDec((CLN__STD.NTSCDec(oDS.Tables("TASKS").Rows(i).Item("tsk_impbase")) * CLN__STD.NTSCDec(oDS.Tables("TASKS").Rows(i).Item("tsk_percpr"))) / 100)
+                                            oDS.Tables("TASKS").Rows(i).Item("tsk_basecost") = (CLN__STD.NTSCDec(oDS.Tables("TASKS").Rows(i).Item("tsk_impbase")) * CLN__STD.NTSCDec(oDS.Tables("TASKS").Rows(i).Item("tsk_percpr"))) / 100
                                             Select Case CLN__STD.NTSCStr(oDS.Tables("TASKS").Rows(i).Item("tsk_ricprev"))
                                                 ' S counts the whole base cost as still to be
                                                 ' programmed, so the programmed figures are zero and
@@ -233,7 +233,7 @@ Partial Public Class CLDLBBASE
                                                 dPercpr = Nothing
                                             End If
                                             oDS.Tables("TASKS").Rows(i).Item("tsk_impbase") = dPercpr
-                                            oDS.Tables("TASKS").Rows(i).Item("tsk_basecost") = CLN__STD.NTSCDec((dPercpr * CLN__STD.NTSCDec(oDS.Tables("TASKS").Rows(i).Item("tsk_percpz"))) / 100)
+                                            oDS.Tables("TASKS").Rows(i).Item("tsk_basecost") = (dPercpr * CLN__STD.NTSCDec(oDS.Tables("TASKS").Rows(i).Item("tsk_percpz"))) / 100
                                             Select Case CLN__STD.NTSCStr(oDS.Tables("TASKS").Rows(i).Item("tsk_ricprev"))
                                                 Case "S"
                                                     oDS.Tables("TASKS").Rows(i).Item("tsk_actcost") = 0
@@ -384,7 +384,7 @@ Partial Public Class CLDLBBASE
             If dCostototale = 0 Then
                 dPercpz = 0
             Else
-                dPercpz = CLN__STD.NTSCDec(((CLN__STD.NTSCDec(dPrezzoconcordato) - CLN__STD.NTSCDec(dCostototale)) / CLN__STD.NTSCDec(dCostototale)) * 100)
+                dPercpz = ((dPrezzoconcordato - dCostototale) / dCostototale) * 100
             End If
 
             'AGGIORNO I DATI SULLA VOCE PREVENTIVO

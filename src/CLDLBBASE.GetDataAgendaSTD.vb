@@ -274,7 +274,7 @@ Partial Public Class CLDLBBASE
                         sbValore.Append("'"c)
                         n += 1
                     Else
-                        lstValori.Add(CStr(CStrSQL(sbValore.ToString)))
+                        lstValori.Add(CStrSQL(sbValore.ToString))
                         sbValore.Length = 0
                         bInValore = False
                     End If
@@ -287,10 +287,10 @@ Partial Public Class CLDLBBASE
             n += 1
         End While
         ' An unterminated last value is still kept.
-        If bInValore Then lstValori.Add(CStr(CStrSQL(sbValore.ToString)))
+        If bInValore Then lstValori.Add(CStrSQL(sbValore.ToString))
         ' With no values, a single quoted empty string is returned, so the caller never builds an
         ' empty IN ().
-        If lstValori.Count = 0 Then Return CStr(CStrSQL(""))
+        If lstValori.Count = 0 Then Return CStrSQL("")
         Return String.Join(",", lstValori.ToArray())
     End Function
 End Class

@@ -162,7 +162,7 @@ Partial Public Class CLDLBBASE
             Else
                 ' Markup as a percentage of cost. For example, an agreed price of 1200 against a
                 ' cost of 1000 gives (1200 - 1000) / 1000 * 100 = 20.
-                dRicaro = CLN__STD.NTSCDec((((CLN__STD.NTSCDec(dPrezzoconcordatocommessa) - CLN__STD.NTSCDec(dCostototalecommessa)) / CLN__STD.NTSCDec(dCostototalecommessa)) * 100))
+                dRicaro = ((dPrezzoconcordatocommessa - dCostototalecommessa) / dCostototalecommessa) * 100
             End If
 
             ' The summary record is the row whose quote number is 999999999 with revision 999 and

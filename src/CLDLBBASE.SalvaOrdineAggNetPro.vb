@@ -66,7 +66,7 @@ Partial Public Class CLDLBBASE
             For Each rsDoc As DataRow In dtDati.Rows
                 ' Order id is type, year from its third character on, series, 9-digit number and
                 ' 4-digit line; e.g. R, 2024, A, 123, 5 gives R24A0000001230005.
-                strIdOrdine = NTSCStr(rsDoc.Item("ec_tipork").ToString & rsDoc.Item("ec_anno").ToString.Substring(2) & rsDoc.Item("ec_serie").ToString & NTSCInt(rsDoc.Item("ec_numdoc")).ToString("000000000") & NTSCInt(rsDoc.Item("ec_riga")).ToString("0000"))
+                strIdOrdine = rsDoc.Item("ec_tipork").ToString & rsDoc.Item("ec_anno").ToString.Substring(2) & rsDoc.Item("ec_serie").ToString & NTSCInt(rsDoc.Item("ec_numdoc")).ToString("000000000") & NTSCInt(rsDoc.Item("ec_riga")).ToString("0000")
 
                 strSQL = "INSERT INTO " & strNetProDB & ".DBO.fxorders (fbatch, forder, faction, fdescr, fpnumb, fextorder, " & _
                     " fstorage, fcusord, fcntpart, fstatus, ftype, frqqty, fdoneqty, fcredate, frqduedate, fplduedate, finsdate, " & _
@@ -104,7 +104,7 @@ Partial Public Class CLDLBBASE
                 strSQL &= strAzione & ", "
 
                 ' Descrizione
-                strSQL &= CStrSQL(NTSCStr(rsDoc.Item("ec_descr")) & IIf(NTSCInt(rsDoc.Item("ec_fase")) = 0, "", "/" & NTSCStr(rsDoc.Item("xxo_fase")).ToString).ToString) & ", "
+                strSQL &= CStrSQL(NTSCStr(rsDoc.Item("ec_descr")) & IIf(NTSCInt(rsDoc.Item("ec_fase")) = 0, "", "/" & NTSCStr(rsDoc.Item("xxo_fase"))).ToString) & ", "
 
                 ' Codice prodotto
                 strSQL &= CStrSQL(NTSCStr(rsDoc.Item("ec_codart")) & _
@@ -114,19 +114,19 @@ Partial Public Class CLDLBBASE
                 strSQL &= CStrSQL(strIdOrdine) & ", "
 
                 ' Deposito di scarico
-                strSQL &= CStr(rsDoc.Item("ec_magaz").ToString) & ", "
+                strSQL &= rsDoc.Item("ec_magaz").ToString & ", "
 
                 ' Commessa
-                strSQL &= CStr(rsDoc.Item("ec_commeca").ToString) & ", "
+                strSQL &= rsDoc.Item("ec_commeca").ToString & ", "
 
                 ' Cliente
-                strSQL &= CStr(ds.Tables("TESTA").Rows(0).Item("et_conto").ToString) & ", "
+                strSQL &= ds.Tables("TESTA").Rows(0).Item("et_conto").ToString & ", "
 
                 ' Stato
                 strSQL &= strStato & ", "
 
                 ' Tipo
-                Select Case CStr(rsDoc.Item("ec_tipork").ToString)
+                Select Case rsDoc.Item("ec_tipork").ToString
                     Case "R" : strSQL &= "'SELL',"
                     Case "H", "Y" : strSQL &= "'MAKE',"
                     Case "O" : strSQL &= "'BUY',"

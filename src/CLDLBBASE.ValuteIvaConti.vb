@@ -35,7 +35,7 @@ Partial Public Class CLDLBBASE
             If sTb_Cambmens = "S" Then
                 ' The first of the month is built from a "01/MM/yyyy" string taken from the given
                 ' date.
-                dDataInizioMese = NTSCDate(IntSetDate("01/" & NTSCDate(dtDataValidita).Month.ToString("00") & "/" & NTSCDate(dtDataValidita).Year.ToString))
+                dDataInizioMese = IntSetDate("01/" & NTSCDate(dtDataValidita).Month.ToString("00") & "/" & NTSCDate(dtDataValidita).Year.ToString)
                 ' For a monthly-rate currency the newest rate from the first of the month up to
                 ' the date wins, since rows come newest first and only row 0 is read.
                 ' AggiornaCambio stores these rates dated the first of the month, which this range
@@ -114,7 +114,7 @@ Partial Public Class CLDLBBASE
             If sTb_Cambmens = "S" Then
                 ' Monthly-rate currencies keep one row per month, dated the first, so any date in
                 ' the month reads and writes that same row.
-                dtDataValidita = NTSCDate(IntSetDate("01/" & NTSCDate(dtDataValidita).Month.ToString("00") & "/" & NTSCDate(dtDataValidita).Year.ToString)).ToShortDateString
+                dtDataValidita = IntSetDate("01/" & NTSCDate(dtDataValidita).Month.ToString("00") & "/" & NTSCDate(dtDataValidita).Year.ToString).ToShortDateString
             End If
 
             bEsiste = False

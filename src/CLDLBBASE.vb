@@ -100,13 +100,13 @@ Partial Public Class CLDLBBASE
         oCldBase = cldBase
 
         ' The version check runs only when a company database server is configured.
-        If CType(oApp.Db, CLA__DBAS).ServerDB.Trim() <> "" Then
+        If oApp.Db.ServerDB.Trim() <> "" Then
             Dim axVersion As Integer = 0
             Dim miVersion As Integer = 0
             ' Release must contain at least one '.', otherwise taking element 1 throws. For
             ' example, needed 21.05 against Release "21.04" throws, while "22.00" passes.
-            axVersion = CLN__STD.NTSCInt(CType(oApp.Db, CLA__DBAS).Release.Split("."c)(0))
-            miVersion = CLN__STD.NTSCInt(CType(oApp.Db, CLA__DBAS).Release.Split("."c)(1))
+            axVersion = CLN__STD.NTSCInt(oApp.Db.Release.Split("."c)(0))
+            miVersion = CLN__STD.NTSCInt(oApp.Db.Release.Split("."c)(1))
             If lDbVersionNeededMajor < axVersion Then Exit Sub
             If lDbVersionNeededMajor = axVersion And lDbVersionNeededMinor <= miVersion Then Exit Sub
 
@@ -306,12 +306,12 @@ Partial Public Class CLDLBBASE
         Try
 
             ' With no settings database type this returns an empty string, not strDefault.
-            If CType(oApp.DbAp, CLA__DBAS).Tipo = "" Then Return ""
+            If oApp.DbAp.Tipo = "" Then Return ""
             Do
                 strLiv1 = strLiv1.ToUpper()
                 strLiv2 = strLiv2.ToUpper()
                 strLiv3 = strLiv3.ToUpper()
-                If CType(oApp.DbAp, CLA__DBAS).Tipo = "SQLServer" Then
+                If oApp.DbAp.Tipo = "SQLServer" Then
                     ' SQL Server resolves the setting in a stored procedure. Other databases use
                     ' the join below, where CASE swaps in a single space for any dimension the
                     ' directory does not depend on.
