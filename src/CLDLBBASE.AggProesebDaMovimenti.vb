@@ -316,7 +316,6 @@ Partial Public Class CLDLBBASE
         Dim dblQtaDis As Decimal
         Dim drMovord As DataRow
         Dim dttScrit As New DataTable()
-        Dim dttTabc As New DataTable()
         Dim nSegno As Decimal
         Dim lnumside As Integer
         Dim strLegataTask As String = ""
@@ -469,7 +468,6 @@ Partial Public Class CLDLBBASE
             Throw New NTSException(CLN__STD.GestError(ex, Me, strSQL, oApp.InfoError))
         Finally
             dttScrit.Clear()
-            dttTabc.Clear()
         End Try
 
     End Function

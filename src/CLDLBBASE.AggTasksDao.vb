@@ -202,8 +202,6 @@ Partial Public Class CLDLBBASE
                     TbTask.Rows(0).Item("tsk_ordcost") = NTSCDec(TbTask.Rows(0).Item("tsk_ordcost")) - NTSCDec(Tb.Rows(0).Item("pes_costesec"))
                     TbTask.Rows(0).Item("tsk_ordwork") = NTSCDec(TbTask.Rows(0).Item("tsk_ordwork")) - NTSCDec(Tb.Rows(0).Item("pes_workesec"))
                     TbTask.Rows(0).Item("tsk_ordqta") = NTSCDec(TbTask.Rows(0).Item("tsk_ordqta")) - NTSCDec(Tb.Rows(0).Item("pes_qtaesec"))
-                    Dim strsalfin As String
-                    strsalfin = TbTask.Rows(0).Item("tsk_ordflevas").ToString
                     ' The flag is forced to "C" whatever value it held before the report was
                     ' applied.
                     TbTask.Rows(0).Item("tsk_ordflevas") = "C"
@@ -224,8 +222,6 @@ Partial Public Class CLDLBBASE
                     TbTask.Rows(0).Item("tsk_actwork") = NTSCDec(TbTask.Rows(0).Item("tsk_actwork")) - NTSCDec(Tb.Rows(0).Item("pes_workesec"))
                     TbTask.Rows(0).Item("tsk_actqta") = NTSCDec(TbTask.Rows(0).Item("tsk_actqta")) - NTSCDec(Tb.Rows(0).Item("pes_qtaesec"))
                     TbTask.Rows(0).Item("tsk_actcost") = NTSCDec(TbTask.Rows(0).Item("tsk_actcost")) - NTSCDec(Tb.Rows(0).Item("pes_costesec"))
-                    Dim strsalfin As String
-                    strsalfin = TbTask.Rows(0).Item("tsk_flevas").ToString
                     ' The actual flag always becomes "C" on cancel. "S" and "R" reports also reset
                     ' the ordered flag below.
                     TbTask.Rows(0).Item("tsk_flevas") = "C"

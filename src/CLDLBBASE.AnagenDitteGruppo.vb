@@ -307,7 +307,6 @@ Partial Public Class CLDLBBASE
     Public Overridable Function RiempiTtanconf(ByVal INSTID As Integer, ByVal strFiltrodittegruppo As String) As Boolean
 
         Dim strSQL As String = ""
-        Dim sglStato As Integer = 0
 
         Try
             strFiltrodittegruppo = CorreggiFiltroDitteGruppoPerQuery("", strFiltrodittegruppo)

@@ -200,7 +200,6 @@ Partial Public Class CLDLBBASE
 
     Public Overridable Function ResetTblInstId(ByVal strNomtab As String, ByVal bArcproc As Boolean, ByVal instid As Integer) As Boolean
         Dim sSQL As String = ""
-        Dim dt As New System.Data.DataSet
 
 
         Try
@@ -221,13 +220,10 @@ Partial Public Class CLDLBBASE
     Public Overridable Function InvalidaLiqIVA(ByVal strDitta As String, ByVal strDatreg As String, Optional ByVal dbConn As DbConnection = Nothing) As Boolean
         Dim sSQL As String = ""
         Dim nAnno As Integer = 0
-        Dim nCodatti As Integer = 0
         Dim nMese As Integer = 0
-        Dim strProdef As String = ""
         Try
             nAnno = NTSCDate(strDatreg).Year
             nMese = NTSCDate(strDatreg).Month
-            strProdef = "M"
             ' Marks periodic settlements ('P') with activity code zero or below for recalculation,
             ' from the registration month onward. Month 5 of year N flags months 5 and later of N
             ' and every month of later years. Rows with month 13 are left unchanged.

@@ -431,7 +431,7 @@ Partial Public Class CLDLBBASE
 
             Return True
         Catch ex As Exception
-            Dim sMessaggio As String = GestError(ex, Me, "", oApp.InfoError, oApp.ErrorLogFile, True)
+            GestError(ex, Me, "", oApp.InfoError, oApp.ErrorLogFile, True)
         End Try
 
     End Function

@@ -35,7 +35,6 @@ Partial Public Class CLDLBBASE
         Dim nFattore As Integer = 0
         Dim i As Integer = 0
         Dim J As Integer = 0
-        Dim sError As String
 
         Try
 
@@ -426,7 +425,7 @@ Partial Public Class CLDLBBASE
         Catch ex As Exception
             ' The error is passed to GestError and not raised again, so callers see only the
             ' False result.
-            sError = GestError(ex, Me, "", oApp.InfoError, oApp.ErrorLogFile, True)
+            GestError(ex, Me, "", oApp.InfoError, oApp.ErrorLogFile, True)
         End Try
 
     End Function

@@ -13,7 +13,6 @@ Partial Public Class CLDLBBASE
         Dim strSql4 As String
         Dim strSql1 As String = ""
         strSql4 = ""
-        Dim dttUtenti As New DataTable
 
 
         Try
@@ -222,9 +221,6 @@ Partial Public Class CLDLBBASE
         Catch ex As Exception
             ' The query text goes to GestError so that the failing SQL appears in the report.
             Throw New NTSException(GestError(ex, Me, strSql, oApp.InfoError, "", False))
-        Finally
-            dttUtenti.Clear()
-            dttUtenti.Dispose()
         End Try
     End Function
 
@@ -241,7 +237,6 @@ Partial Public Class CLDLBBASE
                                                   ByVal dRicavodefinitivoeffettivocommessa As Decimal, ByVal dRicavodefinitivorimanentecommessa As Decimal, ByVal dRicavodefinitivodifferenzecommessa As Decimal, _
                                                   ByVal dRicavoaccontoprevistocommessa As Decimal, ByVal dRicavoaccontoeffettivocommessa As Decimal, ByVal dRicavoaccontorimanentecommessa As Decimal, _
                                                   ByVal dRicavoaccontodifferenzecommessa As Decimal, ByVal strDitta As String) As Boolean
-        Dim strErr As String
         Try
             Return RicalcolaCommessa(lInstidTTTasks0, lComm, lInstidTTprevent, dCostototalecommessa, dPrezzototalecommessa, dPrezzoconcordatocommessa, _
                                      dCostoeffettivocommessa, dCostorimanentecommessa, dCostoprogrammatocommessa, dCostodifferenzecommessa, _
@@ -251,7 +246,7 @@ Partial Public Class CLDLBBASE
                                      dRicavoaccontoprevistocommessa, dRicavoaccontoeffettivocommessa, dRicavoaccontorimanentecommessa, dRicavoaccontodifferenzecommessa, _
                                      strDitta, Nothing)
         Catch ex As Exception
-            strErr = GestError(ex, Me, "", oApp.InfoError, oApp.ErrorLogFile, True)
+            GestError(ex, Me, "", oApp.InfoError, oApp.ErrorLogFile, True)
         End Try
     End Function
 

@@ -24,7 +24,6 @@ Partial Public Class CLDLBBASE
         Dim strControllaBasecost As String
         Dim strDaordini As String
         Dim lAffected As Integer = 0
-        Dim bEsito As Boolean = True
         Dim lTaskUidpadre As Integer
         Dim dBaseQuta As Decimal
         Dim dBaseWorkPadre As Decimal

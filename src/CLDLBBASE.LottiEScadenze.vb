@@ -25,7 +25,6 @@ Partial Public Class CLDLBBASE
         '***********************************************************************
         Dim strSql As String = ""
         Dim rsLavcent As New DataTable
-        Dim dttProesebOl As New DataTable
         Dim dtrLavcent As DataRow
         Dim cvalore As Decimal, csalempesec As Decimal
         Dim lRigaPro As Integer, nQtaesec As Decimal
@@ -179,7 +178,6 @@ Partial Public Class CLDLBBASE
             Throw New NTSException(CLN__STD.GestError(ex, Me, strSql, oApp.InfoError))
         Finally
             rsLavcent.Clear()
-            dttProesebOl.Clear()
         End Try
 
     End Function

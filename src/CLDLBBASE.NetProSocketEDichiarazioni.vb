@@ -13,13 +13,11 @@ Partial Public Class CLDLBBASE
     ''' </summary>
     Public Overridable Function NetProCallSocket(ByVal strDitta As String, ByVal strOperaz As String, ByVal strBatch As String) As Boolean
         'Funzione per attivare il metodo di importazione MesSocket
-        Dim m As Integer = 0
         Dim rc As Integer = 0
         Dim strMessHost As String
         Dim strMessUser As String
         Dim strMessPwd As String
         Dim lMessPort As String
-        Dim strErrore As String
 
         strMessHost = ""
         lMessPort = "2157"

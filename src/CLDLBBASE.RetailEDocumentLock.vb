@@ -233,8 +233,7 @@ Partial Public Class CLDLBBASE
             If IsWebApp() Then
                 sClientIPAddress = oApp.WebIDMsg
             Else
-                Dim nProcessId As Integer = Process.GetCurrentProcess.Id
-                sClientIPAddress = nProcessId.ToString
+                sClientIPAddress = Process.GetCurrentProcess.Id.ToString
             End If
 
             ' Rows with instid = -1 are the document locks. If this document and version already

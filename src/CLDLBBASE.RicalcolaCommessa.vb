@@ -175,7 +175,7 @@ Partial Public Class CLDLBBASE
 
             Return True
         Catch ex As System.Exception
-            Dim strErrore As String = CLN__STD.GestError(ex, Me, "", oApp.InfoError, oApp.ErrorLogFile, True)
+            CLN__STD.GestError(ex, Me, "", oApp.InfoError, oApp.ErrorLogFile, True)
 
         End Try
     End Function

@@ -12,7 +12,6 @@ Partial Public Class CLDLBBASE
     ''' </summary>
     Public Overridable Function SalvaOrdineAggNetPro(ByRef ds As System.Data.DataSet, ByVal strState As String, ByVal strNetProDB As String, ByRef strErr As String, ByRef dbConn As System.Data.Common.DbConnection) As Boolean
         Dim strSQL As String = ""
-        Dim dt As New DataTable
         ' One batch id for the whole call; every fxorders, fxdemands and fxjobs row, the fxbatches
         ' row and the socket message carry this same value.
         Dim strtempo1 As String = DateTime.Now.ToFileTimeUtc.ToString
@@ -274,8 +273,6 @@ Partial Public Class CLDLBBASE
         Catch ex As Exception
             ' The error carries the SQL being built or run when it failed.
             Throw New NTSException(GestError(ex, Me, strSQL, oApp.InfoError, "", False))
-        Finally
-            dt.Clear()
         End Try
     End Function
 End Class

@@ -66,7 +66,6 @@ Partial Public Class CLDLBBASE
         Dim Rec As New DataTable
         Dim nLubNuma As Integer = 0
         Dim nSresco As Integer = 0
-        Dim nRecAffect As Integer = 0
 
         Try
             '***

@@ -23,7 +23,6 @@ Partial Public Class CLDLBBASE
         Dim lMinLCEProgr As Integer = 0
         Dim lNumrec As Integer = 0
         Dim lPa2Max As Integer = 0
-        Dim lPa2Max_Before As Integer = 0
 
         dtParametri = New DataTable()
         Try

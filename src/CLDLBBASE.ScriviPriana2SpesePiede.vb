@@ -22,7 +22,6 @@ Partial Public Class CLDLBBASE
         Dim oRs As New DataTable
         Dim oRsTemp As New DataTable
         Dim lNumupgrprog As Integer = 0
-        Dim lNumprogr As Integer = 0
         Dim IsVendita As Boolean = False
         Dim nConto As Integer = 0
         Dim nIndexCod As Integer = 0
@@ -303,7 +302,6 @@ ProssimoCove:
     Public Overridable Function ScriviPriana2DaTestmag_CoveAggControp(ByRef dsCove As DataSet, ByVal nCodcove As Integer, ByVal nAggControp As Integer) As Integer
         Try
 
-            Dim nCoveAggregato As Integer = nCodcove
 
             If nAggControp = 0 Then
                 'Non aggiungo alcuna gestione : ritorna il principale

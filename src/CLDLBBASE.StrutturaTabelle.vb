@@ -6,7 +6,6 @@ Partial Public Class CLDLBBASE
 #Region " Configurazione "
     Public Overridable Function GetTableStructure(ByVal strTabella As String, ByVal bArcproc As Boolean, ByRef dttOut As DataTable, Optional ByVal dbConn As DbConnection = Nothing) As Boolean
         Dim strSQL As String = ""
-        Dim nStep As Integer = 0
         Try
             ' "top 0" returns no rows, so the table carries only the column layout.
             strSQL = "SELECT top 0 * FROM " & strTabella

@@ -381,15 +381,14 @@ Partial Public Class CLDLBBASE
         '------------------------------------------------------------------------------------
         Dim dImporto As Decimal, dMoltiplicatore As Decimal = 0
         Dim Dset As DataSet, oRow As DataRow, strUE As String, strSQL As String
-        Dim nCodValLoc As Integer, dCambioApp As Decimal = 0
+        Dim dCambioApp As Decimal = 0
 
         Try
             bCancel = False
 
             '---------------------------------------------------------------------------------
-            nCodValLoc = nCodVal
             ' Code 0 is the base currency and is returned unconverted and unrounded.
-            Select Case nCodValLoc
+            Select Case nCodVal
                 Case 0      'se è la moneta base
                     dImporto = dImportoin
 

@@ -151,7 +151,6 @@ Partial Public Class CLDLBBASE
     Public Overridable Function AggNuma(strDitta As String, strTipo As String, strSerie As String, lCodl As Integer, lNewProg As Integer, bControlla As Boolean, bVisMsg As Boolean,
                                          ByRef strReturnMessage As String, Optional dbConn As Common.DbConnection = Nothing) As Integer
         Dim strSql As String = ""
-        Dim n As Integer = 0
         Try
             strReturnMessage = ""
             strSql = "SELECT tb_numprog FROM tabnuma WHERE tb_numtipo = " & CLN__STD.CStrSQL(strTipo) & " AND tb_numserie = " & CLN__STD.CStrSQL(strSerie) & " AND tb_numcodl = " & lCodl & " AND codditt = " & CLN__STD.CStrSQL(strDitta)
@@ -167,11 +166,9 @@ Partial Public Class CLDLBBASE
                 End If
                 strSql = "UPDATE TABNUMA SET  tb_numprog = " + lNewProg.ToString + " WHERE tb_numtipo = " + CLN__STD.CStrSQL(strTipo) + " AND tb_numserie = " + CLN__STD.CStrSQL(strSerie) + " AND tb_numcodl= " + lCodl.ToString() + " AND codditt = " + CLN__STD.CStrSQL(strDitta)
                 oCldBase.Execute(strSql, CLE__APP.DBTIPO.DBAZI, dbConn)
-                n = lNewProg
             Else
                 strSql = "UPDATE TABNUMA SET  tb_numprog = " + lNewProg.ToString + " WHERE tb_numtipo = " + CLN__STD.CStrSQL(strTipo) + " AND tb_numserie = " + CLN__STD.CStrSQL(strSerie) + " AND tb_numcodl= " + lCodl.ToString() + " AND codditt = " + CLN__STD.CStrSQL(strDitta)
                 oCldBase.Execute(strSql, CLE__APP.DBTIPO.DBAZI, dbConn)
-                n = lNewProg
             End If
             Return lNewProg
         Catch ex As Exception
