@@ -15,10 +15,10 @@ Partial Public Class CLDLBBASE
         Dim nKey As Integer, nProgr As Integer = 0, nXProgr As Integer = 0, strKeyLog As String = "", j As Integer
         Dim nIndexCampiKey As Integer = 0, i As Integer, ScrKey As String
         Dim xArCodici() As String = Nothing, xArWhere() As String = Nothing, xArDescr() As String = Nothing
-        Dim QKeyLog As String = "", strWhereApp As String, cPos As Integer
+        Dim QKeyLog As String = "", strWhereApp As String
         Dim dtbAppo As New DataTable, dtbForeignDb As New DataTable, nCampoForeign As Integer
         Dim dRowAppo As DataRow, Y As Integer = 0
-        Dim dRowDitt() As DataRow = Nothing, nPos2 As Integer
+        Dim dRowDalconf() As DataRow = Nothing, nPosApice As Integer
         Dim fScriviActlog As Boolean = False
         ' The order of these columns must match the VALUES lists of both INSERT statements below.
         Dim strCampiActLog As String = "codditt, al_nomogglog, al_nomtab, al_tipoogglog, al_tabprim, al_desogglog, al_data, al_opnome, al_nomprog, al_tipoop, al_key, al_dati, al_progrpadr"
@@ -27,8 +27,8 @@ Partial Public Class CLDLBBASE
             ' A single space means no per-program option is set, so the application-wide flags
             ' decide. Any other value goes through CBool, so "0" turns logging off and a
             ' non-boolean value throws.
-            Dim Ritorno As String = GetSettingBus(strNomprog, "OPZIONI", ".", "ScriviActlog", "0", " ", " ")
-            If Ritorno = " " Then
+            Dim strOptScriviActlog As String = GetSettingBus(strNomprog, "OPZIONI", ".", "ScriviActlog", "0", " ", " ")
+            If strOptScriviActlog = " " Then
                 If strTipoogg.ToUpper = "D" Then
                     fScriviActlog = oApp.ScriviActlogD
                 ElseIf strNomprog = "BS__MENU" And strNomogglog.ToUpper.IndexOf("BS__MENU") > -1 And strDitta = "." And fLocale Then
@@ -37,7 +37,7 @@ Partial Public Class CLDLBBASE
                     fScriviActlog = oApp.ScriviActlogE
                 End If
             Else
-                fScriviActlog = CBool(Ritorno)
+                fScriviActlog = CBool(strOptScriviActlog)
             End If
 
             ' Logging off is treated as success, so callers carry on as if the entry had been
@@ -73,16 +73,16 @@ Partial Public Class CLDLBBASE
                         QKeyLog = QKeyLog & " OR dl_nome = 'TAB'"
                     End If
 
-                    dRowDitt = oApp.DbAp.dttDalconf.Select(QKeyLog, "dl_nome DESC")
-                    If dRowDitt.Length > 0 Then
+                    dRowDalconf = oApp.DbAp.dttDalconf.Select(QKeyLog, "dl_nome DESC")
+                    If dRowDalconf.Length > 0 Then
 
                         'Inserisco per prima la ditta selezionata nell'array xArCodici
-                        If NTSCStr(dRowDitt(0).Item("dl_perditta")) = "S" Then
+                        If NTSCStr(dRowDalconf(0).Item("dl_perditta")) = "S" Then
                             ' For per-company tables, codditt is put first so it lines up with the
                             ' first value in strSqlwhere.
-                            xArCodici = ("codditt;" & NTSCStr(dRowDitt(0).Item("dl_campichiave"))).Split(";")
+                            xArCodici = ("codditt;" & NTSCStr(dRowDalconf(0).Item("dl_campichiave"))).Split(";")
                         Else
-                            xArCodici = (NTSCStr(dRowDitt(0).Item("dl_campichiave"))).Split(";")
+                            xArCodici = (NTSCStr(dRowDalconf(0).Item("dl_campichiave"))).Split(";")
                         End If
 
                         For nIndexCampiKey = 0 To xArCodici.Length - 1
@@ -105,16 +105,16 @@ Partial Public Class CLDLBBASE
                             If Mid(strSqlwhere, j, 1) = "" Then
                                 Exit For
                             ElseIf Mid(strSqlwhere, j, 1) = "'" Then
-                                nPos2 = InStr(j + 1, strSqlwhere, "'")
+                                nPosApice = InStr(j + 1, strSqlwhere, "'")
                                 Do
-                                    ScrKey = Mid(strSqlwhere, j, nPos2 - (j - 1))
-                                    ScrKey = Mid(strSqlwhere, nPos2, 2)
-                                    If Mid(strSqlwhere, nPos2, 2) <> "''" Then Exit Do
-                                    nPos2 = InStr(nPos2 + 2, strSqlwhere, "'")
+                                    ScrKey = Mid(strSqlwhere, j, nPosApice - (j - 1))
+                                    ScrKey = Mid(strSqlwhere, nPosApice, 2)
+                                    If Mid(strSqlwhere, nPosApice, 2) <> "''" Then Exit Do
+                                    nPosApice = InStr(nPosApice + 2, strSqlwhere, "'")
                                 Loop
                                 ' j moves past the closing quote and the comma that follows it.
-                                xArWhere(nKey) = Mid(strSqlwhere, j, nPos2 - (j - 1))
-                                j = nPos2 + 2
+                                xArWhere(nKey) = Mid(strSqlwhere, j, nPosApice - (j - 1))
+                                j = nPosApice + 2
                             Else
                                 If InStr(j, strSqlwhere, ",") <> 0 Then
                                     xArWhere(nKey) = Mid(strSqlwhere, j, InStr(j, strSqlwhere, ",") - j)
@@ -154,15 +154,15 @@ Partial Public Class CLDLBBASE
                             If Mid(strSqlwhere, j, 1) = "" Then
                                 Exit For
                             ElseIf Mid(strSqlwhere, j, 1) = "'" Then
-                                cPos = InStr(j + 1, strSqlwhere, "'")
+                                nPosApice = InStr(j + 1, strSqlwhere, "'")
                                 Do
-                                    strWhereApp = Mid(strSqlwhere, j, cPos - (j - 1))
-                                    strWhereApp = Mid(strSqlwhere, cPos, 2)
-                                    If Mid(strSqlwhere, cPos, 2) <> "''" Then Exit Do
-                                    cPos = InStr(cPos + 2, strSqlwhere, "'")
+                                    strWhereApp = Mid(strSqlwhere, j, nPosApice - (j - 1))
+                                    strWhereApp = Mid(strSqlwhere, nPosApice, 2)
+                                    If Mid(strSqlwhere, nPosApice, 2) <> "''" Then Exit Do
+                                    nPosApice = InStr(nPosApice + 2, strSqlwhere, "'")
                                 Loop
-                                xArWhere(nKey) = Mid(strSqlwhere, j, cPos - (j - 1))
-                                j = cPos + 2
+                                xArWhere(nKey) = Mid(strSqlwhere, j, nPosApice - (j - 1))
+                                j = nPosApice + 2
                             Else
                                 If InStr(j, strSqlwhere, ",") <> 0 Then
                                     xArWhere(nKey) = Mid(strSqlwhere, j, InStr(j, strSqlwhere, ",") - j)
@@ -331,12 +331,12 @@ Partial Public Class CLDLBBASE
                             Exit For
                         ElseIf Mid(strSqlwhere, j, 1) = "'" Then
                             ' A doubled quote stays inside the value, as in the two parsers above.
-                            nPos2 = InStr(j + 1, strSqlwhere, "'")
-                            Do While Mid(strSqlwhere, nPos2, 2) = "''"
-                                nPos2 = InStr(nPos2 + 2, strSqlwhere, "'")
+                            nPosApice = InStr(j + 1, strSqlwhere, "'")
+                            Do While Mid(strSqlwhere, nPosApice, 2) = "''"
+                                nPosApice = InStr(nPosApice + 2, strSqlwhere, "'")
                             Loop
-                            xArWhere(nKey) = Mid(strSqlwhere, j, nPos2 - (j - 1))
-                            j = nPos2 + 2
+                            xArWhere(nKey) = Mid(strSqlwhere, j, nPosApice - (j - 1))
+                            j = nPosApice + 2
                         Else
                             If InStr(j, strSqlwhere, ",") <> 0 Then
                                 xArWhere(nKey) = Mid(strSqlwhere, j, InStr(j, strSqlwhere, ",") - j)

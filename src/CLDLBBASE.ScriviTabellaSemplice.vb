@@ -41,14 +41,14 @@ Partial Public Class CLDLBBASE
         Dim strPrefisso As String
 
         Dim strNomeOggLog As String
-        Dim strLetteraClie As String = "D"
+        Dim strLetteraDb As String = "D"
 
         Dim bPerDitta As Boolean
-        Dim bDumpTable As Boolean
+        Dim bFaseCancellazione As Boolean
         Dim strSQL As String
 
         Dim drDaModif() As DataRow = Nothing
-        Dim drDaAgg() As DataRow
+        Dim drDalconf() As DataRow
         Dim i As Integer
         Dim j As Integer
 
@@ -56,7 +56,7 @@ Partial Public Class CLDLBBASE
         strPrefisso = "tb_"
         bPerDitta = False
         strNomeOggLog = ""
-        bDumpTable = False
+        bFaseCancellazione = False
         strSQL = ""
 
         Try
@@ -81,27 +81,27 @@ Partial Public Class CLDLBBASE
                 strWhereString = strWhereString & " OR dl_nome = 'TAB'"
             End If
 
-            drDaAgg = oApp.DbAp.dttDalconf.Select(strWhereString, "dl_nome DESC")
-            If drDaAgg.Length = 0 Then
+            drDalconf = oApp.DbAp.dttDalconf.Select(strWhereString, "dl_nome DESC")
+            If drDalconf.Length = 0 Then
                 Throw New NTSException(oApp.Tr(Me, 127791221374531250, "Tabella '|" & strNomeTabella.ToUpper & "|' non gestita dalla fuzione BD__BASE.ScriviTabellaSemplice (o non dichiarata in Arcproc.DALCONF)"))
             End If
 
-            strNomeTab = drDaAgg(0).Item("dl_nometab").ToString
+            strNomeTab = drDalconf(0).Item("dl_nometab").ToString
             ' Key columns and key types are parallel ";"-separated lists. Index i of one matches
             ' index i of the other, so the types list must be at least as long.
-            strCampiChiave = drDaAgg(0).Item("dl_campichiave").ToString.Split(";")
-            strTipoCampoChiave = drDaAgg(0).Item("dl_tipocampichiave").ToString.Split(";")
+            strCampiChiave = drDalconf(0).Item("dl_campichiave").ToString.Split(";")
+            strTipoCampoChiave = drDalconf(0).Item("dl_tipocampichiave").ToString.Split(";")
 
-            strPrefisso = drDaAgg(0).Item("dl_prefisso").ToString
+            strPrefisso = drDalconf(0).Item("dl_prefisso").ToString
             ' Only "S" marks the table as per company. For the generic TAB row, IsPerDitta decides
             ' instead.
-            bPerDitta = IIf(drDaAgg(0).Item("dl_perditta").ToString = "S", True, False)
+            bPerDitta = IIf(drDalconf(0).Item("dl_perditta").ToString = "S", True, False)
 
-            If drDaAgg(0).Item("dl_nometab").ToString.ToLower = "tab" Then
+            If drDalconf(0).Item("dl_nometab").ToString.ToLower = "tab" Then
                 bPerDitta = IsPerDitta(True, strNomeTabella, Nothing)
             End If
 
-            strLetteraClie = drDaAgg(0).Item("dl_db").ToString
+            strLetteraDb = drDalconf(0).Item("dl_db").ToString
 
             If strNomeTab.ToUpper = "TAB" And strNomeTabella.Length = 7 And strNomeTabella.Substring(0, 3).ToUpper = "TAB" Then
                 strNomeTab = strNomeTabella
@@ -115,7 +115,7 @@ Partial Public Class CLDLBBASE
 
             ' Only while deleting does a failure call RejectChanges on the failing row. Insert and
             ' update failures leave that row's state as it was.
-            bDumpTable = True
+            bFaseCancellazione = True
             ' Deleted rows expose only their Original version, so keys are read from it. The order
             ' is always deletes, then inserts, then updates.
             drDaModif = dttTable.Select(Nothing, Nothing, DataViewRowState.Deleted)
@@ -144,7 +144,7 @@ Partial Public Class CLDLBBASE
                     ' giving "k1,k2".
                     If bPerDitta = False Then strNomeOggLog = strNomeOggLog.Substring(1)
 
-                    Me.ScriviActLog(strDitta, strActLogProg, strActLogNomOggLog, strNomeTabella, strNomeOggLog, "A", "D", "DELETE: " & strActLogDesLog & " (" & IIf(bPerDitta, strNomeOggLog.Substring(strNomeOggLog.IndexOf(",") + 1), strNomeOggLog).ToString & ")", IIf(strLetteraClie = "D", False, True))
+                    Me.ScriviActLog(strDitta, strActLogProg, strActLogNomOggLog, strNomeTabella, strNomeOggLog, "A", "D", "DELETE: " & strActLogDesLog & " (" & IIf(bPerDitta, strNomeOggLog.Substring(strNomeOggLog.IndexOf(",") + 1), strNomeOggLog).ToString & ")", IIf(strLetteraDb = "D", False, True))
 
                 End If
 
@@ -170,7 +170,7 @@ Partial Public Class CLDLBBASE
                 strSQL = strQuery
                 ' Writes go to DBAZI when dl_db is "D" and to DBPRC otherwise. The activity log
                 ' flag follows the same rule.
-                oCldBase.Execute(strSQL, CType(IIf(strLetteraClie = "D", CLE__APP.DBTIPO.DBAZI, CLE__APP.DBTIPO.DBPRC), CLE__APP.DBTIPO), dbConn)
+                oCldBase.Execute(strSQL, CType(IIf(strLetteraDb = "D", CLE__APP.DBTIPO.DBAZI, CLE__APP.DBTIPO.DBPRC), CLE__APP.DBTIPO), dbConn)
                 If Not oScriptE Is Nothing Then
                     oScriptE.Exec("ScriviTabellaSemplice_DELETE", oApp, Me, drDaModif(j))
                 End If
@@ -181,7 +181,7 @@ Partial Public Class CLDLBBASE
             Next
 
             'effettuo gli inserimenti
-            bDumpTable = False
+            bFaseCancellazione = False
             drDaModif = dttTable.Select(Nothing, Nothing, DataViewRowState.Added)
 
             ' The column list is built once from the table's columns and reused for every added
@@ -193,7 +193,7 @@ Partial Public Class CLDLBBASE
                 strValori = GetQueryInsertValue(dttTable, drDaModif(j), strPrefisso, "")
 
                 strSQL = strQuery & " VALUES " & strValori
-                oCldBase.Execute(strSQL, CType(IIf(strLetteraClie = "D", CLE__APP.DBTIPO.DBAZI, CLE__APP.DBTIPO.DBPRC), CLE__APP.DBTIPO), dbConn)
+                oCldBase.Execute(strSQL, CType(IIf(strLetteraDb = "D", CLE__APP.DBTIPO.DBAZI, CLE__APP.DBTIPO.DBPRC), CLE__APP.DBTIPO), dbConn)
                 If Not oScriptE Is Nothing Then
                     oScriptE.Exec("ScriviTabellaSemplice_INSERT", oApp, Me, drDaModif(j))
                 End If
@@ -227,7 +227,7 @@ Partial Public Class CLDLBBASE
                     Next
                     If bPerDitta = False Then strNomeOggLog = strNomeOggLog.Substring(1)
 
-                    Me.ScriviActLog(strDitta, strActLogProg, strActLogNomOggLog, strNomeTabella, strNomeOggLog, "M", "D", "UPDATE: " & strActLogDesLog & " (" & IIf(bPerDitta, strNomeOggLog.Substring(strNomeOggLog.IndexOf(",") + 1), strNomeOggLog).ToString & ")", IIf(strLetteraClie = "D", False, True))
+                    Me.ScriviActLog(strDitta, strActLogProg, strActLogNomOggLog, strNomeTabella, strNomeOggLog, "M", "D", "UPDATE: " & strActLogDesLog & " (" & IIf(bPerDitta, strNomeOggLog.Substring(strNomeOggLog.IndexOf(",") + 1), strNomeOggLog).ToString & ")", IIf(strLetteraDb = "D", False, True))
 
                 End If
 
@@ -258,7 +258,7 @@ Partial Public Class CLDLBBASE
                 If bPerDitta = True Or strCampiChiave.Length > 0 Then strQuery = strQuery.Substring(0, strQuery.Length - 4)
 
                 strSQL = strQuery
-                oCldBase.Execute(strSQL, CType(IIf(strLetteraClie = "D", CLE__APP.DBTIPO.DBAZI, CLE__APP.DBTIPO.DBPRC), CLE__APP.DBTIPO), dbConn)
+                oCldBase.Execute(strSQL, CType(IIf(strLetteraDb = "D", CLE__APP.DBTIPO.DBAZI, CLE__APP.DBTIPO.DBPRC), CLE__APP.DBTIPO), dbConn)
                 If Not oScriptE Is Nothing Then
                     oScriptE.Exec("ScriviTabellaSemplice_UPDATE", oApp, Me, drDaModif(j))
                 End If
@@ -277,7 +277,7 @@ Partial Public Class CLDLBBASE
             Try
                 ' Here j is the index of the failing row. The inner Try swallows any error so the
                 ' original exception is the one rethrown.
-                If bDumpTable Then drDaModif(j).RejectChanges()
+                If bFaseCancellazione Then drDaModif(j).RejectChanges()
             Catch
             End Try
             ' strSQL holds the last statement built, so the error report shows the one that

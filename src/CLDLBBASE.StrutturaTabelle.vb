@@ -39,17 +39,17 @@ Partial Public Class CLDLBBASE
         Dim strSQL As String = "SELECT ot_perditta FROM ordertbl " & _
                                 "where ot_nometab = '" & Replace(strNomeTabella, "'", "''") & "' "
         Dim dtsPerDitta As New DataSet
-        Dim rowwOrderTBL() As DataRow = Nothing
-        Dim retval As Boolean = False
+        Dim dtrOrderTbl() As DataRow = Nothing
+        Dim bPerDitta As Boolean = False
         Try
             If bPerDbAzienda Then
                 ' The in-memory dttOrderTbl is checked first. The query runs only when it has no
                 ' row for this table.
-                rowwOrderTBL = oApp.Db.dttOrderTbl.Select("ot_nometab = '" & Replace(strNomeTabella, "'", "''") & "'")
-                If rowwOrderTBL.Length > 0 Then
+                dtrOrderTbl = oApp.Db.dttOrderTbl.Select("ot_nometab = '" & Replace(strNomeTabella, "'", "''") & "'")
+                If dtrOrderTbl.Length > 0 Then
                     ' Only the exact value "S" gives True. Any other value, including DBNull,
                     ' gives False.
-                    If rowwOrderTBL(0).Item("ot_perditta").ToString = "S" Then
+                    If dtrOrderTbl(0).Item("ot_perditta").ToString = "S" Then
                         Return True
                     Else
                         Return False
@@ -62,8 +62,8 @@ Partial Public Class CLDLBBASE
             End If
             If dtsPerDitta.Tables(strNomeTabella).Rows.Count = 0 Then Return False
 
-            If dtsPerDitta.Tables(strNomeTabella).Rows(0).Item("ot_perditta").ToString = "S" Then retval = True
-            Return retval
+            If dtsPerDitta.Tables(strNomeTabella).Rows(0).Item("ot_perditta").ToString = "S" Then bPerDitta = True
+            Return bPerDitta
         Catch ex As Exception
             Throw New NTSException(CLN__STD.GestError(ex, Me, strSQL, oApp.InfoError))
         Finally

@@ -20,21 +20,21 @@ Partial Public Class CLDLBBASE
         Dim strUpdate As String = ""
         Dim drwFieldAlias As DataRow() = Nothing
         Dim bFounded As Boolean = False
-        Dim strTmpCampo As String = ""
+        Dim strCampoDb As String = ""
 
-        Dim strTmpTableName As String = dttTabella.TableName
+        Dim strTableName As String = dttTabella.TableName
 
         Try
 
-            Select Case strTmpTableName
+            Select Case strTableName
                 Case "TESTA"
-                    strTmpTableName = "TESTMAG"
-                    If strPrefissoCampo = "td_" Then strTmpTableName = "TESTORD"
+                    strTableName = "TESTMAG"
+                    If strPrefissoCampo = "td_" Then strTableName = "TESTORD"
                 Case "TESTAC"
-                    strTmpTableName = "TESTMAGC"
+                    strTableName = "TESTMAGC"
                 Case "CORPO"
-                    strTmpTableName = "MOVMAG"
-                    If strPrefissoCampo = "mo_" Then strTmpTableName = "MOVORD"
+                    strTableName = "MOVMAG"
+                    If strPrefissoCampo = "mo_" Then strTableName = "MOVORD"
             End Select
 
             'CUSTOM--------------------------------------------------------------
@@ -81,33 +81,33 @@ Partial Public Class CLDLBBASE
                                     If (strCurrentColumn.Substring(0, nAliasPrefissoCampoLen) = strAliasPrefissoCampo) OrElse (strCurrentColumn.Substring(0, 3) = "hh_") OrElse (strCurrentColumn.Substring(0, 3) = "qq_") _
                                         OrElse strCurrentColumn.PadRight(5).Substring(0, 5) = "pers_" _
                                     Then
-                                        strTmpCampo = strCurrentColumn
+                                        strCampoDb = strCurrentColumn
                                         bFounded = False
                                         If Not dttFieldAlias Is Nothing Then 'Se ho trovato l'alias devo sostituire il campo...
-                                            drwFieldAlias = dttFieldAlias.Select("datatable = '" & strTmpCampo & "'")
+                                            drwFieldAlias = dttFieldAlias.Select("datatable = '" & strCampoDb & "'")
                                             If drwFieldAlias.Length > 0 Then 'il nome del campo è il database che c'è nella riga corrispondente...
-                                                strTmpCampo = drwFieldAlias(0)("database").ToString.ToLower()
+                                                strCampoDb = drwFieldAlias(0)("database").ToString.ToLower()
                                                 bFounded = True
                                             End If
                                         End If
 
                                         If Not bFounded Then
                                             If strCurrentColumn.Substring(0, nAliasPrefissoCampoLen) = strAliasPrefissoCampo Then
-                                                strTmpCampo = strPrefissoCampo & strCurrentColumn.Substring(nAliasPrefissoCampoLen) 'mo_ =3, mov.mo_ = 7 (ma quando faccio l'udpdate non deve averlo...)
+                                                strCampoDb = strPrefissoCampo & strCurrentColumn.Substring(nAliasPrefissoCampoLen) 'mo_ =3, mov.mo_ = 7 (ma quando faccio l'udpdate non deve averlo...)
                                             Else
-                                                strTmpCampo = strCurrentColumn
+                                                strCampoDb = strCurrentColumn
                                             End If
                                         End If
 
-                                        If strTmpCampo.Trim() <> "" Then
-                                            strSQL.Append(strTmpCampo & " = ")
+                                        If strCampoDb.Trim() <> "" Then
+                                            strSQL.Append(strCampoDb & " = ")
                                             If .AllowDBNull AndAlso dtrRiga(.ColumnName).ToString() = "" Then
                                                 strSQL.Append("null")
                                             Else
                                                 Dim strDataType As String = .DataType.ToString
                                                 Select Case strDataType
                                                     Case "System.String"
-                                                        If oApp.DTTNvarchar.Select("tabella = '" & strTmpTableName & "' AND colonna = '" & strTmpCampo & "'").Length > 0 Then
+                                                        If oApp.DTTNvarchar.Select("tabella = '" & strTableName & "' AND colonna = '" & strCampoDb & "'").Length > 0 Then
                                                             strSQL.Append("N" & CStrSQL(dtrRiga(.ColumnName)))
                                                         Else
                                                             strSQL.Append(CStrSQL(dtrRiga(.ColumnName)))
@@ -192,7 +192,7 @@ Partial Public Class CLDLBBASE
         Dim strColKey As String = ""
         Dim strPerDitta As String = "S"
         Dim strCampoDescr As String = ""
-        Dim drwSql As DataRow()
+        Dim drwDalconf As DataRow()
 
         Try
 
@@ -210,13 +210,13 @@ Partial Public Class CLDLBBASE
             If strNomeTabella.Substring(0, 3).ToUpper() = "TAB" And strNomeTabella.Length = 7 Then
                 strSQL = strSQL & " OR dl_nome = 'TAB'"
             End If
-            drwSql = oApp.DbAp.dttDalconf.Select(strSQL, "dl_nome DESC")
-            If drwSql.Length = 0 Then
+            drwDalconf = oApp.DbAp.dttDalconf.Select(strSQL, "dl_nome DESC")
+            If drwDalconf.Length = 0 Then
                 Throw New NTSException(oApp.Tr(Me, 127791221374218750, "*** Tabella '|" & strNomeTabella.ToUpper & "|' non gestita dalla fuzione BD__BASE.LeggiTabellaSemplice (o non dichiarata in Arcproc.DALCONF)"))
             Else
-                strTableName = drwSql(0)("dl_nometab").ToString()
-                strColKey = drwSql(0)("dl_campichiave").ToString()
-                strCampoDescr = NTSCStr(drwSql(0)("dl_descampo"))
+                strTableName = drwDalconf(0)("dl_nometab").ToString()
+                strColKey = drwDalconf(0)("dl_campichiave").ToString()
+                strCampoDescr = NTSCStr(drwDalconf(0)("dl_descampo"))
                 '--------------------------------------------------------------------------------------
                 'Per TAB... dove la tabella è specificata nella chiave del record di DALCONF
                 If strTableName.ToUpper() = "TAB" And strNomeTabella.Length = 7 And strNomeTabella.Substring(0, 3).ToUpper() = "TAB" Then
@@ -244,10 +244,10 @@ Partial Public Class CLDLBBASE
 
                     Case Else
                         'se la tabella non ha campo per ditta, il dataset sarà non per ditta
-                        strPerDitta = drwSql(0)("dl_perditta").ToString()
+                        strPerDitta = drwDalconf(0)("dl_perditta").ToString()
                         '--------------------------------------------------------------------------------------
                         'Per TAB... dove la tabella è specificata nella chiave del record di DALCONF
-                        If drwSql(0)("dl_nometab").ToString().ToLower() = "tab" Then
+                        If drwDalconf(0)("dl_nometab").ToString().ToLower() = "tab" Then
                             strPerDitta = IIf(IsPerDitta(True, strNomeTabella, Nothing), "S", "N").ToString
                         End If
 
@@ -269,7 +269,7 @@ Partial Public Class CLDLBBASE
                 End Select
             End If
 
-            dsOut = oCldBase.OpenRecordset(strSQL, IIf(drwSql(0)("dl_db").ToString() = "D", CLE__APP.DBTIPO.DBAZI, CLE__APP.DBTIPO.DBPRC), strNomeTabella, Nothing, Nothing)
+            dsOut = oCldBase.OpenRecordset(strSQL, IIf(drwDalconf(0)("dl_db").ToString() = "D", CLE__APP.DBTIPO.DBAZI, CLE__APP.DBTIPO.DBPRC), strNomeTabella, Nothing, Nothing)
 
             Return True
 

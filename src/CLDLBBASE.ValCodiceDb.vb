@@ -435,9 +435,9 @@ Partial Public Class CLDLBBASE
             End If
 #End Region
 
-        Catch R As Exception
+        Catch ex As Exception
             ' Every failure, including the exceptions raised above, is rethrown through GestError.
-            Throw New NTSException(GestError(R, Me, "", oApp.InfoError, "", False))
+            Throw New NTSException(GestError(ex, Me, "", oApp.InfoError, "", False))
         End Try
     End Function
 

@@ -101,14 +101,14 @@ Partial Public Class CLDLBBASE
 
         ' The version check runs only when a company database server is configured.
         If oApp.Db.ServerDB.Trim() <> "" Then
-            Dim axVersion As Integer = 0
-            Dim miVersion As Integer = 0
+            Dim lDbVersionMajor As Integer = 0
+            Dim lDbVersionMinor As Integer = 0
             ' Release must contain at least one '.', otherwise taking element 1 throws. For
             ' example, needed 21.05 against Release "21.04" throws, while "22.00" passes.
-            axVersion = CLN__STD.NTSCInt(oApp.Db.Release.Split("."c)(0))
-            miVersion = CLN__STD.NTSCInt(oApp.Db.Release.Split("."c)(1))
-            If lDbVersionNeededMajor < axVersion Then Exit Sub
-            If lDbVersionNeededMajor = axVersion And lDbVersionNeededMinor <= miVersion Then Exit Sub
+            lDbVersionMajor = CLN__STD.NTSCInt(oApp.Db.Release.Split("."c)(0))
+            lDbVersionMinor = CLN__STD.NTSCInt(oApp.Db.Release.Split("."c)(1))
+            If lDbVersionNeededMajor < lDbVersionMajor Then Exit Sub
+            If lDbVersionNeededMajor = lDbVersionMajor And lDbVersionNeededMinor <= lDbVersionMinor Then Exit Sub
 
             'LANCIO MESSAGGIO BLOCCANTE PER AVVERTIRE DI NON POTER CONTINUARE
             Throw New NTSException(oApp.Tr(Me, 129796687221992703, "ATTENZIONE: la DLL |'" & Me.GetType().ToString & "'| (o una sua ereditata) richiede un database azienda di versione almeno |'" & lDbVersionNeededMajor.ToString("00") & "." & lDbVersionNeededMinor.ToString("00") & "'|"))
@@ -342,16 +342,16 @@ Partial Public Class CLDLBBASE
                     End If
 
                     For i As Integer = 0 To dtrs.Length - 1
-                        Dim lrs As DataRow = dtrs(i)
+                        Dim dtrRiga As DataRow = dtrs(i)
                         ' A row is skipped when it is company-dependent but belongs to another
                         ' company, or company-independent but not stored under a single space. The
                         ' same rule applies to document type on the next lines. User dependency is
                         ' not checked on this path.
-                        If CLN__STD.NTSCStr(lrs("rd_dipaz")).ToUpper() = "S" And CLN__STD.NTSCStr(lrs("rp_idaz")).ToUpper() <> strDitta.ToUpper() Then Continue For
-                        If CLN__STD.NTSCStr(lrs("rd_dipaz")).ToUpper() = "N" And CLN__STD.NTSCStr(lrs("rp_idaz")).ToUpper() <> " " Then Continue For
-                        If CLN__STD.NTSCStr(lrs("rd_diptdoc")).ToUpper() = "S" And CLN__STD.NTSCStr(lrs("rp_idtdoc")).ToUpper() <> strTipoDoc.ToUpper() Then Continue For
-                        If CLN__STD.NTSCStr(lrs("rd_diptdoc")).ToUpper() = "N" And CLN__STD.NTSCStr(lrs("rp_idtdoc")).ToUpper() <> " " Then Continue For
-                        Return lrs.Item("rp_valprop").ToString()
+                        If CLN__STD.NTSCStr(dtrRiga("rd_dipaz")).ToUpper() = "S" And CLN__STD.NTSCStr(dtrRiga("rp_idaz")).ToUpper() <> strDitta.ToUpper() Then Continue For
+                        If CLN__STD.NTSCStr(dtrRiga("rd_dipaz")).ToUpper() = "N" And CLN__STD.NTSCStr(dtrRiga("rp_idaz")).ToUpper() <> " " Then Continue For
+                        If CLN__STD.NTSCStr(dtrRiga("rd_diptdoc")).ToUpper() = "S" And CLN__STD.NTSCStr(dtrRiga("rp_idtdoc")).ToUpper() <> strTipoDoc.ToUpper() Then Continue For
+                        If CLN__STD.NTSCStr(dtrRiga("rd_diptdoc")).ToUpper() = "N" And CLN__STD.NTSCStr(dtrRiga("rp_idtdoc")).ToUpper() <> " " Then Continue For
+                        Return dtrRiga.Item("rp_valprop").ToString()
                     Next
                     Return strRis
                 Else
