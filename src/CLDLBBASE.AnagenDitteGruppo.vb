@@ -183,7 +183,7 @@ Partial Public Class CLDLBBASE
     Public Overridable Function AggiornaLeadsDaAnagen(ByVal lCodanag As Integer, Optional ByRef dbConn As DbConnection = Nothing) As Boolean
 
         Dim strSQL As String = ""
-        Dim dtAnagen As New DataTable, dtAnaext As New DataTable
+        Dim dtDestSenzaLead As New DataTable, dtAnaext As New DataTable
         Dim bAnaext As Boolean = False
         Dim i As Integer = 0, iCodLead As Integer = 0
 
@@ -196,9 +196,9 @@ Partial Public Class CLDLBBASE
                         " FROM (destdiv INNER JOIN anagra ON destdiv.codditt = anagra.codditt AND destdiv.dd_conto = anagra.an_conto) " & _
                         " INNER JOIN leads ON anagra.codditt = leads.codditt AND anagra.an_conto = leads.le_conto" & _
                         " WHERE an_tipo <> 'S' AND dd_codlead = 0 AND le_coddest = 0 AND an_codanag = " & lCodanag.ToString
-            dtAnagen = oCldBase.OpenRecordset(strSQL, CLE__APP.DBTIPO.DBAZI, dbConn)
+            dtDestSenzaLead = oCldBase.OpenRecordset(strSQL, CLE__APP.DBTIPO.DBAZI, dbConn)
 
-            If dtAnagen.Rows.Count > 0 Then
+            If dtDestSenzaLead.Rows.Count > 0 Then
 
                 ' Checked once per call, and only when there are leads to create: extra-data rows
                 ' of type 'L' are added for new leads only if the table already holds at least one
@@ -210,26 +210,26 @@ Partial Public Class CLDLBBASE
 
             End If
 
-            For i = 0 To dtAnagen.Rows.Count - 1
+            For i = 0 To dtDestSenzaLead.Rows.Count - 1
                 ' The number read for the company's C8 series is passed to AggNuma, and its return
                 ' value becomes the new lead code.
-                iCodLead = LegNuma(NTSCStr(dtAnagen.Rows(i)("codditt")), "C8", " ", 0, True, dbConn)
-                iCodLead = AggNuma(NTSCStr(dtAnagen.Rows(i)("codditt")), "C8", " ", 0, iCodLead, True, True, "", dbConn)
+                iCodLead = LegNuma(NTSCStr(dtDestSenzaLead.Rows(i)("codditt")), "C8", " ", 0, True, dbConn)
+                iCodLead = AggNuma(NTSCStr(dtDestSenzaLead.Rows(i)("codditt")), "C8", " ", 0, iCodLead, True, True, "", dbConn)
 
                 ' The address is stamped with its new lead code before anything else is written,
                 ' so the dd_codlead = 0 filter above will not select it again on a later call.
-                strSQL = "UPDATE destdiv SET dd_codlead = " & iCodLead.ToString & " WHERE codditt = " & CStrSQL(dtAnagen.Rows(i)("codditt")) & " AND dd_conto = " & NTSCInt(dtAnagen.Rows(i)("dd_conto")).ToString & _
-                            " AND dd_coddest = " & NTSCInt(dtAnagen.Rows(i)("dd_coddest")).ToString
+                strSQL = "UPDATE destdiv SET dd_codlead = " & iCodLead.ToString & " WHERE codditt = " & CStrSQL(dtDestSenzaLead.Rows(i)("codditt")) & " AND dd_conto = " & NTSCInt(dtDestSenzaLead.Rows(i)("dd_conto")).ToString & _
+                            " AND dd_coddest = " & NTSCInt(dtDestSenzaLead.Rows(i)("dd_coddest")).ToString
                 oCldBase.Execute(strSQL, CLE__APP.DBTIPO.DBAZI, dbConn)
 
                 ''Modifica del 02-12-2011: aggiunto utente predefinito per la visualizzazione e la modifica lead e opportunità
-                strSQL = "SELECT opcr_codlead FROM acclead WHERE codditt = " & CStrSQL(dtAnagen.Rows(i)("codditt")) & " AND opcr_codlead = " & iCodLead
+                strSQL = "SELECT opcr_codlead FROM acclead WHERE codditt = " & CStrSQL(dtDestSenzaLead.Rows(i)("codditt")) & " AND opcr_codlead = " & iCodLead
                 ' The access row is written only if the lead has none yet. The user comes from the
                 ' UtentePredefinitoCrm setting, default "Admin", with both access flags set to
                 ' 'S'.
                 If oCldBase.OpenRecordset(strSQL, CLE__APP.DBTIPO.DBAZI, dbConn).Rows.Count = 0 Then
                     strSQL = "INSERT INTO acclead (codditt, opcr_codlead, opcr_opnome, opcr_crmmod, opcr_crmvis) VALUES (" & _
-                            CStrSQL(dtAnagen.Rows(i)("codditt")) & ", " & iCodLead & ", " & _
+                            CStrSQL(dtDestSenzaLead.Rows(i)("codditt")) & ", " & iCodLead & ", " & _
                             CStrSQL(GetSettingBus("BS--CLIE", "OPZIONI", ".", "UtentePredefinitoCrm", "Admin", " ", "Admin")) & ", 'S', 'S')"
                     oCldBase.Execute(strSQL, CLE__APP.DBTIPO.DBAZI, dbConn)
                 End If
@@ -237,9 +237,9 @@ Partial Public Class CLDLBBASE
                 ' Only the name, account, address and le_opinc are set here. The address update at
                 ' the end fills the remaining fields, but only when the account's an_tipo is 'C'.
                 strSQL = "INSERT INTO leads (codditt, le_codlead, le_descr1, le_conto, le_coddest, le_opinc) " & _
-                            " VALUES (" & CStrSQL(dtAnagen.Rows(i)("codditt").ToString) & ", " & iCodLead.ToString & ", " & _
-                            CStrSQL(dtAnagen.Rows(i)("an_descr1").ToString) & ", " & NTSCInt(dtAnagen.Rows(i)("dd_conto")).ToString & ", " & _
-                            NTSCInt(dtAnagen.Rows(i)("dd_coddest")).ToString & ", " & NTSCInt(dtAnagen.Rows(i)("le_opinc")).ToString & ") "
+                            " VALUES (" & CStrSQL(dtDestSenzaLead.Rows(i)("codditt").ToString) & ", " & iCodLead.ToString & ", " & _
+                            CStrSQL(dtDestSenzaLead.Rows(i)("an_descr1").ToString) & ", " & NTSCInt(dtDestSenzaLead.Rows(i)("dd_conto")).ToString & ", " & _
+                            NTSCInt(dtDestSenzaLead.Rows(i)("dd_coddest")).ToString & ", " & NTSCInt(dtDestSenzaLead.Rows(i)("le_opinc")).ToString & ") "
                 oCldBase.Execute(strSQL, CLE__APP.DBTIPO.DBAZI, dbConn)
 
                 If bAnaext Then
@@ -247,14 +247,14 @@ Partial Public Class CLDLBBASE
                     ' serial are blank. Its timestamp comes from the database server clock, not
                     ' from Now.
                     strSQL = "INSERT INTO anaext (codditt, ax_conto, ax_coddest, ax_codlead, ax_tipork, ax_codart, ax_matric, ax_ultagg, ax_opnome) " & _
-                            " VALUES (" & CStrSQL(dtAnagen.Rows(i)("codditt").ToString) & ", 0, 0, " & iCodLead.ToString & ", " & _
+                            " VALUES (" & CStrSQL(dtDestSenzaLead.Rows(i)("codditt").ToString) & ", 0, 0, " & iCodLead.ToString & ", " & _
                             "'L', ' ', ' ', getdate(), " & CStrSQL(oApp.User.Nome) & ") "
                     oCldBase.Execute(strSQL, CLE__APP.DBTIPO.DBAZI, dbConn)
                 End If
 
             Next
 
-            dtAnagen.Clear()
+            dtDestSenzaLead.Clear()
 
             ' Refreshes account-level leads (le_coddest = 0) of 'C' accounts with a non-zero
             ' account. le_ultagg takes local time while le_servdtua takes GMT.

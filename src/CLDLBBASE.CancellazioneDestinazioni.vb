@@ -18,7 +18,7 @@ Partial Public Class CLDLBBASE
     ' query.
     Dim strSQL As String = ""
     Dim strDescrCliDes As String = ""
-    Dim strNomBanc As String = ""
+    Dim strDescrConto As String = ""
     Dim dtRS As New DataTable
 
     Try
@@ -31,7 +31,7 @@ Partial Public Class CLDLBBASE
 
       dtRS = oCldBase.OpenRecordset(strSQL, CLE__APP.DBTIPO.DBAZI, Nothing)
       If dtRS.Rows.Count > 0 Then
-        strNomBanc = NTSCStr(dtRS.Rows(0)("an_descr1"))
+        strDescrConto = NTSCStr(dtRS.Rows(0)("an_descr1"))
       End If
       dtRS.Clear() : dtRS.Dispose()
 
@@ -55,7 +55,7 @@ Partial Public Class CLDLBBASE
         strMsgOut = oApp.Tr(Me, 129016529953621824,
           "La destinazione '|" & lCoddest.ToString &
           "|' - |" & strDescrCliDes & "|" & Chr(13) & Chr(10) &
-          "associata al conto '|" & lConto.ToString & "|' - |" & strNomBanc & "|" & Chr(13) & Chr(10) &
+          "associata al conto '|" & lConto.ToString & "|' - |" & strDescrConto & "|" & Chr(13) & Chr(10) &
           "NON può essere eliminata in quanto già presente in: " & Chr(13) & Chr(10) &
           " --> 'Gestione Pallet'.")
         Return False
@@ -70,7 +70,7 @@ Partial Public Class CLDLBBASE
         strMsgOut = oApp.Tr(Me, 129016534075809324,
           "La destinazione '|" & lCoddest.ToString &
           "|' - |" & strDescrCliDes & "|" & Chr(13) & Chr(10) &
-          "associata al conto '|" & lConto.ToString & "|' - |" & strNomBanc & "|" & Chr(13) & Chr(10) &
+          "associata al conto '|" & lConto.ToString & "|' - |" & strDescrConto & "|" & Chr(13) & Chr(10) &
           "NON può essere eliminata in quanto già presente in: " & Chr(13) & Chr(10) &
           " --> 'Gestione Chiamate'.")
         Return False
@@ -84,7 +84,7 @@ Partial Public Class CLDLBBASE
         strMsgOut = oApp.Tr(Me, 129016534208153074,
           "La destinazione '|" & lCoddest.ToString &
           "|' - |" & strDescrCliDes & "|" & Chr(13) & Chr(10) &
-          "associata al conto '|" & lConto.ToString & "|' - |" & strNomBanc & "|" & Chr(13) & Chr(10) &
+          "associata al conto '|" & lConto.ToString & "|' - |" & strDescrConto & "|" & Chr(13) & Chr(10) &
           "NON può essere eliminata in quanto già presente in: " & Chr(13) & Chr(10) &
           " --> 'Gestione Contratti'.")
         Return False
@@ -98,7 +98,7 @@ Partial Public Class CLDLBBASE
         strMsgOut = oApp.Tr(Me, 129016534811121824,
           "La destinazione '|" & lCoddest.ToString &
           "|' - |" & strDescrCliDes & "|" & Chr(13) & Chr(10) &
-          "associata al conto '|" & lConto.ToString & "|' - |" & strNomBanc & "|" & Chr(13) & Chr(10) &
+          "associata al conto '|" & lConto.ToString & "|' - |" & strDescrConto & "|" & Chr(13) & Chr(10) &
           "NON può essere eliminata in quanto già presente in: " & Chr(13) & Chr(10) &
           " --> 'Gestione Matricole'.")
         Return False
@@ -112,7 +112,7 @@ Partial Public Class CLDLBBASE
         strMsgOut = oApp.Tr(Me, 129016535340028074,
           "La destinazione '|" & lCoddest.ToString &
           "|' - |" & strDescrCliDes & "|" & Chr(13) & Chr(10) &
-          "associata al conto '|" & lConto.ToString & "|' - |" & strNomBanc & "|" & Chr(13) & Chr(10) &
+          "associata al conto '|" & lConto.ToString & "|' - |" & strDescrConto & "|" & Chr(13) & Chr(10) &
           "NON può essere eliminata in quanto già presente in: " & Chr(13) & Chr(10) &
           " --> 'Gestione Prepagati/Monte-ore'.")
         Return False
@@ -126,7 +126,7 @@ Partial Public Class CLDLBBASE
         strMsgOut = oApp.Tr(Me, 129016536093465574,
           "La destinazione '|" & lCoddest.ToString &
           "|' - |" & strDescrCliDes & "|" & Chr(13) & Chr(10) &
-          "associata al conto '|" & lConto.ToString & "|' - |" & strNomBanc & "|" & Chr(13) & Chr(10) &
+          "associata al conto '|" & lConto.ToString & "|' - |" & strDescrConto & "|" & Chr(13) & Chr(10) &
           "NON può essere eliminata in quanto già presente in: " & Chr(13) & Chr(10) &
           " --> 'Gestione Organizzazione'.")
         Return False
@@ -142,7 +142,7 @@ Partial Public Class CLDLBBASE
         strMsgOut = oApp.Tr(Me, 129016536737528074,
           "La destinazione '|" & lCoddest.ToString &
           "|' - |" & strDescrCliDes & "|" & Chr(13) & Chr(10) &
-          "associata al conto '|" & lConto.ToString & "|' - |" & strNomBanc & "|" & Chr(13) & Chr(10) &
+          "associata al conto '|" & lConto.ToString & "|' - |" & strDescrConto & "|" & Chr(13) & Chr(10) &
           "NON può essere eliminata in quanto già presente in: " & Chr(13) & Chr(10) &
           " --> 'Magazzini/depositi/terzisti'.")
         Return False
@@ -161,7 +161,7 @@ Partial Public Class CLDLBBASE
         strMsgOut = oApp.Tr(Me, 129016537269246824,
           "La destinazione '|" & lCoddest.ToString &
           "|' - |" & strDescrCliDes & "|" & Chr(13) & Chr(10) &
-          "associata al conto '|" & lConto.ToString & "|' - |" & strNomBanc & "|" & Chr(13) & Chr(10) &
+          "associata al conto '|" & lConto.ToString & "|' - |" & strDescrConto & "|" & Chr(13) & Chr(10) &
           "NON può essere eliminata in quanto già presente in: " & Chr(13) & Chr(10) &
           " --> 'Gestione Documenti'.")
         Return False
@@ -176,7 +176,7 @@ Partial Public Class CLDLBBASE
         strMsgOut = oApp.Tr(Me, 129016537744871824,
           "La destinazione '|" & lCoddest.ToString &
           "|' - |" & strDescrCliDes & "|" & Chr(13) & Chr(10) &
-          "associata al conto '|" & lConto.ToString & "|' - |" & strNomBanc & "|" & Chr(13) & Chr(10) &
+          "associata al conto '|" & lConto.ToString & "|' - |" & strDescrConto & "|" & Chr(13) & Chr(10) &
           "NON può essere eliminata in quanto già presente in: " & Chr(13) & Chr(10) &
           " --> 'Gestione Documenti (Note di Prelievo)'.")
         Return False
@@ -191,7 +191,7 @@ Partial Public Class CLDLBBASE
         strMsgOut = oApp.Tr(Me, 129016538266903074,
           "La destinazione '|" & lCoddest.ToString &
           "|' - |" & strDescrCliDes & "|" & Chr(13) & Chr(10) &
-          "associata al conto '|" & lConto.ToString & "|' - |" & strNomBanc & "|" & Chr(13) & Chr(10) &
+          "associata al conto '|" & lConto.ToString & "|' - |" & strDescrConto & "|" & Chr(13) & Chr(10) &
           "NON può essere eliminata in quanto già presente in: " & Chr(13) & Chr(10) &
           " --> 'Gestione Offerte'.")
         Return False
@@ -206,7 +206,7 @@ Partial Public Class CLDLBBASE
         strMsgOut = oApp.Tr(Me, 129016538794715574,
           "La destinazione '|" & lCoddest.ToString &
           "|' - |" & strDescrCliDes & "|" & Chr(13) & Chr(10) &
-          "associata al conto '|" & lConto.ToString & "|' - |" & strNomBanc & "|" & Chr(13) & Chr(10) &
+          "associata al conto '|" & lConto.ToString & "|' - |" & strDescrConto & "|" & Chr(13) & Chr(10) &
           "NON può essere eliminata in quanto già presente in: " & Chr(13) & Chr(10) &
           " --> 'Gestione Ordini'.")
         Return False
@@ -221,7 +221,7 @@ Partial Public Class CLDLBBASE
         strMsgOut = oApp.Tr(Me, 129016539306873429,
           "La destinazione '|" & lCoddest.ToString &
           "|' - |" & strDescrCliDes & "|" & Chr(13) & Chr(10) &
-          "associata al conto '|" & lConto.ToString & "|' - |" & strNomBanc & "|" & Chr(13) & Chr(10) &
+          "associata al conto '|" & lConto.ToString & "|' - |" & strDescrConto & "|" & Chr(13) & Chr(10) &
           "NON può essere eliminata in quanto già presente in: " & Chr(13) & Chr(10) &
           " --> 'Gestione Packing List'.")
         Return False

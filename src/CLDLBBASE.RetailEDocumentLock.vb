@@ -219,7 +219,7 @@ Partial Public Class CLDLBBASE
                                                 ByVal lVers As Integer) As Boolean
         Dim strSQL As String = ""
         Dim dt As New DataTable
-        Dim sClientIPAddress As String = ""
+        Dim strIdSessione As String = ""
         Try
             ' Names longer than 18 characters get no lock rows at all and still return True, since
             ' the lock row stores the user name in ke_codart. DocumentLockRemove skips the same
@@ -231,9 +231,9 @@ Partial Public Class CLDLBBASE
             ' ke_rigaa tells sessions apart: the web message id in the web app, otherwise the
             ' process id, e.g. "4812".
             If IsWebApp() Then
-                sClientIPAddress = oApp.WebIDMsg
+                strIdSessione = oApp.WebIDMsg
             Else
-                sClientIPAddress = Process.GetCurrentProcess.Id.ToString
+                strIdSessione = Process.GetCurrentProcess.Id.ToString
             End If
 
             ' Rows with instid = -1 are the document locks. If this document and version already
@@ -256,7 +256,7 @@ Partial Public Class CLDLBBASE
                                             " ke_tipork, ke_anno, ke_serie, ke_numdoc, ke_vers, ke_rigaa) " & _
                 " VALUES (" & CStrSQL(strDitta) & ", -1, " & CStrSQL(oApp.User.Nome) & ", " & CDataOraSQL(dtControllaConcorrenzaOggettiDataLock) & _
                 ", " & CStrSQL(strTipork) & ", " & nAnno.ToString & _
-                ", " & CStrSQL(strSerie) & ", " & lNumdoc.ToString & ", " & lVers.ToString & ", " & CStrSQL(sClientIPAddress) & ")"
+                ", " & CStrSQL(strSerie) & ", " & lNumdoc.ToString & ", " & lVers.ToString & ", " & CStrSQL(strIdSessione) & ")"
                 oCldBase.Execute(strSQL)
 
                 ' Documents linked to this one are locked as well, with the same user, timestamp
@@ -270,7 +270,7 @@ Partial Public Class CLDLBBASE
                         strSQL = "INSERT INTO ttkeys (codditt, instid, ke_codart, ke_datreg, " & _
                                                     " ke_tipork, ke_anno, ke_serie, ke_numdoc, ke_vers, ke_rigaa) " & _
                                     " SELECT " & CStrSQL(strDitta) & ", -1, " & CStrSQL(oApp.User.Nome) & ", " & CDataOraSQL(dtControllaConcorrenzaOggettiDataLock) & _
-                                           ", " & " mo_oatipo, mo_oaanno, mo_oaserie, mo_oanum, 0, " & CStrSQL(sClientIPAddress) & _
+                                           ", " & " mo_oatipo, mo_oaanno, mo_oaserie, mo_oanum, 0, " & CStrSQL(strIdSessione) & _
                                     " FROM movord" & _
                                     " WHERE codditt = " & CStrSQL(strDitta) & _
                                     " AND mo_tipork = " & CStrSQL(strTipork) & " AND mo_anno = " & nAnno.ToString & " AND mo_serie = " & CStrSQL(strSerie) & " AND mo_numord = " & lNumdoc.ToString & _
@@ -283,7 +283,7 @@ Partial Public Class CLDLBBASE
                             strSQL = "INSERT INTO ttkeys (codditt, instid, ke_codart, ke_datreg, " & _
                                                          " ke_tipork, ke_anno, ke_serie, ke_numdoc, ke_vers, ke_rigaa) " & _
                                         " SELECT " & CStrSQL(strDitta) & ", -1, " & CStrSQL(oApp.User.Nome) & ", " & CDataOraSQL(dtControllaConcorrenzaOggettiDataLock) & _
-                                               ", " & " mo_oqtipo, mo_oqanno, mo_oqserie, mo_oqnum, mo_oqvers, " & CStrSQL(sClientIPAddress) & _
+                                               ", " & " mo_oqtipo, mo_oqanno, mo_oqserie, mo_oqnum, mo_oqvers, " & CStrSQL(strIdSessione) & _
                                         " FROM movord" & _
                                         " WHERE codditt = " & CStrSQL(strDitta) & _
                                         " AND mo_tipork = " & CStrSQL(strTipork) & " AND mo_anno = " & nAnno.ToString & " AND mo_serie = " & CStrSQL(strSerie) & " AND mo_numord = " & lNumdoc.ToString & _
@@ -300,7 +300,7 @@ Partial Public Class CLDLBBASE
                         strSQL = "INSERT INTO ttkeys (codditt, instid, ke_codart, ke_datreg, " & _
                                                      " ke_tipork, ke_anno, ke_serie, ke_numdoc, ke_vers, ke_rigaa) " & _
                                     " SELECT " & CStrSQL(strDitta) & ", -1, " & CStrSQL(oApp.User.Nome) & ", " & CDataOraSQL(dtControllaConcorrenzaOggettiDataLock) & _
-                                           ", " & " mm_ortipo, mm_oranno, mm_orserie, mm_ornum, 0, " & CStrSQL(sClientIPAddress) & _
+                                           ", " & " mm_ortipo, mm_oranno, mm_orserie, mm_ornum, 0, " & CStrSQL(strIdSessione) & _
                                     " FROM movmag" & _
                                     " WHERE codditt = " & CStrSQL(strDitta) & _
                                     " AND mm_tipork = " & CStrSQL(strTipork) & " AND mm_anno = " & nAnno.ToString & _
@@ -312,7 +312,7 @@ Partial Public Class CLDLBBASE
                         strSQL = "INSERT INTO ttkeys (codditt, instid, ke_codart, ke_datreg, " & _
                                                     " ke_tipork, ke_anno, ke_serie, ke_numdoc, ke_vers, ke_rigaa) " & _
                                     " SELECT " & CStrSQL(strDitta) & ", -1, " & CStrSQL(oApp.User.Nome) & ", " & CDataOraSQL(dtControllaConcorrenzaOggettiDataLock) & _
-                                           ", " & " mm_nptipo, mm_npanno, mm_npserie, mm_npnum, 0, " & CStrSQL(sClientIPAddress) & _
+                                           ", " & " mm_nptipo, mm_npanno, mm_npserie, mm_npnum, 0, " & CStrSQL(strIdSessione) & _
                                     " FROM movmag" & _
                                     " WHERE codditt = " & CStrSQL(strDitta) & _
                                     " AND mm_tipork = " & CStrSQL(strTipork) & " AND mm_anno = " & nAnno.ToString & _
@@ -328,7 +328,7 @@ Partial Public Class CLDLBBASE
                         strSQL = "INSERT INTO ttkeys (codditt, instid, ke_codart, ke_datreg, " & _
                                                      " ke_tipork, ke_anno, ke_serie, ke_numdoc, ke_vers, ke_rigaa) " & _
                                     " SELECT " & CStrSQL(strDitta) & ", -1, " & CStrSQL(oApp.User.Nome) & ", " & CDataOraSQL(dtControllaConcorrenzaOggettiDataLock) & _
-                                           ", " & " mm_ortipo, mm_oranno, mm_orserie, mm_ornum, 0, " & CStrSQL(sClientIPAddress) & _
+                                           ", " & " mm_ortipo, mm_oranno, mm_orserie, mm_ornum, 0, " & CStrSQL(strIdSessione) & _
                                     " FROM movprb" & _
                                     " WHERE codditt = " & CStrSQL(strDitta) & _
                                     " AND mm_tipork = " & CStrSQL(strTipork) & " AND mm_anno = " & nAnno.ToString & _
