@@ -200,27 +200,27 @@ Partial Public Class CLDLBBASE
 
                         rsTotali = oCldBase.OpenRecordset(strSQL)
 
-                        For Each rowTotConsu In rsTotali.Rows
+                        For Each rowTotale In rsTotali.Rows
 
                             ' The sign comes from the total row's pb_darave, the same flag used
                             ' for the budget value of that row.
-                            strSQL = "UPDATE cabudget SET bu_valcon = CASE WHEN " & CStrSQL(rowRiga("pb_darave")) & " = 'A' THEN -1 * " & CDblSQL(NTSCDec(rowTotConsu("bu_valcon"))) & " ELSE " & CDblSQL(NTSCDec(rowTotConsu("bu_valcon"))) & " END, bu_qtacon = " & CDblSQL(NTSCDec(rowTotConsu("bu_qtacon"))) & _
-                                     " WHERE bu_codcena = " & rowTotConsu("bu_codcena").ToString & _
-                                     " AND bu_codcfam = " & CStrSQL(rowTotConsu("bu_codcfam")) & _
-                                     " AND bu_commeca = " & rowTotConsu("bu_commeca").ToString & _
-                                     " AND bu_coddivi = " & rowTotConsu("bu_coddivi").ToString & _
-                                     " AND bu_codstab = " & rowTotConsu("bu_codstab").ToString & _
-                                     " AND bu_codart = " & CStrSQL(rowTotConsu("bu_codart")) & _
-                                     " AND bu_fase = " & rowTotConsu("bu_fase").ToString & _
-                                     " AND bu_codcli = " & rowTotConsu("bu_codcli").ToString & _
-                                     " AND codditt = " & CStrSQL(rowTotConsu("codditt")) & _
-                                     " AND bu_coddica = " & CStrSQL(rowTotConsu("bu_coddica")) & _
-                                     " AND bu_coddicv = " & CStrSQL(rowTotConsu("bu_coddicv")) & _
-                                     " AND bu_codgrua = " & rowTotConsu("bu_codgrua").ToString & _
+                            strSQL = "UPDATE cabudget SET bu_valcon = CASE WHEN " & CStrSQL(rowRiga("pb_darave")) & " = 'A' THEN -1 * " & CDblSQL(NTSCDec(rowTotale("bu_valcon"))) & " ELSE " & CDblSQL(NTSCDec(rowTotale("bu_valcon"))) & " END, bu_qtacon = " & CDblSQL(NTSCDec(rowTotale("bu_qtacon"))) & _
+                                     " WHERE bu_codcena = " & rowTotale("bu_codcena").ToString & _
+                                     " AND bu_codcfam = " & CStrSQL(rowTotale("bu_codcfam")) & _
+                                     " AND bu_commeca = " & rowTotale("bu_commeca").ToString & _
+                                     " AND bu_coddivi = " & rowTotale("bu_coddivi").ToString & _
+                                     " AND bu_codstab = " & rowTotale("bu_codstab").ToString & _
+                                     " AND bu_codart = " & CStrSQL(rowTotale("bu_codart")) & _
+                                     " AND bu_fase = " & rowTotale("bu_fase").ToString & _
+                                     " AND bu_codcli = " & rowTotale("bu_codcli").ToString & _
+                                     " AND codditt = " & CStrSQL(rowTotale("codditt")) & _
+                                     " AND bu_coddica = " & CStrSQL(rowTotale("bu_coddica")) & _
+                                     " AND bu_coddicv = " & CStrSQL(rowTotale("bu_coddicv")) & _
+                                     " AND bu_codgrua = " & rowTotale("bu_codgrua").ToString & _
                                      " AND bu_tipork = " & CStrSQL(strTipork) & " AND bu_escompg = " & nEscompg & " AND bu_rev = " & nRev & " AND bu_codtcdc = " & nCodtcdc & _
                                      " AND bu_riga = " & rowRiga("pb_riga").ToString & _
-                                     " AND bu_mese = " & rowTotConsu("bu_mese").ToString & _
-                                     " AND bu_anno = " & rowTotConsu("bu_anno").ToString
+                                     " AND bu_mese = " & rowTotale("bu_mese").ToString & _
+                                     " AND bu_anno = " & rowTotale("bu_anno").ToString
 
                             oCldBase.Execute(strSQL)
 

@@ -331,9 +331,9 @@ ControlloOK:
     ''' </summary>
     Public Overridable Function TrovaEsecIdDaPriana(strDitta As String, strNometabProesec As String, lIITtproesec As Integer, lCommeca As Integer, lPaprogr As Integer) As Integer
 
-        Dim obrecrec As DataTable
+        Dim obRecord As DataTable
         Dim strsql As String = ""
-        obrecrec = New DataTable()
+        obRecord = New DataTable()
         Dim nPes_esecid As Integer = 0
 
         Try
@@ -360,9 +360,9 @@ ControlloOK:
 
             ' No connection is passed here, unlike the other helpers, which receive dbConn from
             ' the caller.
-            obrecrec = oCldBase.OpenRecordset(strsql, , Nothing)
-            If obrecrec.Rows.Count > 0 Then
-                nPes_esecid = NTSCInt(obrecrec.Rows(0)("pes_esecid"))
+            obRecord = oCldBase.OpenRecordset(strsql, , Nothing)
+            If obRecord.Rows.Count > 0 Then
+                nPes_esecid = NTSCInt(obRecord.Rows(0)("pes_esecid"))
             Else
                 TrovaEsecIdDaPriana = 0
                 Exit Function
@@ -375,7 +375,7 @@ ControlloOK:
 
         Finally
 
-            obrecrec.Clear()
+            obRecord.Clear()
 
         End Try
 

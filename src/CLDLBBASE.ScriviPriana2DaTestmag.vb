@@ -64,8 +64,8 @@ Partial Public Class CLDLBBASE
         Dim nProgrTtkey As Integer = 0
         Dim nNumRigaScritte As Integer = 0
         Dim Rec As New DataTable
-        Dim nLubNuma As Integer = 0
-        Dim nSresco As Integer = 0
+        Dim nPrimoProgrPX As Integer = 0
+        Dim nEscomp As Integer = 0
 
         Try
             '***
@@ -119,7 +119,7 @@ Partial Public Class CLDLBBASE
             '*** l'SQL di INSERT che sto per eseguire perché dovrò prendere l'esercizio
             '*** come ritornato in questa riga
             '***
-            nSresco = NTSCInt(Rec.Rows(0).Item("tb_codesco"))
+            nEscomp = NTSCInt(Rec.Rows(0).Item("tb_codesco"))
             ' Rec is reused for the protocol read below, so its rows are cleared here.
             Rec.Clear()
 
@@ -195,13 +195,13 @@ Partial Public Class CLDLBBASE
                 '*** Prendo i numeri di protocollo disponibili per la contabilità analitica
                 '***
                 'ID di lavoro
-                nLubNuma = LegNuma(strDitta, "PX", " ", 0, True, dbConn)
+                nPrimoProgrPX = LegNuma(strDitta, "PX", " ", 0, True, dbConn)
                 ' This reserves one number per ttkeys row, and both lines of a row share it.
                 ' Example: LegNuma returns 100, 3 rows are written, and ke_progr is 51..53. Then
                 ' pa2_progr becomes 100..102 and tb_numprog is set to 103. The mapping relies on
                 ' the ke_progr values of this instid being consecutive.
                 strSQL = "UPDATE tabnuma SET tb_numprog = " & _
-                                nLubNuma + nNumRigaScritte & _
+                                nPrimoProgrPX + nNumRigaScritte & _
                             " WHERE codditt = " & CStrSQL(strDitta) & _
                                 " AND tb_numtipo = '" & "PX" & "'"
                 oCldBase.Execute(strSQL, DBTIPO.DBAZI, dbConn)
@@ -216,8 +216,8 @@ Partial Public Class CLDLBBASE
                             " pa2_alfdoc, pa2_datreg, pa2_numreg, pa2_riga, pa2_datini, pa2_datfin, " & _
                             " pa2_integr, pa2_contocg, pa2_codcaca, pa2_lcerigaa, " & _
                             " pa2_codart, pa2_fase, pa2_codcli, pa2_ultagg, pa2_opnome, pa2_mmtiporkt) " & _
-                 "SELECT movmag.codditt, ke_progr - " & nProgrTtkey & " + " & nLubNuma & ", " & _
-                            " CASE WHEN ke_vers = 1 THEN 1 ELSE 2 END, " & nSresco & ", ac_conto, " & _
+                 "SELECT movmag.codditt, ke_progr - " & nProgrTtkey & " + " & nPrimoProgrPX & ", " & _
+                            " CASE WHEN ke_vers = 1 THEN 1 ELSE 2 END, " & nEscomp & ", ac_conto, " & _
                             " CASE WHEN ac_richcena = 'N' THEN 0 ELSE movmag.mm_codcena END, " & _
                             " CASE WHEN ac_richcfam = 'N' THEN ' ' ELSE movmag.mm_codcfam END, " & _
                             " CASE WHEN ac_richcomm = 'N' THEN 0 ELSE movmag.mm_commeca END, " & _
@@ -270,8 +270,8 @@ Partial Public Class CLDLBBASE
                             " pa2_alfdoc, pa2_datreg, pa2_numreg, pa2_riga, pa2_datini, pa2_datfin, " & _
                             " pa2_integr, pa2_contocg, pa2_codcaca, pa2_lcerigaa, " & _
                             " pa2_codart, pa2_fase, pa2_codcli, pa2_ultagg, pa2_opnome, pa2_mmtiporkt) " & _
-                 "SELECT movmag.codditt, ke_progr - " & nProgrTtkey & " + " & nLubNuma & ", " & _
-                            " CASE WHEN ke_vers = -1 THEN 1 ELSE 2 END, " & nSresco & ", ac_conto, " & _
+                 "SELECT movmag.codditt, ke_progr - " & nProgrTtkey & " + " & nPrimoProgrPX & ", " & _
+                            " CASE WHEN ke_vers = -1 THEN 1 ELSE 2 END, " & nEscomp & ", ac_conto, " & _
                             " CASE WHEN ac_richcena = 'N' THEN 0 ELSE movmag.mm_codcena END, " & _
                             " CASE WHEN ac_richcfam = 'N' THEN ' ' ELSE movmag.mm_codcfam END, " & _
                             " CASE WHEN ac_richcomm = 'N' THEN 0 ELSE movmag.mm_commeca END, " & _
@@ -313,7 +313,7 @@ Partial Public Class CLDLBBASE
                 ' The range passed here is exactly the block reserved above. Example: 100 to 102
                 ' for 3 rows.
                 strSQL = "bussp_aggpria2comp " & CStrSQL(strDitta) & ", " & _
-                            nLubNuma.ToString & ", " & (nLubNuma + nNumRigaScritte - 1).ToString & ", " & TrovaNdec(0)
+                            nPrimoProgrPX.ToString & ", " & (nPrimoProgrPX + nNumRigaScritte - 1).ToString & ", " & TrovaNdec(0)
                 oCldBase.Execute(strSQL, DBTIPO.DBAZI, dbConn)
 
             End If
@@ -324,7 +324,7 @@ Partial Public Class CLDLBBASE
                 ' A False from the processing step is passed straight up. The movement lines
                 ' written above stay in place.
                 If Not ScriviPriana2DaTestmag_Lavorazioni(strDitta, strTipork, nAnno, strSerie, lNumdoc, _
-                                                            dbConn, lIITtkeys, nSresco, _
+                                                            dbConn, lIITtkeys, nEscomp, _
                                                             bRiscriviSoloScarichieQtaProd, _
                                                             bEscludiLavorazTerziste) Then
                     ' vuol dire che nella ScriviPriana2DaTestmag_Lavorazioni
@@ -337,7 +337,7 @@ Partial Public Class CLDLBBASE
             ' when the caller excludes them.
             If Not bRiscriviSoloScarichieQtaProd And Not bEscludiSpesePiede Then
                 If Not ScriviPriana2DaTestmag_SpesePiede(strDitta, strTipork, nAnno, strSerie, lNumdoc, _
-                                                            dbConn, lIITtkeys, nSresco) Then
+                                                            dbConn, lIITtkeys, nEscomp) Then
                     Return False
                 End If
             End If

@@ -25,19 +25,19 @@ Partial Public Class CLDLBBASE
         Dim IsVendita As Boolean = False
         Dim nConto As Integer = 0
         Dim nIndexCod As Integer = 0
-        Dim Result As Boolean = False
+        Dim bUsaAggContropAnagra As Boolean = False
         Dim dsTABCOVE As New DataSet
         Dim lAggControp As Integer = 0
 
         Try
             'Modifica : il codice cove aggiuntivo per alcune ditte va sommato al codice cove principale
-            Result = CType(GetSettingBus("BSVEPNFA", "OPZIONI", _
+            bUsaAggContropAnagra = CType(GetSettingBus("BSVEPNFA", "OPZIONI", _
                           ".", _
                            "UsaAggContropAnagra ", "0", " ", "0"), Boolean)
 
             ' When the option is on, the customer's an_agcontrop is added to each cove code found
             ' below.
-            If Result = True Then
+            If bUsaAggContropAnagra = True Then
                 'Eseguo la lettura della TABCOVE
                 Call LeggiTabellaSemplice(strDitta, "TABCOVE", dsTABCOVE)
                 strSQL = "SELECT an_agcontrop " & _
@@ -110,7 +110,7 @@ Partial Public Class CLDLBBASE
 
                 ' Example: code 10 with an_agcontrop 100 becomes 110, but only when 110 exists in
                 ' TABCOVE. Otherwise it stays 10.
-                If Result = True Then nConto = ScriviPriana2DaTestmag_CoveAggControp(dsTABCOVE, nConto, lAggControp)
+                If bUsaAggContropAnagra = True Then nConto = ScriviPriana2DaTestmag_CoveAggControp(dsTABCOVE, nConto, lAggControp)
 
                 'Leggo la TABCOVE per recuperare i controp del cove
                 strSQL = "SELECT tb_concove, tb_concova, tb_concovag, isnull(an_flci, ' ') as xx_flci " & _
