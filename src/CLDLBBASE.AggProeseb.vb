@@ -14,12 +14,12 @@ Partial Public Class CLDLBBASE
     Public Overridable Function AggProesebDaPrianaDao(ByVal strDitta As String, ByVal nOperaz As Integer, ByVal strNomtabTT As String, ByVal lII As Integer, ByVal strNomtabPes As String, ByVal lIIpes As Integer, ByVal lPaprogr As Integer, ByVal dbconn As DbConnection, ByRef dttPriana As DataTable) As Boolean
 
         Dim lProgrSele As Integer
-        Dim strTipowbs As String = ""
-        Dim strStahold As String = ""
-        Dim strStaord As String = ""
-        Dim strCodcomm1 As String = ""
-        Dim strCodcomm2 As String = ""
-        Dim strPaBene As String = ""
+        Dim strDestask As String = ""
+        Dim strDarave As String = ""
+        Dim strTipoTask As String = ""
+        Dim strGestcost As String = ""
+        Dim strPrevGrup As String = ""
+        Dim strSummary As String = ""
         Dim strSql As String = ""
         Dim rowSelected As DataRow = Nothing
         Dim dttSelected As New DataTable
@@ -90,7 +90,7 @@ Partial Public Class CLDLBBASE
             If CLN__STD.NTSCStr(rowSelected("pa_darave")) = "A" Then dPasegno = -1 Else dPasegno = 1
 
             'chiamo LegTaskGr che mi torna i valori di lavoro esecutivo e quindi anche il fatto che sia nuovo
-            If Not LegTaskGr(strDitta, CLN__STD.NTSCInt(rowSelected("pa_commeca")).ToString, CLN__STD.NTSCInt(rowSelected("pa_pmtaskid")).ToString, "TASKS", 0, False, strTipowbs, strStahold, strStaord, strCodcomm1, strCodcomm2, strPaBene, Nothing) Then
+            If Not LegTaskGr(strDitta, CLN__STD.NTSCInt(rowSelected("pa_commeca")).ToString, CLN__STD.NTSCInt(rowSelected("pa_pmtaskid")).ToString, "TASKS", 0, False, strDestask, strDarave, strTipoTask, strGestcost, strPrevGrup, strSummary, Nothing) Then
 
             End If
 
@@ -99,7 +99,7 @@ Partial Public Class CLDLBBASE
             If CLN__STD.NTSCStr(rowSelected("pa_origine")) = "O" Then
                 ' se preistanza con origine ordini
                 dPaqtanaz = 0
-                If strCodcomm1 = "2" Then
+                If strGestcost = "2" Then
                     dPaimporv = 0
                 Else
                     dPaimporv = CLN__STD.NTSCDec(rowSelected("pa_quantda"))
@@ -109,7 +109,7 @@ Partial Public Class CLDLBBASE
                 dPaimpavanrld = 0
                 dPaimprem = 0
                 dPaqtaavldr = 0
-                If strCodcomm1 = "2" Then
+                If strGestcost = "2" Then
                     dPaqtaavanr = 0
                 Else
                     ' The difference is measured against pa_pmqtadis with the debit/credit sign
@@ -120,7 +120,7 @@ Partial Public Class CLDLBBASE
                 dPaimpavanr = CLN__STD.NTSCDec(rowSelected("pa_importoda")) - dPasegno * CLN__STD.NTSCDec(rowSelected("pa_pmvaldis"))
             Else
                 ' se preistanza non da ordini 
-                If strCodcomm1 = "2" Then
+                If strGestcost = "2" Then
                     dPaqtanaz = 0
                 Else
                     dPaqtanaz = CLN__STD.NTSCDec(rowSelected("pa_quantda"))
@@ -130,7 +130,7 @@ Partial Public Class CLDLBBASE
                 dPaqtanld = 0
                 dPaimpavanrld = 0
                 dPaimprem = 0
-                If strCodcomm1 = "2" Then
+                If strGestcost = "2" Then
                     dPaqtaavldr = 0
                 Else
                     dPaqtaavldr = CLN__STD.NTSCDec(rowSelected("pa_quantda")) - dPasegno * CLN__STD.NTSCDec(rowSelected("pa_pmqtadis"))
@@ -174,7 +174,7 @@ Partial Public Class CLDLBBASE
 
         Dim strSQL As String = ""
         Dim dttTmp As New DataTable
-        Dim datarowTmp, datarow1, datarow As DataRow
+        Dim datarowTmp, datarowDb, datarow As DataRow
         Dim strListaProgr As String = ""
         Dim strListaSenzaProgr As String = ""
 
@@ -217,23 +217,23 @@ Partial Public Class CLDLBBASE
                         strListaSenzaProgr += NTSCInt(datarow("pa_progr")).ToString & ", "
                     End If
 
-                    For Each datarow1 In dttTmp.Rows
+                    For Each datarowDb In dttTmp.Rows
                         ' An entry is written only when at least one compared field differs and at
                         ' least one side has a task. The database row with a task is written with
                         ' nOperaz 1, and the caller's row with a task is written with nOperaz 0.
-                        If Not (NTSCInt(datarow("pa_commeca")) = NTSCInt(datarow1("pa_commeca")) And _
-                            NTSCInt(datarow("pa_pmtaskid")) = NTSCInt(datarow1("pa_pmtaskid")) And _
-                            NTSCDec(datarow("pa_quantda")) = NTSCDec(datarow1("pa_quantda")) And _
-                            NTSCDec(datarow("pa_importoda")) = NTSCDec(datarow1("pa_importoda")) And _
-                            NTSCDec(datarow("pa_pmvaldis")) = NTSCDec(datarow1("pa_pmvaldis")) And _
-                            NTSCStr(datarow("pa_pmsalcon")) = NTSCStr(datarow1("pa_pmsalcon")) And _
-                            NTSCDec(datarow("pa_pmqtadis")) = NTSCDec(datarow1("pa_pmqtadis"))) And _
-                            (Not NTSCInt(datarow("pa_pmtaskid")) = 0 Or Not NTSCInt(datarow1("pa_pmtaskid")) = 0) Then
+                        If Not (NTSCInt(datarow("pa_commeca")) = NTSCInt(datarowDb("pa_commeca")) And _
+                            NTSCInt(datarow("pa_pmtaskid")) = NTSCInt(datarowDb("pa_pmtaskid")) And _
+                            NTSCDec(datarow("pa_quantda")) = NTSCDec(datarowDb("pa_quantda")) And _
+                            NTSCDec(datarow("pa_importoda")) = NTSCDec(datarowDb("pa_importoda")) And _
+                            NTSCDec(datarow("pa_pmvaldis")) = NTSCDec(datarowDb("pa_pmvaldis")) And _
+                            NTSCStr(datarow("pa_pmsalcon")) = NTSCStr(datarowDb("pa_pmsalcon")) And _
+                            NTSCDec(datarow("pa_pmqtadis")) = NTSCDec(datarowDb("pa_pmqtadis"))) And _
+                            (Not NTSCInt(datarow("pa_pmtaskid")) = 0 Or Not NTSCInt(datarowDb("pa_pmtaskid")) = 0) Then
                             ' inserisco un nuovo esecutivo
-                            If Not NTSCInt(datarow1("pa_pmtaskid")) = 0 Then
+                            If Not NTSCInt(datarowDb("pa_pmtaskid")) = 0 Then
                                 'inserisco nel lavoro esecutivo
                                 AggProesebDaPrianaDao(strDitta, 1, IIf(dttPriana.TableName = "PRIANA2", "PRIANA2", "PRIANA").ToString, 0, _
-                                                      "PROESEB", 0, NTSCInt(datarow1("pa_progr")), dbConn, Nothing)
+                                                      "PROESEB", 0, NTSCInt(datarowDb("pa_progr")), dbConn, Nothing)
                             End If
                             ' aggiorno un esecutivo
                             If Not NTSCInt(datarow("pa_pmtaskid")) = 0 Then

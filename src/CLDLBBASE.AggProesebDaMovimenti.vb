@@ -123,21 +123,21 @@ Partial Public Class CLDLBBASE
         ' insert and when the line is not tied to a task.
         Dim dblValoreMM As Decimal
         Dim dblValMMDis As Decimal
-        Dim dblQuta As Decimal
+        Dim dblQta As Decimal
         Dim dblQtaDis As Decimal
-        Dim drMovord As DataRow
+        Dim drMovmag As DataRow
         Dim dttScrit As New DataTable()
         Dim dttTabc As New DataTable()
 
         Dim nSegno As Decimal
-        Dim lnumside As Integer
-        Dim strLegataTask As String = ""
+        Dim lEsecId As Integer
+        Dim strDestask As String = ""
 
         Dim strSQL As String = ""
-        Dim pmopflag As String = "", pmlavaz As String = ""
-        Dim pmollavgr As String = ""
-        Dim pmunmis As String = ""
-        Dim pmpartfl As String = ""
+        Dim strPrevGrup As String = "", strDarave As String = ""
+        Dim strTipoTask As String = ""
+        Dim strSummary As String = ""
+        Dim strGestcost As String = ""
         Dim tbtestci As String
         Dim strMovPrefix = "mm_"
 
@@ -151,7 +151,7 @@ Partial Public Class CLDLBBASE
                 ' pmtaskid, causale, quant, valore, pmqtadis, pmvaldis, pmsalcon and note. If no
                 ' row has this ec_riga, indexing the empty result throws and the error is
                 ' rewrapped.
-                drMovord = dttMMtrans.Select("ec_riga = " & lRiga.ToString())(0)
+                drMovmag = dttMMtrans.Select("ec_riga = " & lRiga.ToString())(0)
                 strMovPrefix = "ec_"
             Else
                 'recupero dal transitorio per vedere se il campo oflavgen è stato aggiornato in fase di compilazione riga di impegno
@@ -166,11 +166,11 @@ Partial Public Class CLDLBBASE
                 If dttScrit.Rows.Count = 0 Then
                     Throw New NTSException(oApp.Tr(Me, 129442300044472656, " Errore ! record |" & lRiga & "| inesistente su |" & strNomtabTT & "| in fase aggiornamento proeseb !!"))
                 End If
-                drMovord = dttScrit.Rows(0)
+                drMovmag = dttScrit.Rows(0)
             End If
 
             'vedo di legge il task solo se il movimento è legato a un task, taskid e pmtaskid <> 0
-            If CLN__STD.NTSCInt(drMovord(strMovPrefix & "commeca")) = 0 Or CLN__STD.NTSCInt(drMovord(strMovPrefix & "pmtaskid")) = 0 Then
+            If CLN__STD.NTSCInt(drMovmag(strMovPrefix & "commeca")) = 0 Or CLN__STD.NTSCInt(drMovmag(strMovPrefix & "pmtaskid")) = 0 Then
                 ' Both columns are always read, because VB Or does not short-circuit. Returning
                 ' here happens before the counter is touched, so untied lines consume no execution
                 ' id.
@@ -180,15 +180,15 @@ Partial Public Class CLDLBBASE
             ' The "PE" counter for the commessa is read and then advanced on the same connection
             ' as the insert, so it stays inside the caller's transaction. The value AggNuma
             ' returns becomes pes_esecid.
-            lnumside = oCldBase.LegNuma(strDitta, "PE", " ", CLN__STD.NTSCInt(drMovord(strMovPrefix & "commeca")), True, dbConn)
-            lnumside = oCldBase.AggNuma(strDitta, "PE", " ", CLN__STD.NTSCInt(drMovord(strMovPrefix & "commeca")), lnumside, False, True, , dbConn)
+            lEsecId = oCldBase.LegNuma(strDitta, "PE", " ", CLN__STD.NTSCInt(drMovmag(strMovPrefix & "commeca")), True, dbConn)
+            lEsecId = oCldBase.AggNuma(strDitta, "PE", " ", CLN__STD.NTSCInt(drMovmag(strMovPrefix & "commeca")), lEsecId, False, True, , dbConn)
 
 
             'calcolo il segno
             If lII <> 0 Then
                 ' With lII nonzero the sign comes from the movement itself: "A" gives -1 and
                 ' anything else gives +1.
-                If CLN__STD.NTSCStr(drMovord(strMovPrefix & "darave")) = "A" Then
+                If CLN__STD.NTSCStr(drMovmag(strMovPrefix & "darave")) = "A" Then
                     nSegno = -1
                 Else
                     nSegno = 1
@@ -196,7 +196,7 @@ Partial Public Class CLDLBBASE
             End If
 
             If lII = 0 Then
-                strSQL = "SELECT tb_testci FROM tabcaum WHERE tb_codcaum = " & CLN__STD.NTSCInt(drMovord(strMovPrefix & "causale"))
+                strSQL = "SELECT tb_testci FROM tabcaum WHERE tb_codcaum = " & CLN__STD.NTSCInt(drMovmag(strMovPrefix & "causale"))
                 dttTabc = oCldBase.OpenRecordset(strSQL, , dbConn)
                 If dttTabc.Rows.Count > 0 Then
                     tbtestci = CLN__STD.NTSCStr(dttTabc.Rows(0).Item("tb_testci"))
@@ -210,48 +210,48 @@ Partial Public Class CLDLBBASE
                     End If
                 Else
                     ' This is raised after the PE counter has already been advanced on dbConn.
-                    Throw New NTSException(oApp.Tr(Me, 129442304273955078, "Errore in fase aggiornamento proeseb !!! Causale |" & drMovord(strMovPrefix & "causale").ToString & "| indicata su |" & strNomtabTT & "| inesistente."))
+                    Throw New NTSException(oApp.Tr(Me, 129442304273955078, "Errore in fase aggiornamento proeseb !!! Causale |" & drMovmag(strMovPrefix & "causale").ToString & "| indicata su |" & strNomtabTT & "| inesistente."))
                 End If
                 dttTabc.Clear()
             End If
 
             'leggo task e lo inserisco se è collegato a pmtaskid<>0
             Call LegTaskGr(strDitta,
-                              CLN__STD.NTSCStr(drMovord(strMovPrefix & "commeca")),
-                              CLN__STD.NTSCStr(drMovord(strMovPrefix & "pmtaskid")),
+                              CLN__STD.NTSCStr(drMovmag(strMovPrefix & "commeca")),
+                              CLN__STD.NTSCStr(drMovmag(strMovPrefix & "pmtaskid")),
                               "TASKS", 0, False,
-                              strLegataTask,
-                              pmlavaz, pmollavgr, pmpartfl, pmopflag, pmunmis, dbConn)
+                              strDestask,
+                              strDarave, strTipoTask, strGestcost, strPrevGrup, strSummary, dbConn)
 
             'devo considerare la visibilità del task perchè se é interna 2 non va riportato
-            If pmpartfl = "2" Then
+            If strGestcost = "2" Then
                 ' Visibility "2" zeroes both the executed and the remaining quantity, but the
                 ' value and its remainder are still written.
-                dblQuta = 0
+                dblQta = 0
             Else
-                dblQuta = CLN__STD.NTSCDec(drMovord(strMovPrefix & "quant"))
+                dblQta = CLN__STD.NTSCDec(drMovmag(strMovPrefix & "quant"))
             End If
 
             dblQtaDis = 0
 
-            dblValoreMM = CLN__STD.NTSCDec(drMovord(strMovPrefix & "valore"))
+            dblValoreMM = CLN__STD.NTSCDec(drMovmag(strMovPrefix & "valore"))
 
 
             dblValMMDis = 0
 
             'se il task impatta su quantita o tempi forzo a zero sulle righe di lavoro le quantita e valutazioni dischiuse
             'perchè tanto non verranno ereditate ne gia calcolate
-            If pmpartfl = "2" Then
+            If strGestcost = "2" Then
                 dblQtaDis = 0
             Else
                 ' The remaining quantity is the moved quantity minus the signed disclosed
                 ' quantity. With quant 10 and pmqtadis 4, sign +1 gives 6 and sign -1 gives 14.
-                dblQtaDis = dblQuta - (nSegno * (CLN__STD.NTSCDec(drMovord(strMovPrefix & "pmqtadis"))))
+                dblQtaDis = dblQta - (nSegno * (CLN__STD.NTSCDec(drMovmag(strMovPrefix & "pmqtadis"))))
             End If
 
             dblValMMDis = 0
             'l'importo residuo
-            dblValMMDis = dblValoreMM - (nSegno * (CLN__STD.NTSCDec(drMovord(strMovPrefix & "pmvaldis"))))
+            dblValMMDis = dblValoreMM - (nSegno * (CLN__STD.NTSCDec(drMovmag(strMovPrefix & "pmvaldis"))))
 
 
             ' instid is listed only when lIIpes is nonzero. The VALUES list below branches on the
@@ -273,7 +273,7 @@ Partial Public Class CLDLBBASE
             ' independent of nSegno, which only affects the remaining amounts. Work fields, the
             ' percentage and the other remainders are written as 0, and the note is cut to 255
             ' characters by the database's LEFT.
-            strSQL = strSQL & "  " & CLN__STD.NTSCStr(drMovord(strMovPrefix & "commeca")) & ", " & lnumside & ", " & CLN__STD.NTSCStr(drMovord(strMovPrefix & "pmtaskid")) & ", " & CLN__STD.CDblSQL(dblQuta) & "," & CLN__STD.CDblSQL(0) & ",'" & CLN__STD.NTSCStr(drMovord(strMovPrefix & "pmsalcon")) & "', 0, " & CLN__STD.CDblSQL(0) & "," & CLN__STD.CDblSQL(0) & "," & CLN__STD.CDblSQL(dblQtaDis) & "," & CLN__STD.CDblSQL(0) & "," & CLN__STD.CDblSQL(dblValoreMM) & "," & CLN__STD.CDataSQL(strDatdoc) & "," & CLN__STD.CDblSQL(dblValMMDis) & "," & CLN__STD.CDblSQL(0) & ", LEFT(" & CLN__STD.CStrSQL(CLN__STD.NTSCStr(drMovord(strMovPrefix & "note"))) & ",255), " & CLN__STD.CStrSQL(oApp.User.Nome) & "," & IIf(nOperaz = 0, 1, -1).ToString & ", " & "'M', " & "null,0,null,0,0, " & CLN__STD.CStrSQL(strTipork) & "," & nAnno & "," & CLN__STD.CStrSQL(strSerie) & ",  " & lNumdoc & "," & lRiga & ", 0, 0 ) "
+            strSQL = strSQL & "  " & CLN__STD.NTSCStr(drMovmag(strMovPrefix & "commeca")) & ", " & lEsecId & ", " & CLN__STD.NTSCStr(drMovmag(strMovPrefix & "pmtaskid")) & ", " & CLN__STD.CDblSQL(dblQta) & "," & CLN__STD.CDblSQL(0) & ",'" & CLN__STD.NTSCStr(drMovmag(strMovPrefix & "pmsalcon")) & "', 0, " & CLN__STD.CDblSQL(0) & "," & CLN__STD.CDblSQL(0) & "," & CLN__STD.CDblSQL(dblQtaDis) & "," & CLN__STD.CDblSQL(0) & "," & CLN__STD.CDblSQL(dblValoreMM) & "," & CLN__STD.CDataSQL(strDatdoc) & "," & CLN__STD.CDblSQL(dblValMMDis) & "," & CLN__STD.CDblSQL(0) & ", LEFT(" & CLN__STD.CStrSQL(CLN__STD.NTSCStr(drMovmag(strMovPrefix & "note"))) & ",255), " & CLN__STD.CStrSQL(oApp.User.Nome) & "," & IIf(nOperaz = 0, 1, -1).ToString & ", " & "'M', " & "null,0,null,0,0, " & CLN__STD.CStrSQL(strTipork) & "," & nAnno & "," & CLN__STD.CStrSQL(strSerie) & ",  " & lNumdoc & "," & lRiga & ", 0, 0 ) "
             oCldBase.Execute(strSQL, , dbConn)
             Return True
 
@@ -312,19 +312,19 @@ Partial Public Class CLDLBBASE
         ' instead of valore.
         Dim dblValoreMM As Decimal
         Dim dblValMMDis As Decimal
-        Dim dblQuta As Decimal
+        Dim dblQta As Decimal
         Dim dblQtaDis As Decimal
         Dim drMovord As DataRow
         Dim dttScrit As New DataTable()
         Dim nSegno As Decimal
-        Dim lnumside As Integer
-        Dim strLegataTask As String = ""
+        Dim lEsecId As Integer
+        Dim strDestask As String = ""
 
         Dim strSQL As String = ""
-        Dim pmopflag As String = "", pmlavaz As String = ""
-        Dim pmollavgr As String = ""
-        Dim pmunmis As String = ""
-        Dim pmpartfl As String = ""
+        Dim strPrevGrup As String = "", strDarave As String = ""
+        Dim strTipoTask As String = ""
+        Dim strSummary As String = ""
+        Dim strGestcost As String = ""
         Dim strMoPrefix As String = "mo_"
 
         Try
@@ -358,8 +358,8 @@ Partial Public Class CLDLBBASE
                 Return True
             End If
 
-            lnumside = oCldBase.LegNuma(strDitta, "PE", " ", CLN__STD.NTSCInt(drMovord(strMoPrefix & "commeca")), True, dbConn)
-            lnumside = oCldBase.AggNuma(strDitta, "PE", " ", CLN__STD.NTSCInt(drMovord(strMoPrefix & "commeca")), lnumside, False, True, , dbConn)
+            lEsecId = oCldBase.LegNuma(strDitta, "PE", " ", CLN__STD.NTSCInt(drMovord(strMoPrefix & "commeca")), True, dbConn)
+            lEsecId = oCldBase.AggNuma(strDitta, "PE", " ", CLN__STD.NTSCInt(drMovord(strMoPrefix & "commeca")), lEsecId, False, True, , dbConn)
 
 
             'calcolo il segno 
@@ -384,15 +384,15 @@ Partial Public Class CLDLBBASE
             End If
 
             'vedo che task associare alla riga di impegno da cui è stato aggiornato il lavoro svolto e segnalo l'id di chiamata
-            Call LegTaskGr(strDitta, CLN__STD.NTSCStr(drMovord(strMoPrefix & "commeca")), CLN__STD.NTSCStr(drMovord(strMoPrefix & "pmtaskid")), "TASKS", 0, False, strLegataTask,
-                              pmlavaz, pmollavgr, pmpartfl, pmopflag, pmunmis, dbConn)
+            Call LegTaskGr(strDitta, CLN__STD.NTSCStr(drMovord(strMoPrefix & "commeca")), CLN__STD.NTSCStr(drMovord(strMoPrefix & "pmtaskid")), "TASKS", 0, False, strDestask,
+                              strDarave, strTipoTask, strGestcost, strPrevGrup, strSummary, dbConn)
 
 
             'devo considerare la visibilità del task perchè se é interna 2 non va riportato
-            If pmpartfl = "2" Then
-                dblQuta = 0
+            If strGestcost = "2" Then
+                dblQta = 0
             Else
-                dblQuta = CLN__STD.NTSCDec(drMovord(strMoPrefix & "quant"))
+                dblQta = CLN__STD.NTSCDec(drMovord(strMoPrefix & "quant"))
             End If
 
             dblQtaDis = 0
@@ -405,12 +405,12 @@ Partial Public Class CLDLBBASE
 
             'se il task impatta su quantita o tempi forzo a zero sulle righe di lavoro le quantita e valutazioni dischiuse
             'perchè tanto non verranno ereditate ne gia calcolate
-            If pmpartfl = "2" Then
+            If strGestcost = "2" Then
                 dblQtaDis = 0
             Else
                 ' With quant 10 and pmqtadis 4, sign +1 gives 6 and sign -1 gives 14. With
                 ' visibility "2" the result is 0 regardless.
-                dblQtaDis = dblQuta - (nSegno * (CLN__STD.NTSCDec(drMovord(strMoPrefix & "pmqtadis"))))
+                dblQtaDis = dblQta - (nSegno * (CLN__STD.NTSCDec(drMovord(strMoPrefix & "pmqtadis"))))
             End If
 
             dblValMMDis = 0
@@ -460,7 +460,7 @@ Partial Public Class CLDLBBASE
             ' Values must follow the column list above. After 'O' the document key fills the
             ' pes_or* columns, and the pes_mm*, pes_paprogr and pes_olprogr columns get null or 0,
             ' the reverse of the movmag insert.
-            strSQL = strSQL & "  " & CLN__STD.NTSCStr(drMovord(strMoPrefix & "commeca")) & ", " & lnumside & ", " & CLN__STD.NTSCStr(drMovord(strMoPrefix & "pmtaskid")) & ", " & CLN__STD.CDblSQL(dblQuta) & "," & CLN__STD.CDblSQL(0) & ",'" & CLN__STD.NTSCStr(drMovord(strMoPrefix & "pmsalcon")) & "', 0, " & CLN__STD.CDblSQL(0) & "," & CLN__STD.CDblSQL(0) & "," & CLN__STD.CDblSQL(dblQtaDis) & "," & CLN__STD.CDblSQL(0) & "," & CLN__STD.CDblSQL(dblValoreMM) & "," & CLN__STD.CDataSQL(strDatdoc) & "," & CLN__STD.CDblSQL(dblValMMDis) & "," & CLN__STD.CDblSQL(0) & ", LEFT(" & CLN__STD.CStrSQL(CLN__STD.NTSCStr(drMovord(strMoPrefix & "note"))) & ",255), " & CLN__STD.CStrSQL(oApp.User.Nome) & "," & IIf(nOperaz = 0, 1, -1).ToString & ", " & "'O', " & CLN__STD.CStrSQL(strTipork) & "," & nAnno & "," & CLN__STD.CStrSQL(strSerie) & ",  " & lNumdoc & "," & lRiga & "," & "null,0,null,0,0,  0, 0 ) "
+            strSQL = strSQL & "  " & CLN__STD.NTSCStr(drMovord(strMoPrefix & "commeca")) & ", " & lEsecId & ", " & CLN__STD.NTSCStr(drMovord(strMoPrefix & "pmtaskid")) & ", " & CLN__STD.CDblSQL(dblQta) & "," & CLN__STD.CDblSQL(0) & ",'" & CLN__STD.NTSCStr(drMovord(strMoPrefix & "pmsalcon")) & "', 0, " & CLN__STD.CDblSQL(0) & "," & CLN__STD.CDblSQL(0) & "," & CLN__STD.CDblSQL(dblQtaDis) & "," & CLN__STD.CDblSQL(0) & "," & CLN__STD.CDblSQL(dblValoreMM) & "," & CLN__STD.CDataSQL(strDatdoc) & "," & CLN__STD.CDblSQL(dblValMMDis) & "," & CLN__STD.CDblSQL(0) & ", LEFT(" & CLN__STD.CStrSQL(CLN__STD.NTSCStr(drMovord(strMoPrefix & "note"))) & ",255), " & CLN__STD.CStrSQL(oApp.User.Nome) & "," & IIf(nOperaz = 0, 1, -1).ToString & ", " & "'O', " & CLN__STD.CStrSQL(strTipork) & "," & nAnno & "," & CLN__STD.CStrSQL(strSerie) & ",  " & lNumdoc & "," & lRiga & "," & "null,0,null,0,0,  0, 0 ) "
             oCldBase.Execute(strSQL, , dbConn)
             Return True
 

@@ -18,9 +18,8 @@ Partial Public Class CLDLBBASE
         Dim Tb As DataTable
         Dim TbTask As DataTable
         Dim strSQL As String
-        Dim nSalfin As Integer
-        Dim strStatoOrigine As String
-        Dim strTipoOrd As String
+        Dim nSegno As Integer
+        Dim strTipork As String
 
         ' Initialised before the Try so the Catch can report it even if a failure happens before
         ' any query is built.
@@ -29,7 +28,7 @@ Partial Public Class CLDLBBASE
         ' reference.
         TbTask = New DataTable
         Tb = New DataTable
-        Dim dblevaswork As Decimal
+        Dim dblevasord As Decimal
         Dim dblevascost As Decimal
         Try
 
@@ -65,15 +64,15 @@ Partial Public Class CLDLBBASE
             End If
             ' pes_segno 1 applies the report and -1 reverses it. Any other value skips both
             ' branches, but the percentages, totals and save below still run on the unchanged row.
-            nSalfin = NTSCInt(Tb.Rows(0).Item("pes_segno"))
+            nSegno = NTSCInt(Tb.Rows(0).Item("pes_segno"))
 
-            If nSalfin = 1 Then 'SEghiamento
+            If nSegno = 1 Then 'SEghiamento
                 ' Type "O" books only on the ordered fields; all other types book on the actual
                 ' fields.
-                strStatoOrigine = Tb.Rows(0).Item("pes_tipork").ToString
+                strTipork = Tb.Rows(0).Item("pes_tipork").ToString
                 '    'Imputazione consuntivi ed altre prestazioni analitiche fatte su task non ancora partiti
 
-                If strStatoOrigine = "O" Then
+                If strTipork = "O" Then
                     'Imputazione consuntivi ed altre prestazioni analitiche ordinate
                     'Solo se il task non è a preventivo ma a SAL Continuo, aggiorno i campi di esecuzione
                     TbTask.Rows(0).Item("tsk_ordcost") = NTSCDec(TbTask.Rows(0).Item("tsk_ordcost")) + NTSCDec(Tb.Rows(0).Item("pes_costesec"))
@@ -193,11 +192,11 @@ Partial Public Class CLDLBBASE
                     End If
                 End If    'End n
 
-            ElseIf nSalfin = -1 Then 'Annullamento
+            ElseIf nSegno = -1 Then 'Annullamento
                 ' Mirrors the apply branch with opposite signs. Dates set when the report was
                 ' applied are not rolled back here.
-                strTipoOrd = Tb.Rows(0).Item("pes_tipork").ToString
-                If strTipoOrd = "O" Then
+                strTipork = Tb.Rows(0).Item("pes_tipork").ToString
+                If strTipork = "O" Then
                     'Solo se il task non è a preventivo ma a SAL Continuo, aggiorno i campi di esecuzione
                     TbTask.Rows(0).Item("tsk_ordcost") = NTSCDec(TbTask.Rows(0).Item("tsk_ordcost")) - NTSCDec(Tb.Rows(0).Item("pes_costesec"))
                     TbTask.Rows(0).Item("tsk_ordwork") = NTSCDec(TbTask.Rows(0).Item("tsk_ordwork")) - NTSCDec(Tb.Rows(0).Item("pes_workesec"))
@@ -277,17 +276,17 @@ Partial Public Class CLDLBBASE
             Else
                 dblevascost = 0
             End If
-            ' Despite the variable name, this is the ordered cost share: ordcost over ordcostprg.
+            ' The ordered cost share: ordcost over ordcostprg.
             ' Example: 300 / 820 * 100 is about 36.59.
             If NTSCDec(TbTask.Rows(0).Item("tsk_ordcostprg")) <> 0 Then
-                dblevaswork = (NTSCDec(TbTask.Rows(0).Item("tsk_ordcost")) / NTSCDec(TbTask.Rows(0).Item("tsk_ordcostprg"))) * 100
+                dblevasord = (NTSCDec(TbTask.Rows(0).Item("tsk_ordcost")) / NTSCDec(TbTask.Rows(0).Item("tsk_ordcostprg"))) * 100
             Else
-                dblevaswork = 0
+                dblevasord = 0
             End If
 
             ' The cost-based actual percentage is stored in the work-completion column.
             TbTask.Rows(0).Item("tsk_pctworkcomp") = dblevascost
-            TbTask.Rows(0).Item("tsk_pctordcomp") = dblevaswork
+            TbTask.Rows(0).Item("tsk_pctordcomp") = dblevasord
 
             ' The ordered side becomes the task total when its flag is "S" or "V", the actual flag
             ' is "C" and an ordered projection exists.
@@ -304,7 +303,7 @@ Partial Public Class CLDLBBASE
             Else
                 ' Otherwise the side with the higher percentage wins. A tie, including both at 0,
                 ' goes to the actual side.
-                If dblevascost >= dblevaswork Then
+                If dblevascost >= dblevasord Then
                     TbTask.Rows(0).Item("tsk_totcost") = TbTask.Rows(0).Item("tsk_cost")
                     TbTask.Rows(0).Item("tsk_totdiffcost") = TbTask.Rows(0).Item("tsk_diffcost")
                     TbTask.Rows(0).Item("tsk_totwork") = TbTask.Rows(0).Item("tsk_work")

@@ -25,9 +25,9 @@ Partial Public Class CLDLBBASE
         Dim strDaordini As String
         Dim lAffected As Integer = 0
         Dim lTaskUidpadre As Integer
-        Dim dBaseQuta As Decimal
+        Dim dBaseQtaPadre As Decimal
         Dim dBaseWorkPadre As Decimal
-        Dim dBaseCosto As Decimal
+        Dim dBaseCostoPadre As Decimal
         Dim dDiffWork As Decimal
         Dim dDiffQuta As Decimal
         Dim dDiffCosto As Decimal
@@ -224,8 +224,8 @@ Partial Public Class CLDLBBASE
                     LegTasksCompleteDao = False
                     Exit Function
                 End If
-                dBaseCosto = NTSCDec(oDt.Rows(0)("tsk_basecost"))
-                dBaseQuta = NTSCDec(oDt.Rows(0)("tsk_baseqta"))
+                dBaseCostoPadre = NTSCDec(oDt.Rows(0)("tsk_basecost"))
+                dBaseQtaPadre = NTSCDec(oDt.Rows(0)("tsk_baseqta"))
                 dBaseWorkPadre = NTSCDec(oDt.Rows(0)("tsk_basework"))
                 strGestioneCostiPadre = NTSCStr(oDt.Rows(0)("tsk_gestcost"))
                 oDt.Clear()
@@ -266,9 +266,9 @@ Partial Public Class CLDLBBASE
                 ' A NULL COSTESEC means no execution matched. The remaining value is the parent
                 ' baseline minus the executed amount plus the variation: 1000 - 300 + 50 = 750.
                 If Not oDt.Rows(0).Item("COSTESEC").Equals(DBNull.Value) Then
-                    dCostores = dBaseCosto - NTSCDec(oDt.Rows(0)("COSTESEC")) + NTSCDec(oDt.Rows(0).Item("DIFFCOST"))
+                    dCostores = dBaseCostoPadre - NTSCDec(oDt.Rows(0)("COSTESEC")) + NTSCDec(oDt.Rows(0).Item("DIFFCOST"))
 
-                    dBasecost = dBaseCosto
+                    dBasecost = dBaseCostoPadre
                     ' Cost always comes from the parent. Hours come from the parent only when its
                     ' mode is 4 or 5, and quantity only when its mode is 3 or 5. Otherwise the
                     ' task's own values are kept.
@@ -278,20 +278,20 @@ Partial Public Class CLDLBBASE
                     End If
 
                     If strGestioneCostiPadre = "3" Or strGestioneCostiPadre = "5" Then
-                        dQtares = dBaseQuta - NTSCDec(oDt.Rows(0)("QTAESEC")) + NTSCDec(oDt.Rows(0).Item("DIFFQTA"))
-                        dBaseqta = dBaseQuta
+                        dQtares = dBaseQtaPadre - NTSCDec(oDt.Rows(0)("QTAESEC")) + NTSCDec(oDt.Rows(0).Item("DIFFQTA"))
+                        dBaseqta = dBaseQtaPadre
                     End If
                 Else 'ESEC=0 = AZZERA TASK PADRE
                     ' With no executions, the parent's full baseline is still remaining.
-                    dCostores = dBaseCosto
-                    dBasecost = dBaseCosto
+                    dCostores = dBaseCostoPadre
+                    dBasecost = dBaseCostoPadre
                     If strGestioneCostiPadre = "4" Or strGestioneCostiPadre = "5" Then
                         dBasework = dBaseWorkPadre
                         dWorkres = dBaseWorkPadre
                     End If
                     If strGestioneCostiPadre = "3" Or strGestioneCostiPadre = "5" Then
-                        dQtares = dBaseQuta
-                        dBaseqta = dBaseQuta
+                        dQtares = dBaseQtaPadre
+                        dBaseqta = dBaseQtaPadre
                     End If
                 End If
 

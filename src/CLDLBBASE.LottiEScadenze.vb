@@ -26,17 +26,17 @@ Partial Public Class CLDLBBASE
         Dim strSql As String = ""
         Dim rsLavcent As New DataTable
         Dim dtrLavcent As DataRow
-        Dim cvalore As Decimal, csalempesec As Decimal
-        Dim lRigaPro As Integer, nQtaesec As Decimal
-        Dim ntempesec As Decimal, nqtares As Decimal
-        Dim ncostoesec As Decimal
-        Dim nQtadisi As Decimal, nTempinvio As Decimal
-        Dim strPmrefqtaprg As String = "", strPmprevcons As String = ""
-        Dim strPmdatdis As String = ""
-        Dim strPmfieldpag As String = ""
-        Dim strPmcalcsu As String = "", strPmpeso As String = ""
+        Dim cvalore As Decimal, dRemQtaDop As Decimal
+        Dim lEsecId As Integer, dDiffWork As Decimal
+        Dim dDiffCost As Decimal, dRemWorkDop As Decimal
+        Dim dRemCostDop As Decimal
+        Dim dQtaEsec As Decimal, dWorkEsec As Decimal
+        Dim strTipoTask As String = "", strGestcost As String = ""
+        Dim strDestask As String = ""
+        Dim strDarave As String = ""
+        Dim strPrevGrup As String = "", strSummary As String = ""
         Dim nRow As Decimal
-        Dim cmqtaint As Decimal
+        Dim dDiffQta As Decimal
 
         Try
 
@@ -75,8 +75,8 @@ Partial Public Class CLDLBBASE
             '***********************************************************
             'Lettura PROESEB
             '***********************************************************
-            lRigaPro = oCldBase.LegNuma(strDitta, "PE", " ", CLN__STD.NTSCInt(dtrLavcent!lce_commeca), True, dbConn)
-            lRigaPro = oCldBase.AggNuma(strDitta, "PE", " ", CLN__STD.NTSCInt(dtrLavcent!lce_commeca), lRigaPro, False, True, "", dbConn)
+            lEsecId = oCldBase.LegNuma(strDitta, "PE", " ", CLN__STD.NTSCInt(dtrLavcent!lce_commeca), True, dbConn)
+            lEsecId = oCldBase.AggNuma(strDitta, "PE", " ", CLN__STD.NTSCInt(dtrLavcent!lce_commeca), lEsecId, False, True, "", dbConn)
 
             ' nRow stays 1, so each difference below subtracts the planned amount exactly once.
             nRow = 1
@@ -86,51 +86,50 @@ Partial Public Class CLDLBBASE
             '***********************************************************
             If Not Me.LegTaskGr(strDitta, CLN__STD.NTSCStr(dtrLavcent!lce_commeca), _
                                               CLN__STD.NTSCStr(dtrLavcent!lce_pmtaskid), "TASKS", 0, False, _
-                                              strPmdatdis, strPmfieldpag, strPmrefqtaprg, strPmprevcons, _
-                                              strPmcalcsu, strPmpeso, Nothing) Then
+                                              strDestask, strDarave, strTipoTask, strGestcost, _
+                                              strPrevGrup, strSummary, Nothing) Then
             End If
 
             'metto in append i valori delle +2
-            Select Case strPmprevcons
+            Select Case strGestcost
                 Case "2"
-                    nQtadisi = 0
-                    nTempinvio = 0
+                    dQtaEsec = 0
+                    dWorkEsec = 0
                 Case "4"
-                    nQtadisi = 0
-                    nTempinvio = CLN__STD.NTSCDec(dtrLavcent!lce_tempese)
+                    dQtaEsec = 0
+                    dWorkEsec = CLN__STD.NTSCDec(dtrLavcent!lce_tempese)
                 Case "5"
-                    nQtadisi = CLN__STD.NTSCDec(dtrLavcent!lce_qtaes)
-                    nTempinvio = CLN__STD.NTSCDec(dtrLavcent!lce_tempese)
+                    dQtaEsec = CLN__STD.NTSCDec(dtrLavcent!lce_qtaes)
+                    dWorkEsec = CLN__STD.NTSCDec(dtrLavcent!lce_tempese)
             End Select
 
             cvalore = CLN__STD.NTSCDec(dtrLavcent!lce_valore)
 
             'metto le appendici nelle scritture della proeseb
-            csalempesec = 0
+            dRemQtaDop = 0
             ' These three are always written as zero, into pes_remqtadop, pes_remworkdop and
             ' pes_remcostdop.
-            nqtares = 0
-            ncostoesec = 0
+            dRemWorkDop = 0
+            dRemCostDop = 0
 
-            Select Case strPmprevcons
+            Select Case strGestcost
                 Case "2"
-                    cmqtaint = 0
-                    nQtaesec = 0
+                    dDiffQta = 0
+                    dDiffWork = 0
                 Case "4"
-                    cmqtaint = 0
+                    dDiffQta = 0
                     ' Executed time minus planned time, e.g. lce_tempese 10 and lce_pmqtadis 4
                     ' give 6; it is written to pes_diffwork.
-                    nQtaesec = CLN__STD.NTSCDec(dtrLavcent!lce_tempese) - (nRow * CLN__STD.NTSCDec(dtrLavcent!lce_pmqtadis))
+                    dDiffWork = CLN__STD.NTSCDec(dtrLavcent!lce_tempese) - (nRow * CLN__STD.NTSCDec(dtrLavcent!lce_pmqtadis))
                 Case "5"
                     ' Executed quantity minus planned quantity, written to pes_diffqta.
-                    cmqtaint = CLN__STD.NTSCDec(dtrLavcent!lce_qtaes) - (nRow * CLN__STD.NTSCDec(dtrLavcent!lce_pmqtadisq))
-                    nQtaesec = CLN__STD.NTSCDec(dtrLavcent!lce_tempese) - (nRow * CLN__STD.NTSCDec(dtrLavcent!lce_pmqtadis))
+                    dDiffQta = CLN__STD.NTSCDec(dtrLavcent!lce_qtaes) - (nRow * CLN__STD.NTSCDec(dtrLavcent!lce_pmqtadisq))
+                    dDiffWork = CLN__STD.NTSCDec(dtrLavcent!lce_tempese) - (nRow * CLN__STD.NTSCDec(dtrLavcent!lce_pmqtadis))
             End Select
 
 
-            ' Value minus planned value, e.g. 500 - 420 = 80; despite the name it is written to
-            ' pes_diffcost.
-            ntempesec = CLN__STD.NTSCDec(dtrLavcent!lce_valore) - (nRow * CLN__STD.NTSCDec(dtrLavcent!lce_pmvaldis))
+            ' Value minus planned value, e.g. 500 - 420 = 80; it is written to pes_diffcost.
+            dDiffCost = CLN__STD.NTSCDec(dtrLavcent!lce_valore) - (nRow * CLN__STD.NTSCDec(dtrLavcent!lce_pmvaldis))
             ' instid appears only when lIIpes is nonzero; the VALUES list at the next such test
             ' must follow the same rule or the column counts differ.
             If lIIpes <> 0 Then
@@ -152,18 +151,18 @@ Partial Public Class CLDLBBASE
                 strSql = strSql & " ( " & CLN__STD.CStrSQL(strDitta) & " , "
             End If
 
-            ' Values map by position: nQtadisi to pes_qtaesec, nTempinvio to pes_workesec, cvalore
+            ' Values map by position: dQtaEsec to pes_qtaesec, dWorkEsec to pes_workesec, cvalore
             ' to pes_costesec, strDatdoc to pes_data.
-            strSql = strSql & "  " & CLN__STD.NTSCStr(dtrLavcent!lce_commeca) & ", " & lRigaPro & ", " & _
+            strSql = strSql & "  " & CLN__STD.NTSCStr(dtrLavcent!lce_commeca) & ", " & lEsecId & ", " & _
                                 "" & CLN__STD.NTSCStr(dtrLavcent!lce_pmtaskid) & ", " & _
-                                "" & CLN__STD.CDblSQL(nQtadisi) & "," & CLN__STD.CDblSQL(nTempinvio) & "," & _
+                                "" & CLN__STD.CDblSQL(dQtaEsec) & "," & CLN__STD.CDblSQL(dWorkEsec) & "," & _
                                 "" & CLN__STD.CStrSQL(CLN__STD.NTSCStr(dtrLavcent!lce_pmsalcon)) & ", " & _
-                                "0, " & CLN__STD.CDblSQL(nQtaesec) & "," & _
-                                "" & CLN__STD.CDblSQL(nqtares) & "," & CLN__STD.CDblSQL(cmqtaint) & "," & _
-                                "" & CLN__STD.CDblSQL(csalempesec) & "," & _
+                                "0, " & CLN__STD.CDblSQL(dDiffWork) & "," & _
+                                "" & CLN__STD.CDblSQL(dRemWorkDop) & "," & CLN__STD.CDblSQL(dDiffQta) & "," & _
+                                "" & CLN__STD.CDblSQL(dRemQtaDop) & "," & _
                                 "" & CLN__STD.CDblSQL(cvalore) & "," & CLN__STD.CDataSQL(strDatdoc) & "," & _
-                                "" & CLN__STD.CDblSQL(ntempesec) & "," & _
-                                "" & CLN__STD.CDblSQL(ncostoesec) & ", LEFT(" & _
+                                "" & CLN__STD.CDblSQL(dDiffCost) & "," & _
+                                "" & CLN__STD.CDblSQL(dRemCostDop) & ", LEFT(" & _
                                 "" & CLN__STD.CStrSQL(CLN__STD.NTSCStr(dtrLavcent!lce_note)) & ",255), " & _
                                 "" & CLN__STD.CStrSQL(oApp.User.Nome) & "," & IIf(nOperaz = 0, 1, -1).ToString & ", " & _
                                 "'L', " & _

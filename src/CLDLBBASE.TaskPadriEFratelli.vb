@@ -111,7 +111,7 @@ Partial Public Class CLDLBBASE
 
         Dim strSQL As String = ""
         Dim dtsObj As New DataTable
-        Dim lPadressid As Integer = 0
+        Dim lTaskidPadre As Integer = 0
         ' "2" is returned when the task is not found, has no parent (tsk_uidpadre = 0), or the
         ' parent row is missing.
         Dim strGestCost As String = "2"
@@ -120,15 +120,15 @@ Partial Public Class CLDLBBASE
             strSQL = "SELECT tsk_uidpadre from TASKS where codditt = " & CStrSQL(strDitta) & " And tsk_commeca = " & lCommeca & " and tsk_taskid = " & lTaskid
             dtsObj = oCldBase.OpenRecordset(strSQL, CLE__APP.DBTIPO.DBAZI, Nothing)
             If dtsObj.Rows.Count > 0 Then
-                lPadressid = CLN__STD.NTSCInt(dtsObj.Rows(0).Item("tsk_uidpadre"))
+                lTaskidPadre = CLN__STD.NTSCInt(dtsObj.Rows(0).Item("tsk_uidpadre"))
             End If
             ' The table is emptied before it is reused for the parent query.
             dtsObj.Clear()
 
             ' tsk_uidpadre is matched against tsk_taskid within the same job. For example, task 15
             ' with tsk_uidpadre 3 returns tsk_gestcost of task 3.
-            If lPadressid <> 0 Then
-                strSQL = "SELECT tsk_gestcost from TASKS WHERE codditt = " & CStrSQL(strDitta) & " And tsk_commeca=" & lCommeca & " and tsk_taskid=" & lPadressid
+            If lTaskidPadre <> 0 Then
+                strSQL = "SELECT tsk_gestcost from TASKS WHERE codditt = " & CStrSQL(strDitta) & " And tsk_commeca=" & lCommeca & " and tsk_taskid=" & lTaskidPadre
                 dtsObj = oCldBase.OpenRecordset(strSQL, CLE__APP.DBTIPO.DBAZI, Nothing)
                 If dtsObj.Rows.Count > 0 Then
                     strGestCost = NTSCStr(dtsObj.Rows(0).Item("tsk_gestcost"))
@@ -197,10 +197,10 @@ Partial Public Class CLDLBBASE
         Dim dtsObj As New DataTable
         Dim dtsTasksTTTasks As New DataTable
         Dim lTaskidPadre As Integer = 0
-        Dim rowScorriFigli As DataRow
-        Dim dSLConsunt As Decimal, dSLOrd As Decimal, dSLOff As Decimal
+        Dim rowFratello As DataRow
+        Dim dRettQta As Decimal, dRettWork As Decimal, dRettCost As Decimal
         Dim lRighetttasks As Integer
-        Dim IRow As Integer
+        Dim nErrcode As Integer
         Dim strFlevasTask As String = ""
 
         Try
@@ -232,10 +232,10 @@ Partial Public Class CLDLBBASE
                 ControllaSalconFratelliDao = True
                 Exit Function
             Else
-                For Each rowScorriFigli In dtsObj.Rows
+                For Each rowFratello In dtsObj.Rows
                     ' These accumulators are passed ByRef and are reset so totals from one task do
                     ' not carry into the next.
-                    dSLConsunt = 0 : dSLOrd = 0 : dSLOff = 0
+                    dRettQta = 0 : dRettWork = 0 : dRettCost = 0
                     ' The INSERT column list and the SELECT list below are matched by position.
                     ' Adding or moving a column in one list needs the same change in the other.
                     strSQL = "INSERT INTO TTTASKS (" & _
@@ -393,13 +393,13 @@ Partial Public Class CLDLBBASE
                     " FROM TASKS  WHERE " & _
                     "tasks.codditt = " & CStrSQL(strDitta) & _
                     " and tsk_commeca = " & lCommeca & _
-                    " and tsk_taskid =" & rowScorriFigli("tsk_taskid").ToString() & _
+                    " and tsk_taskid =" & rowFratello("tsk_taskid").ToString() & _
                     " AND NOT EXISTS (SELECT codditt, tsk_commeca, tsk_taskid" & _
                     " FROM tttasks " & _
                     " WHERE instid = " & lIItttasks & _
                     " And tttasks.codditt = " & CStrSQL(strDitta) & _
                     " And tsk_commeca = " & lCommeca & _
-                    " And tsk_taskid = " & rowScorriFigli("tsk_taskid").ToString() & _
+                    " And tsk_taskid = " & rowFratello("tsk_taskid").ToString() & _
                     " And tttasks.codditt = tasks.codditt " & _
                     " And tttasks.tsk_commeca = tasks.tsk_commeca " & _
                     " And tttasks.tsk_taskid = tasks.tsk_taskid)"
@@ -425,17 +425,17 @@ Partial Public Class CLDLBBASE
                                            strNomtabtttasks, _
                                            lIItttasks, _
                                            lCommeca, _
-                                           NTSCInt(rowScorriFigli("tsk_taskid")), _
+                                           NTSCInt(rowFratello("tsk_taskid")), _
                                            0, _
                                            True, _
                                            False, _
                                            False, _
                                            IntSetDate("31/12/2099"), _
                                            dbConn, _
-                                           IRow, _
-                                           dSLConsunt, _
-                                           dSLOrd, _
-                                           dSLOff) = False Then
+                                           nErrcode, _
+                                           dRettQta, _
+                                           dRettWork, _
+                                           dRettCost) = False Then
 
                         strFlevasTask = "Errore in AggTaskCompleteDao"
                         Exit For
@@ -446,7 +446,7 @@ Partial Public Class CLDLBBASE
                         " WHERE codditt = " & CStrSQL(strDitta) & _
                         " and instid= " & lIItttasks & _
                         " and tsk_commeca = " & lCommeca & _
-                        " and tsk_taskid = " & rowScorriFigli("tsk_taskid").ToString()
+                        " and tsk_taskid = " & rowFratello("tsk_taskid").ToString()
 
                     dtsTasksTTTasks = oCldBase.OpenRecordset(strSQL, CLE__APP.DBTIPO.DBAZI, dbConn)
 
@@ -458,10 +458,10 @@ Partial Public Class CLDLBBASE
                         ' tsk_flevas when False. "Q" or "S" counts as complete, and any other
                         ' value appends the task number.
                         If bDaordini = True And (NTSCStr(dtsTasksTTTasks.Rows(0).Item("tsk_ordflevas")) <> "Q" And NTSCStr(dtsTasksTTTasks.Rows(0).Item("tsk_ordflevas")) <> "S") Then
-                            strFlevasTask = strFlevasTask & " task n. " & rowScorriFigli("tsk_taskid").ToString()
+                            strFlevasTask = strFlevasTask & " task n. " & rowFratello("tsk_taskid").ToString()
                         End If
                         If bDaordini = False And (NTSCStr(dtsTasksTTTasks.Rows(0).Item("tsk_flevas")) <> "Q" And NTSCStr(dtsTasksTTTasks.Rows(0).Item("tsk_flevas")) <> "S") Then
-                            strFlevasTask = strFlevasTask & " task n. " & rowScorriFigli("tsk_taskid").ToString()
+                            strFlevasTask = strFlevasTask & " task n. " & rowFratello("tsk_taskid").ToString()
                         End If
                     Else
 
