@@ -16,13 +16,13 @@ Partial Public Class CLDLBBASE
 
         Dim dsTasks As DataSet = Nothing
         Dim dsTasks1 As DataSet = Nothing
-        Dim mLastUid As String = ""
+        Dim sLivello As String = ""
         Dim lUid As Integer
-        Dim bFlagLivello As Boolean
-        Dim blnCambiato As Boolean
-        Dim dPercRic As Decimal
+        Dim bRamoAperto As Boolean
+        Dim bSottoRamo As Boolean
+        Dim dSommaPrec As Decimal
         Dim sTskRicPrev As String
-        Dim sPreRicar As Decimal
+        Dim dRicarico As Decimal
         Dim sQuery As String = ""
         Dim tabella_preventivi As String
         Dim tabella_tasks As String
@@ -55,8 +55,8 @@ Partial Public Class CLDLBBASE
 
             ' With no rows, the totals stay at the values passed in and are still written.
             If dsTasks.Tables("TASKS").Rows.Count <> 0 Then
-                bFlagLivello = False
-                blnCambiato = False
+                bRamoAperto = False
+                bSottoRamo = False
 
                 For i As Integer = 0 To dsTasks.Tables("TASKS").Rows.Count - 1
                     With dsTasks.Tables("TASKS").Rows(i)
@@ -66,33 +66,33 @@ Partial Public Class CLDLBBASE
                         If NTSCInt(.Item("tsk_prevnum")) = lPrev And NTSCInt(.Item("tsk_prevrev")) = nRev And NTSCInt(.Item("tsk_varid")) = nVar Then
                             ' A grouped summary row (tsk_prevgrup = "S") has already added its own
                             ' planned amounts. While later rows carry that group's task id in the
-                            ' uid column of its level, blnCambiato is set and their base, price,
+                            ' uid column of its level, bSottoRamo is set and their base, price,
                             ' remaining and planned amounts are skipped so they are not counted
                             ' twice. Actual cost and differences are still added. The first row
                             ' outside the group clears both flags. Only levels "0" to "2" are
                             ' checked here.
-                            If bFlagLivello Then
-                                Select Case mLastUid
+                            If bRamoAperto Then
+                                Select Case sLivello
                                     Case "0"
                                         If NTSCInt(.Item("tsk_uid0")) = lUid Then
-                                            blnCambiato = True
+                                            bSottoRamo = True
                                         Else
-                                            blnCambiato = False
-                                            bFlagLivello = False
+                                            bSottoRamo = False
+                                            bRamoAperto = False
                                         End If
                                     Case "1"
                                         If NTSCInt(.Item("tsk_uid1")) = lUid Then
-                                            blnCambiato = True
+                                            bSottoRamo = True
                                         Else
-                                            blnCambiato = False
-                                            bFlagLivello = False
+                                            bSottoRamo = False
+                                            bRamoAperto = False
                                         End If
                                     Case "2"
                                         If NTSCInt(.Item("tsk_uid2")) = lUid Then
-                                            blnCambiato = True
+                                            bSottoRamo = True
                                         Else
-                                            blnCambiato = False
-                                            bFlagLivello = False
+                                            bSottoRamo = False
+                                            bRamoAperto = False
                                         End If
                                 End Select
                             End If
@@ -140,7 +140,7 @@ Partial Public Class CLDLBBASE
 
                                     End Select
                                     dsTasks1 = oCldBase.OpenRecordset(sQuery, CLE__APP.DBTIPO.DBAZI, "TASKS")
-                                    dPercRic = 0
+                                    dSommaPrec = 0
                                     j = 0
                                     ' Walks the level list from the top and stops at this task's
                                     ' own row, so only rows sorted before it are summed. If the
@@ -153,9 +153,9 @@ Partial Public Class CLDLBBASE
                                         If NTSCStr(dsTasks1.Tables("TASKS").Rows(j).Item("tsk_summary")) = "N" Or (NTSCStr(dsTasks1.Tables("TASKS").Rows(j).Item("tsk_summary")) = "S" And NTSCStr(dsTasks1.Tables("TASKS").Rows(j).Item("tsk_prevgrup")) = "S") Then
                                             Select Case NTSCStr(dsTasks1.Tables("TASKS").Rows(j).Item("tsk_darave"))
                                                 Case "D", "I"
-                                                    dPercRic = dPercRic + NTSCDec(dsTasks1.Tables("TASKS").Rows(j).Item("tsk_basecost"))
+                                                    dSommaPrec = dSommaPrec + NTSCDec(dsTasks1.Tables("TASKS").Rows(j).Item("tsk_basecost"))
                                                 Case "A"
-                                                    dPercRic = dPercRic + -1 * NTSCDec(dsTasks1.Tables("TASKS").Rows(j).Item("tsk_basecost"))
+                                                    dSommaPrec = dSommaPrec + -1 * NTSCDec(dsTasks1.Tables("TASKS").Rows(j).Item("tsk_basecost"))
                                             End Select
                                         End If
                                         j = j + 1
@@ -172,10 +172,10 @@ Partial Public Class CLDLBBASE
                                         End If
 
                                     ElseIf NTSCStr(.Item("tsk_ricprev")) = "P" Then
-                                        If dPercRic < 0 Then
-                                            dPercRic = 0
+                                        If dSommaPrec < 0 Then
+                                            dSommaPrec = 0
                                         End If
-                                        .Item("tsk_impbase") = dPercRic
+                                        .Item("tsk_impbase") = dSommaPrec
                                     Else
 
                                         ' Percentage of the running total cost. Example: a total
@@ -231,12 +231,12 @@ Partial Public Class CLDLBBASE
                                         ' floored at zero. Example: siblings totalling 1,200 with
                                         ' tsk_percpz 10 give a base cost of 120.
                                         If NTSCDec(.Item("tsk_percpz")) <> 0 And NTSCDec(.Item("tsk_percpr")) = 0 Then
-                                            If dPercRic < 0 Then
-                                                dPercRic = 0
+                                            If dSommaPrec < 0 Then
+                                                dSommaPrec = 0
                                             End If
 
-                                            .Item("tsk_impbase") = dPercRic
-                                            .Item("tsk_basecost") = (dPercRic * NTSCDec(.Item("tsk_percpz"))) / 100
+                                            .Item("tsk_impbase") = dSommaPrec
+                                            .Item("tsk_basecost") = (dSommaPrec * NTSCDec(.Item("tsk_percpz"))) / 100
 
                                             sTskRicPrev = NTSCStr(.Item("tsk_ricprev"))
                                             If sTskRicPrev = "S" Then
@@ -268,11 +268,11 @@ Partial Public Class CLDLBBASE
                                         ' recorded, but the cost and all its breakdowns are zeroed
                                         ' for "S" and "E".
                                         If NTSCDec(.Item("tsk_percpz")) = 0 And NTSCDec(.Item("tsk_percpr")) = 0 Then
-                                            If dPercRic < 0 Then
-                                                dPercRic = 0
+                                            If dSommaPrec < 0 Then
+                                                dSommaPrec = 0
                                             End If
 
-                                            .Item("tsk_impbase") = dPercRic
+                                            .Item("tsk_impbase") = dSommaPrec
                                             .Item("tsk_basecost") = 0
 
                                             sTskRicPrev = NTSCStr(.Item("tsk_ricprev"))
@@ -305,7 +305,7 @@ Partial Public Class CLDLBBASE
                                         Else
                                             k = 1
                                         End If
-                                        If Not blnCambiato Then
+                                        If Not bSottoRamo Then
                                             dCostototale = dCostototale + k * NTSCDec(.Item("tsk_basecost"))
                                             If NTSCStr(.Item("tsk_darave")) = "I" Then
                                                 dCostoindirettototale = dCostoindirettototale + k * NTSCDec(.Item("tsk_basecost"))
@@ -337,7 +337,7 @@ Partial Public Class CLDLBBASE
                                         Else
                                             k = 1
                                         End If
-                                        If Not blnCambiato Then
+                                        If Not bSottoRamo Then
                                             If NTSCStr(.Item("tsk_darave")) = "R" Or NTSCStr(.Item("tsk_darave")) = "T" Then
                                                 dRicavodefinitivoprevisto = dRicavodefinitivoprevisto + k * NTSCDec(.Item("tsk_basecost"))
                                                 dRicavodefinitivorimanente = dRicavodefinitivorimanente + k * NTSCDec(.Item("tsk_remcost"))
@@ -375,8 +375,8 @@ Partial Public Class CLDLBBASE
                                 End Select
                                 ' Remembers this group's level and task id so that the rows that
                                 ' follow can be recognised as its children.
-                                bFlagLivello = True
-                                mLastUid = NTSCStr(.Item("tsk_livello"))
+                                bRamoAperto = True
+                                sLivello = NTSCStr(.Item("tsk_livello"))
                                 lUid = NTSCInt(.Item("tsk_taskid"))
                             End If
 
@@ -390,9 +390,9 @@ Partial Public Class CLDLBBASE
             ' (12,000 - 10,000) / 10,000 * 100 = 20. A zero cost gives 0 instead of dividing by
             ' zero.
             If dCostototale = 0 Then
-                sPreRicar = 0
+                dRicarico = 0
             Else
-                sPreRicar = (dPrezzoconcordato - dCostototale) / dCostototale * 100
+                dRicarico = (dPrezzoconcordato - dCostototale) / dCostototale * 100
             End If
 
 
@@ -400,7 +400,7 @@ Partial Public Class CLDLBBASE
             ' number, revision and variant.
             sQuery = " UPDATE " & tabella_preventivi & " SET pre_costotot = " & CDblSQL(dCostototale) & _
                     " , pre_prztot = " & CDblSQL(dPrezzototale) & _
-                    ", pre_ricar = " & CDblSQL(sPreRicar) & _
+                    ", pre_ricar = " & CDblSQL(dRicarico) & _
                     " , pre_actcost = " & CDblSQL(dCostoeffettivo) & _
                     ", pre_remcost = " & CDblSQL(dCostorimanente) & _
                     " , pre_cost = " & CDblSQL(dCostoprogrammato) & _

@@ -26,12 +26,12 @@ Partial Public Class CLDLBBASE
         Dim sSQL As String = ""
         Dim oDS As DataSet = Nothing
         Dim oDS1 As DataSet = Nothing
-        Dim bRicavodefinitivo As Boolean = False
-        Dim bFattoreLavorazione As Boolean = False
+        Dim bRamoAperto As Boolean = False
+        Dim bSottoRamo As Boolean = False
         Dim sLivello As String = ""
         Dim lSave_UID As Integer = 0
-        Dim dPercpr As Decimal = 0
-        Dim dPercpz As Decimal = 0
+        Dim dSommaPrec As Decimal = 0
+        Dim dRicarico As Decimal = 0
         Dim nFattore As Integer = 0
         Dim i As Integer = 0
         Dim J As Integer = 0
@@ -56,12 +56,12 @@ Partial Public Class CLDLBBASE
             sSQL = sSQL & " ORDER BY tsk_posiz0, tsk_uid0, tsk_posiz1, tsk_uid1, tsk_posiz2, tsk_uid2, tsk_posiz3, tsk_uid3"
             oDS = oCldBase.OpenRecordset(sSQL, DBTIPO.DBAZI, "TASKS", Nothing, dbConn)
 
-            ' Under Option Strict Off the row count acts as a Boolean. With no rows the totals
-            ' stay at the passed values, and the quote is still updated with them.
-            If oDS.Tables("TASKS").Rows.Count Then
+            ' With no rows the totals stay at the passed values, and the quote is still updated
+            ' with them.
+            If oDS.Tables("TASKS").Rows.Count <> 0 Then
 
-                bRicavodefinitivo = False
-                bFattoreLavorazione = False
+                bRamoAperto = False
+                bSottoRamo = False
 
                 For i = 0 To oDS.Tables("TASKS").Rows.Count - 1
 
@@ -72,7 +72,7 @@ Partial Public Class CLDLBBASE
                        CLN__STD.NTSCInt(oDS.Tables("TASKS").Rows(i).Item("tsk_prevrev")) = nRev And _
                        CLN__STD.NTSCInt(oDS.Tables("TASKS").Rows(i).Item("tsk_varid")) = nVar Then
                         'PER CONTROLLARE SU QUALE LIVELLO ASSOCIARE IL TERMINE LAVORAZIONI DI UN RAMO
-                        If bRicavodefinitivo = True Then
+                        If bRamoAperto = True Then
                             ' sLivello and lSave_UID come from the last grouped task met. A
                             ' row whose uid column at that level equals the saved taskid lies
                             ' under that grouped task. The first row outside it clears both
@@ -81,24 +81,24 @@ Partial Public Class CLDLBBASE
                             Select Case sLivello
                                 Case "0"
                                     If CLN__STD.NTSCInt(oDS.Tables("TASKS").Rows(i).Item("tsk_uid0")) = lSave_UID Then
-                                        bFattoreLavorazione = True
+                                        bSottoRamo = True
                                     Else
-                                        bFattoreLavorazione = False
-                                        bRicavodefinitivo = False
+                                        bSottoRamo = False
+                                        bRamoAperto = False
                                     End If
                                 Case "1"
                                     If CLN__STD.NTSCInt(oDS.Tables("TASKS").Rows(i).Item("tsk_uid1")) = lSave_UID Then
-                                        bFattoreLavorazione = True
+                                        bSottoRamo = True
                                     Else
-                                        bFattoreLavorazione = False
-                                        bRicavodefinitivo = False
+                                        bSottoRamo = False
+                                        bRamoAperto = False
                                     End If
                                 Case "2"
                                     If CLN__STD.NTSCInt(oDS.Tables("TASKS").Rows(i).Item("tsk_uid2")) = lSave_UID Then
-                                        bFattoreLavorazione = True
+                                        bSottoRamo = True
                                     Else
-                                        bFattoreLavorazione = False
-                                        bRicavodefinitivo = False
+                                        bSottoRamo = False
+                                        bRamoAperto = False
                                     End If
                             End Select
                         End If
@@ -142,7 +142,7 @@ Partial Public Class CLDLBBASE
                                 End Select
                                 oDS1 = oCldBase.OpenRecordset(sSQL, DBTIPO.DBAZI, "TASKS", Nothing, dbConn)
                                 'ESEGUO IL CICLO PER CONTROLLARE SE ESISTONO I TERMINI DI LAVORAZIONE ASSOCIATI AL RAMO
-                                dPercpr = 0
+                                dSommaPrec = 0
                                 J = 0
                                 ' Sums the signed base cost of the rows that come before this
                                 ' task in the shared ordering, stopping at the row with this
@@ -155,9 +155,9 @@ Partial Public Class CLDLBBASE
                                     If CLN__STD.NTSCStr(oDS1.Tables("TASKS").Rows(J).Item("tsk_summary")) = "N" Or CLN__STD.NTSCStr(oDS1.Tables("TASKS").Rows(J).Item("tsk_summary")) = "S" And CLN__STD.NTSCStr(oDS1.Tables("TASKS").Rows(J).Item("tsk_prevgrup")) = "S" Then
                                         Select Case CLN__STD.NTSCStr(oDS1.Tables("TASKS").Rows(J).Item("tsk_darave"))
                                             Case "D", "I"
-                                                dPercpr = dPercpr + CLN__STD.NTSCDec(oDS1.Tables("TASKS").Rows(J).Item("tsk_basecost"))
+                                                dSommaPrec = dSommaPrec + CLN__STD.NTSCDec(oDS1.Tables("TASKS").Rows(J).Item("tsk_basecost"))
                                             Case "A"
-                                                dPercpr = dPercpr + (-1 * CLN__STD.NTSCDec(oDS1.Tables("TASKS").Rows(J).Item("tsk_basecost")))
+                                                dSommaPrec = dSommaPrec + (-1 * CLN__STD.NTSCDec(oDS1.Tables("TASKS").Rows(J).Item("tsk_basecost")))
                                         End Select
                                     End If
                                     J = J + 1
@@ -177,13 +177,12 @@ Partial Public Class CLDLBBASE
                                     ' P stores the preceding-row sum as the base amount and
                                     ' leaves basecost unchanged.
                                     Case "P"
-                                        If dPercpr < 0 Then
-                                            ' For a Decimal, Nothing is 0, so a negative
-                                            ' preceding sum is clamped to zero before it becomes
-                                            ' the base amount.
-                                            dPercpr = Nothing
+                                        If dSommaPrec < 0 Then
+                                            ' A negative preceding sum is clamped to zero before
+                                            ' it becomes the base amount.
+                                            dSommaPrec = 0
                                         End If
-                                        oDS.Tables("TASKS").Rows(i).Item("tsk_impbase") = dPercpr
+                                        oDS.Tables("TASKS").Rows(i).Item("tsk_impbase") = dSommaPrec
                                     Case Else
                                         ' Only percpr is set, so the base is the running cost
                                         ' total. Example: a total of 2000 and percpr 5 give
@@ -228,11 +227,11 @@ Partial Public Class CLDLBBASE
                                         ' preceding rows. Example: a sum of 1200 and percpz 10
                                         ' give basecost 120.
                                         If CLN__STD.NTSCDec(oDS.Tables("TASKS").Rows(i).Item("tsk_percpz")) <> 0 And CLN__STD.NTSCDec(oDS.Tables("TASKS").Rows(i).Item("tsk_percpr")) = 0 Then
-                                            If dPercpr < 0 Then
-                                                dPercpr = Nothing
+                                            If dSommaPrec < 0 Then
+                                                dSommaPrec = 0
                                             End If
-                                            oDS.Tables("TASKS").Rows(i).Item("tsk_impbase") = dPercpr
-                                            oDS.Tables("TASKS").Rows(i).Item("tsk_basecost") = (dPercpr * CLN__STD.NTSCDec(oDS.Tables("TASKS").Rows(i).Item("tsk_percpz"))) / 100
+                                            oDS.Tables("TASKS").Rows(i).Item("tsk_impbase") = dSommaPrec
+                                            oDS.Tables("TASKS").Rows(i).Item("tsk_basecost") = (dSommaPrec * CLN__STD.NTSCDec(oDS.Tables("TASKS").Rows(i).Item("tsk_percpz"))) / 100
                                             Select Case CLN__STD.NTSCStr(oDS.Tables("TASKS").Rows(i).Item("tsk_ricprev"))
                                                 Case "S"
                                                     oDS.Tables("TASKS").Rows(i).Item("tsk_actcost") = 0
@@ -256,10 +255,10 @@ Partial Public Class CLDLBBASE
                                         End If
                                         'CONTROLLO SE NON HO PREVISTO NE PERCPR E NE PERCPZ
                                         If CLN__STD.NTSCDec(oDS.Tables("TASKS").Rows(i).Item("tsk_percpz")) = 0 And CLN__STD.NTSCDec(oDS.Tables("TASKS").Rows(i).Item("tsk_percpr")) = 0 Then
-                                            If dPercpr < 0 Then
-                                                dPercpr = Nothing
+                                            If dSommaPrec < 0 Then
+                                                dSommaPrec = 0
                                             End If
-                                            oDS.Tables("TASKS").Rows(i).Item("tsk_impbase") = dPercpr
+                                            oDS.Tables("TASKS").Rows(i).Item("tsk_impbase") = dSommaPrec
                                             oDS.Tables("TASKS").Rows(i).Item("tsk_basecost") = 0
                                             Select Case CLN__STD.NTSCStr(oDS.Tables("TASKS").Rows(i).Item("tsk_ricprev"))
                                                 Case "S"
@@ -294,7 +293,7 @@ Partial Public Class CLDLBBASE
                                         nFattore = 1
                                     End If
                                     'CONTROLLO SE ON STO SOTTO AD UN RAMO PER NON SOMMARE IN QUELLO COMMESSA
-                                    If bFattoreLavorazione = False Then
+                                    If bSottoRamo = False Then
                                         dCostototale = dCostototale + (nFattore * CLN__STD.NTSCDec(oDS.Tables("TASKS").Rows(i).Item("tsk_basecost")))
                                         'FATTORE LAVORAZIONE INDIRETTO
                                         If CLN__STD.NTSCStr(oDS.Tables("TASKS").Rows(i).Item("tsk_darave")) = "I" Then dCostoindirettototale = dCostoindirettototale + (nFattore * CLN__STD.NTSCDec(oDS.Tables("TASKS").Rows(i).Item("tsk_basecost")))
@@ -325,7 +324,7 @@ Partial Public Class CLDLBBASE
                                         nFattore = 1
                                     End If
                                     'CONTROLLO SE SOTTO A UN RAMO
-                                    If bFattoreLavorazione = False Then
+                                    If bSottoRamo = False Then
                                         If CLN__STD.NTSCStr(oDS.Tables("TASKS").Rows(i).Item("tsk_darave")) = "R" Or CLN__STD.NTSCStr(oDS.Tables("TASKS").Rows(i).Item("tsk_darave")) = "T" Then
                                             dRicavodefinitivoprevisto = dRicavodefinitivoprevisto + (nFattore * CLN__STD.NTSCDec(oDS.Tables("TASKS").Rows(i).Item("tsk_basecost")))
                                             dRicavodefinitivorimanente = dRicavodefinitivorimanente + (nFattore * CLN__STD.NTSCDec(oDS.Tables("TASKS").Rows(i).Item("tsk_remcost")))
@@ -367,7 +366,7 @@ Partial Public Class CLDLBBASE
                                         'SU DIRETTO
                                         dRicavodefinitivorimanente = dRicavodefinitivorimanente + (nFattore * CLN__STD.NTSCDec(oDS.Tables("TASKS").Rows(i).Item("tsk_remcost")))
                                 End Select
-                                bRicavodefinitivo = True
+                                bRamoAperto = True
                                 sLivello = CLN__STD.NTSCStr(oDS.Tables("TASKS").Rows(i).Item("tsk_livello"))
                                 ' The saved id is the grouped task's taskid. Its descendants
                                 ' carry this value in the uid column of the saved level.
@@ -381,15 +380,15 @@ Partial Public Class CLDLBBASE
             ' Markup over cost. Zero cost gives 0 and avoids a division by zero. Example: an
             ' agreed price of 1150 and a cost of 1000 give (1150 - 1000) / 1000 * 100 = 15.
             If dCostototale = 0 Then
-                dPercpz = 0
+                dRicarico = 0
             Else
-                dPercpz = ((dPrezzoconcordato - dCostototale) / dCostototale) * 100
+                dRicarico = ((dPrezzoconcordato - dCostototale) / dCostototale) * 100
             End If
 
             'AGGIORNO I DATI SULLA VOCE PREVENTIVO
             sSQL = "UPDATE " & PREVTABNAME & " SET pre_costotot = " & CDblSQL(dCostototale) & _
                    ", pre_prztot = " & CDblSQL(dPrezzototale) & _
-                   ", pre_ricar = " & CDblSQL(dPercpz) & _
+                   ", pre_ricar = " & CDblSQL(dRicarico) & _
                    ", pre_actcost = " & CDblSQL(dCostoeffettivo) & _
                    ", pre_remcost = " & CDblSQL(dCostorimanente) & _
                    ", pre_cost = " & CDblSQL(dCostoprogrammato) & _

@@ -10,9 +10,9 @@ Partial Public Class CLDLBBASE
     Public Overridable Function GetDataAgendaSTD(ByVal strDitta As String, ByVal strDataStart As String, ByVal strDataEnd As String, ByVal strBusUser As String, ByVal bDaAgenda As Boolean, ByRef bDaeseguire As Boolean, ByRef bEseguito As Boolean, ByRef bAnnullato As Boolean, ByRef dttOut As DataTable) As Boolean
 
         Dim strSql As String = ""
-        Dim strSql4 As String
-        Dim strSql1 As String = ""
-        strSql4 = ""
+        Dim strSqlCrm As String
+        Dim strSqlAttivita As String = ""
+        strSqlCrm = ""
 
 
         Try
@@ -32,7 +32,7 @@ Partial Public Class CLDLBBASE
             ' has no match are dropped. ISNULL lets activities with no attprevcd row pass as type
             ' 'O', while each matching 'O' detail row yields its own row. When bDaeseguire is
             ' False, ap_flevas 'C' is excluded; when bEseguito is False, 'S' is excluded.
-            strSql1 = "SELECT attprevc.codditt, ap_codattp AS ca_codcrac, le_codlead, op_codchia, " _
+            strSqlAttivita = "SELECT attprevc.codditt, ap_codattp AS ca_codcrac, le_codlead, op_codchia, " _
                          & "  le_descr1, le_indir, le_cap, le_citta, le_prov, le_stato, le_telef, le_faxtlx, le_cell, le_email, " _
                          & "  ap_oggetto AS ca_oggetto, '' AS ca_opnomeinc, ap_codlead AS ca_codlead, " _
                          & "  ap_luogo AS ca_luogo, ap_oraprev AS ca_oraprev, ap_dataprev AS ca_dataprev, ISNULL(apd_quant,0) AS ca_temppr, " _
@@ -72,18 +72,18 @@ Partial Public Class CLDLBBASE
                          & IIf(Not bDaeseguire, " AND ap_flevas <> 'C'", "").ToString & IIf(Not bEseguito, " AND ap_flevas <> 'S'", "").ToString
             ' strSql holds query text early so that the Catch can report it if a failure occurs
             ' before the final union is built.
-            strSql = strSql1
+            strSql = strSqlAttivita
             If strDitta <> "" Then
-                strSql1 = strSql1 & " AND attprevc.codditt = " & CStrSQL(strDitta)
+                strSqlAttivita = strSqlAttivita & " AND attprevc.codditt = " & CStrSQL(strDitta)
             End If
             ' ca_codcrac carries ap_codattp, so ap_note is joined back by activity code and
             ' company.
-            strSql1 = "SELECT tmp.*, ap_note AS ca_note FROM (" & strSql1 & ") AS tmp " _
+            strSqlAttivita = "SELECT tmp.*, ap_note AS ca_note FROM (" & strSqlAttivita & ") AS tmp " _
                         & " LEFT JOIN attprevc ON ap_codattp = tmp.ca_codcrac AND tmp.codditt = attprevc.codditt "
             ' For UNION ALL this list must match the activity query in column count, order and
             ' type. xx_operat1..8 are always empty here, so CRM rows are never split or
             ' duplicated.
-            strSql4 = "SELECT cract.codditt, ca_codcrac, le_codlead, 0 AS op_codchia, " _
+            strSqlCrm = "SELECT cract.codditt, ca_codcrac, le_codlead, 0 AS op_codchia, " _
                        & "      le_descr1, le_indir, le_cap, le_citta, le_prov, le_stato, le_telef, le_faxtlx, le_cell, le_email, " _
                        & "      ca_oggetto, ca_opnomeinc, ca_codlead, " _
                        & "      ca_luogo, ca_oraprev, ca_dataprev, ca_temppr,  " _
@@ -96,40 +96,40 @@ Partial Public Class CLDLBBASE
                        & " FROM cract LEFT JOIN leads on cract.codditt = leads.codditt AND cract.ca_codlead = leads.le_codlead " _
                        & " INNER JOIN cractopp ON cract.codditt = cractopp.codditt AND cract.ca_codcrac = cractopp.cap_codcrac"
             ' acccrm must be joined exactly when the WHERE below references opcr_opnome, so keep
-            ' these conditions in step with the block at 104. The quoted current user equals
+            ' these conditions in step with the WHERE block below. The quoted current user equals
             ' strBusUser only when the caller asks for that user alone.
             If Not bDaAgenda Then
-                strSql4 = strSql4 _
+                strSqlCrm = strSqlCrm _
                             & " INNER JOIN acccrm ON cractopp.codditt = acccrm.codditt AND cractopp.cap_opcrmincpr = acccrm.opcr_alopnome"
             ElseIf CStrSQL(oApp.User.Nome) <> strBusUser Then
-                strSql4 = strSql4 _
+                strSqlCrm = strSqlCrm _
                             & " INNER JOIN acccrm ON cractopp.codditt = acccrm.codditt AND cractopp.cap_opcrmincpr = acccrm.opcr_alopnome"
             End If
 
             ' Executed actions ('E') are selected by execution date, and all others by planned
             ' date.
-            strSql4 = strSql4 _
+            strSqlCrm = strSqlCrm _
                 & " INNER JOIN tabtaco ON cract.codditt = tabtaco.codditt AND cract.ca_codtaco = tabtaco.tb_codtaco " _
                 & " WHERE ((cap_status <> 'E' AND ca_dataprev BETWEEN " & CDataSQL(strDataStart) & " AND " & CDataSQL(strDataEnd) & ")" _
                 & "     OR (cap_status = 'E' AND cap_dataes BETWEEN " & CDataSQL(strDataStart) & " AND " & CDataSQL(strDataEnd) & "))" _
                 & "    AND tb_agenda = 'S'"
             If Not bDaAgenda Then
-                strSql4 = strSql4 & " AND cap_opcrmincpr IN (" & strBusUser & ") AND opcr_opnome = " & CStrSQL(oApp.User.Nome) & " AND opcr_crmvis = 'S'"
+                strSqlCrm = strSqlCrm & " AND cap_opcrmincpr IN (" & strBusUser & ") AND opcr_opnome = " & CStrSQL(oApp.User.Nome) & " AND opcr_crmvis = 'S'"
             ElseIf CStrSQL(oApp.User.Nome) <> strBusUser Then
-                strSql4 = strSql4 & " AND opcr_opnome = " & CStrSQL(oApp.User.Nome) & " AND opcr_crmvis = 'S' " _
+                strSqlCrm = strSqlCrm & " AND opcr_opnome = " & CStrSQL(oApp.User.Nome) & " AND opcr_crmvis = 'S' " _
                           & " AND cap_opcrmincpr IN (" & strBusUser & ")"
             Else
-                strSql4 = strSql4 & " AND cap_opcrmincpr IN (" & strBusUser & ")"
+                strSqlCrm = strSqlCrm & " AND cap_opcrmincpr IN (" & strBusUser & ")"
             End If
             ' The leading '.' keeps the IN list valid when all three flags are False. bAnnullato
             ' filters only the CRM half of the union.
-            strSql4 = strSql4 _
+            strSqlCrm = strSqlCrm _
                      & " AND cap_status IN ('.'" & IIf(bDaeseguire, ", 'D'", "").ToString & IIf(bEseguito, ", 'E'", "").ToString & IIf(bAnnullato, ", 'A'", "").ToString & ")" _
                      & IIf(strDitta <> "", " AND cract.codditt = " & CStrSQL(strDitta), "").ToString
-            strSql4 = "SELECT tmp.*, ca_note FROM (" & strSql4 & ") AS tmp " _
+            strSqlCrm = "SELECT tmp.*, ca_note FROM (" & strSqlCrm & ") AS tmp " _
                         & " LEFT JOIN cract ON tmp.ca_codcrac = cract.ca_codcrac AND tmp.codditt = cract.codditt "
             ' UNION ALL keeps every row from both halves, with no duplicate removal.
-            strSql = strSql1 & " UNION ALL " & strSql4
+            strSql = strSqlAttivita & " UNION ALL " & strSqlCrm
 
             dttOut = oCldBase.OpenRecordset(strSql, CLE__APP.DBTIPO.DBAZI, Nothing)
 

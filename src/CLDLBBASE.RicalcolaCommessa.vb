@@ -40,7 +40,7 @@ Partial Public Class CLDLBBASE
         Dim RicavoAccontoRimanente As Decimal = 0
         Dim RicavoAccontoDifferenza As Decimal = 0
         Dim i As Integer = 0
-        Dim dRicaro As Decimal
+        Dim dRicarico As Decimal
 
         Try
 
@@ -158,16 +158,16 @@ Partial Public Class CLDLBBASE
 
             ' Decimal division by zero would throw, so a zero cost total gives a markup of 0.
             If dCostototalecommessa = 0 Then
-                dRicaro = 0
+                dRicarico = 0
             Else
                 ' Markup as a percentage of cost. For example, an agreed price of 1200 against a
                 ' cost of 1000 gives (1200 - 1000) / 1000 * 100 = 20.
-                dRicaro = ((dPrezzoconcordatocommessa - dCostototalecommessa) / dCostototalecommessa) * 100
+                dRicarico = ((dPrezzoconcordatocommessa - dCostototalecommessa) / dCostototalecommessa) * 100
             End If
 
             ' The summary record is the row whose quote number is 999999999 with revision 999 and
             ' variant 999. If no such row exists, the UPDATE changes nothing.
-            strSQL = "UPDATE " & strTabPrevent & " SET pre_costotot = " & CLN__STD.CDblSQL(dCostototalecommessa) & ", pre_prztot = " & CLN__STD.CDblSQL(dPrezzototalecommessa) & ", pre_ricar = " & CLN__STD.CDblSQL(dRicaro) & ", pre_actcost = " & CLN__STD.CDblSQL(dCostoeffettivocommessa) & ", pre_remcost = " & CLN__STD.CDblSQL(dCostorimanentecommessa) & ", pre_cost = " & CLN__STD.CDblSQL(dCostoprogrammatocommessa) & ", pre_diffcost = " & CLN__STD.CDblSQL(dCostodifferenzecommessa) & ", pre_totactcost = " & CLN__STD.CDblSQL(dCostototaleeffettivocommessa) & ", pre_totremcost = " & CLN__STD.CDblSQL(dCostototalerimanentecommessa) & ", pre_totcost = " & CLN__STD.CDblSQL(dCostototaleprogrammatocommessa) & ", pre_totdiffcost = " & CLN__STD.CDblSQL(dCostototaledifferenzecommessa) & ", pre_basecostind = " & CLN__STD.CDblSQL(dCostoindirettototalecommessa) & ", pre_actcostind = " & CLN__STD.CDblSQL(dCostoindirettoeffettivocommessa) & ", pre_costind = " & CLN__STD.CDblSQL(dCostoindirettoprogrammatocommessa) & ", pre_basefattdef = " & CLN__STD.CDblSQL(dRicavodefinitivoprevistocommessa) & ", pre_actfattdef = " & CLN__STD.CDblSQL(dRicavodefinitivoeffettivocommessa) & ", pre_remfattdef = " & CLN__STD.CDblSQL(dRicavodefinitivorimanentecommessa) & ", pre_difffattdef = " & CLN__STD.CDblSQL(dRicavodefinitivodifferenzecommessa) & ", pre_basefattacc = " & CLN__STD.CDblSQL(dRicavoaccontoprevistocommessa) & ", pre_actfattacc = " & CLN__STD.CDblSQL(dRicavoaccontoeffettivocommessa) & ", pre_remfattacc = " & CLN__STD.CDblSQL(dRicavoaccontorimanentecommessa) & ", pre_difffattacc = " & CLN__STD.CDblSQL(dRicavoaccontodifferenzecommessa) & " WHERE codditt = " & CLN__STD.CStrSQL(strDitta) & " AND pre_commeca = " & lComm _
+            strSQL = "UPDATE " & strTabPrevent & " SET pre_costotot = " & CLN__STD.CDblSQL(dCostototalecommessa) & ", pre_prztot = " & CLN__STD.CDblSQL(dPrezzototalecommessa) & ", pre_ricar = " & CLN__STD.CDblSQL(dRicarico) & ", pre_actcost = " & CLN__STD.CDblSQL(dCostoeffettivocommessa) & ", pre_remcost = " & CLN__STD.CDblSQL(dCostorimanentecommessa) & ", pre_cost = " & CLN__STD.CDblSQL(dCostoprogrammatocommessa) & ", pre_diffcost = " & CLN__STD.CDblSQL(dCostodifferenzecommessa) & ", pre_totactcost = " & CLN__STD.CDblSQL(dCostototaleeffettivocommessa) & ", pre_totremcost = " & CLN__STD.CDblSQL(dCostototalerimanentecommessa) & ", pre_totcost = " & CLN__STD.CDblSQL(dCostototaleprogrammatocommessa) & ", pre_totdiffcost = " & CLN__STD.CDblSQL(dCostototaledifferenzecommessa) & ", pre_basecostind = " & CLN__STD.CDblSQL(dCostoindirettototalecommessa) & ", pre_actcostind = " & CLN__STD.CDblSQL(dCostoindirettoeffettivocommessa) & ", pre_costind = " & CLN__STD.CDblSQL(dCostoindirettoprogrammatocommessa) & ", pre_basefattdef = " & CLN__STD.CDblSQL(dRicavodefinitivoprevistocommessa) & ", pre_actfattdef = " & CLN__STD.CDblSQL(dRicavodefinitivoeffettivocommessa) & ", pre_remfattdef = " & CLN__STD.CDblSQL(dRicavodefinitivorimanentecommessa) & ", pre_difffattdef = " & CLN__STD.CDblSQL(dRicavodefinitivodifferenzecommessa) & ", pre_basefattacc = " & CLN__STD.CDblSQL(dRicavoaccontoprevistocommessa) & ", pre_actfattacc = " & CLN__STD.CDblSQL(dRicavoaccontoeffettivocommessa) & ", pre_remfattacc = " & CLN__STD.CDblSQL(dRicavoaccontorimanentecommessa) & ", pre_difffattacc = " & CLN__STD.CDblSQL(dRicavoaccontodifferenzecommessa) & " WHERE codditt = " & CLN__STD.CStrSQL(strDitta) & " AND pre_commeca = " & lComm _
              & " AND pre_prevnum = 999999999 AND pre_prevrev = 999 AND pre_varid = 999" _
              & IIf(lInstidTTprevent <> 0, " AND instid = " & lInstidTTprevent, "").ToString
 
