@@ -17,10 +17,10 @@ Partial Public Class CLDLBBASE
         Dim strMessHost As String
         Dim strMessUser As String
         Dim strMessPwd As String
-        Dim lMessPort As String
+        Dim strMessPort As String
 
         strMessHost = ""
-        lMessPort = "2157"
+        strMessPort = "2157"
 
         strMessUser = "BUSINESS"
         strMessPwd = "<password>"
@@ -35,7 +35,7 @@ Partial Public Class CLDLBBASE
             ' The setting may be "host:port". For example, "srv:3000" gives host "srv" and port
             ' "3000". Without a colon the port stays at 2157.
             If strMessHost.Contains(":") Then
-                lMessPort = strMessHost.Split(":")(1)
+                strMessPort = strMessHost.Split(":")(1)
                 strMessHost = strMessHost.Split(":")(0)
             End If
 
@@ -45,7 +45,7 @@ Partial Public Class CLDLBBASE
             If strMessUser = "" Then Return True
             ' NPLogOff is reached only when both connect and logon return 0; a connection whose
             ' logon fails is closed.
-            rc = NPConnect(strMessHost, NTSCInt(lMessPort))
+            rc = NPConnect(strMessHost, NTSCInt(strMessPort))
             If rc <> 0 Then Return True
             rc = NPLogOn(strMessUser, strMessPwd)
             If rc <> 0 Then

@@ -14,7 +14,7 @@ Partial Public Class CLDLBBASE
         Dim strSQL As String = ""
         ' One batch id for the whole call; every fxorders, fxdemands and fxjobs row, the fxbatches
         ' row and the socket message carry this same value.
-        Dim strtempo1 As String = DateTime.Now.ToFileTimeUtc.ToString
+        Dim strTimestamp As String = DateTime.Now.ToFileTimeUtc.ToString
         Dim strIdOrdine As String = ""
         Dim intCodCentro As Integer = 0
         Dim strStato As String = ""
@@ -69,7 +69,7 @@ Partial Public Class CLDLBBASE
 
                 strSQL = "INSERT INTO " & strNetProDB & ".DBO.fxorders (fbatch, forder, faction, fdescr, fpnumb, fextorder, " & _
                     " fstorage, fcusord, fcntpart, fstatus, ftype, frqqty, fdoneqty, fcredate, frqduedate, fplduedate, finsdate, " & _
-                    " fupddate, fupduser, fplstdate, frqstdate) VALUES (" & CStrSQL(strtempo1) & ", "
+                    " fupddate, fupduser, fplstdate, frqstdate) VALUES (" & CStrSQL(strTimestamp) & ", "
 
                 If NTSCStr(rsDoc.Item("ec_netpid")) <> "" Then
                     ' Ordine già presente su NETPRO
@@ -168,7 +168,7 @@ Partial Public Class CLDLBBASE
                 If rsDoc.Item("ec_tipork").ToString <> "H" Then
                     ' Ordini clienti/Lavorazioni esterne/Ordini fornitori
                     strSQL = "INSERT INTO " & strNetProDB & ".DBO.fxdemands (fbatch, forder, faction, foperatn, fpnumb, " & _
-                        " fstorage, fsequence, frqqty, fusedqty) VALUES (" & CStrSQL(strtempo1) & ", "
+                        " fstorage, fsequence, frqqty, fusedqty) VALUES (" & CStrSQL(strTimestamp) & ", "
 
                     strSQL &= CStrSQL(rsDoc.Item("ec_netpid")) & ", " & strAzione & ", "
                     strSQL &= "0, " & CStrSQL(NTSCStr(rsDoc.Item("ec_codart")) & _
@@ -185,7 +185,7 @@ Partial Public Class CLDLBBASE
 
                         ' Operazione
                         strSQL = "INSERT INTO " & strNetProDB & ".DBO.fxjobs (fbatch, forder, faction, foperatn, fdescr, " & _
-                            " fasswrkcnt, frqqty, fdoneqty, fmacsettime, fmacwrktime, fplstdate, fplduedate) VALUES (" & CStrSQL(strtempo1) & ", "
+                            " fasswrkcnt, frqqty, fdoneqty, fmacsettime, fmacwrktime, fplstdate, fplduedate) VALUES (" & CStrSQL(strTimestamp) & ", "
 
                         If NTSCStr(rsServiziDoc.Item("at_netpid")) <> "" Then
                             strSQL &= CStrSQL(rsServiziDoc.Item("at_netpid")) & ", " & strAzione & ", "
@@ -229,44 +229,44 @@ Partial Public Class CLDLBBASE
 
                     ' Components are linked to the production line through their origin-order
                     ' fields.
-                    For Each rsServiziDoc As DataRow In dtDatiImp.Select("ec_tiporkor = " & CStrSQL(rsDoc.Item("ec_tipork")) & _
+                    For Each rsImpDoc As DataRow In dtDatiImp.Select("ec_tiporkor = " & CStrSQL(rsDoc.Item("ec_tipork")) & _
                             " AND ec_annoor = " & rsDoc.Item("ec_anno").ToString & " AND ec_serieor = " & CStrSQL(rsDoc.Item("ec_serie")) & _
                             " AND ec_numordor = " & rsDoc.Item("ec_numdoc").ToString & _
                             " AND ec_rigaor = " & rsDoc.Item("ec_riga").ToString)
 
                         ' Fabbisogno componente
                         strSQL = "INSERT INTO " & strNetProDB & ".DBO.fxdemands (fbatch, forder, faction, foperatn, fpnumb, " & _
-                            " fstorage, fsequence, frqqty, fusedqty, fplduedate) VALUES (" & CStrSQL(strtempo1) & ", "
+                            " fstorage, fsequence, frqqty, fusedqty, fplduedate) VALUES (" & CStrSQL(strTimestamp) & ", "
 
-                        If NTSCStr(rsServiziDoc.Item("ec_netpid")) <> "" Then
+                        If NTSCStr(rsImpDoc.Item("ec_netpid")) <> "" Then
                             ' Ordine già presente su NETPRO
-                            strSQL &= CStrSQL(rsServiziDoc.Item("ec_netpid")) & ", " & strAzione & ", "
+                            strSQL &= CStrSQL(rsImpDoc.Item("ec_netpid")) & ", " & strAzione & ", "
                         Else
                             ' Ordine non presente su NETPRO
-                            rsServiziDoc.Item("ec_netpid") = strIdOrdine
-                            rsServiziDoc.AcceptChanges()
-                            strSQL &= CStrSQL(rsServiziDoc.Item("ec_netpid")) & ", " & strAzione & ", "
+                            rsImpDoc.Item("ec_netpid") = strIdOrdine
+                            rsImpDoc.AcceptChanges()
+                            strSQL &= CStrSQL(rsImpDoc.Item("ec_netpid")) & ", " & strAzione & ", "
                         End If
 
-                        strSQL &= "0, " & CStrSQL(NTSCStr(rsServiziDoc.Item("ec_codart")) & _
-                                  IIf(NTSCInt(rsServiziDoc.Item("ec_fase")) = 0, "", "." & NTSCInt(rsServiziDoc.Item("ec_fase")).ToString).ToString) & ", " & _
-                                  NTSCInt(rsServiziDoc.Item("ec_magaz")).ToString & ", " & NTSCInt(rsServiziDoc.Item("ec_riga")).ToString & ", " & _
-                                  CDblSQL(NTSCDec(rsServiziDoc.Item("ec_quant"))) & ", " & CDblSQL(NTSCDec(rsServiziDoc.Item("ec_quaeva"))) & ", " & _
-                                  CDataOraSQL(NTSCDate(rsServiziDoc.Item("ec_dtpianfin"))) & ")"
+                        strSQL &= "0, " & CStrSQL(NTSCStr(rsImpDoc.Item("ec_codart")) & _
+                                  IIf(NTSCInt(rsImpDoc.Item("ec_fase")) = 0, "", "." & NTSCInt(rsImpDoc.Item("ec_fase")).ToString).ToString) & ", " & _
+                                  NTSCInt(rsImpDoc.Item("ec_magaz")).ToString & ", " & NTSCInt(rsImpDoc.Item("ec_riga")).ToString & ", " & _
+                                  CDblSQL(NTSCDec(rsImpDoc.Item("ec_quant"))) & ", " & CDblSQL(NTSCDec(rsImpDoc.Item("ec_quaeva"))) & ", " & _
+                                  CDataOraSQL(NTSCDate(rsImpDoc.Item("ec_dtpianfin"))) & ")"
 
                         oCldBase.Execute(strSQL, CLE__APP.DBTIPO.DBAZI, dbConn)
-                    Next rsServiziDoc
+                    Next rsImpDoc
                 End If
             Next rsDoc
 
             ' Inserisce il batch
             strSQL = "INSERT INTO " & strNetProDB & ".DBO.fxbatches (fbatch, faction, ftype, fstatus) VALUES (" & _
-                    CStrSQL(strtempo1) & ", 'ALGN', 'ORD', 'REL')"
+                    CStrSQL(strTimestamp) & ", 'ALGN', 'ORD', 'REL')"
 
             oCldBase.Execute(strSQL, CLE__APP.DBTIPO.DBAZI, dbConn)
 
             ' chiamo la socket per inviare il testo per allinerare l'ordine
-            NetProCallSocket(NTSCStr(ds.Tables("TESTA").Rows(0).Item("codditt")), "ORD", strtempo1)
+            NetProCallSocket(NTSCStr(ds.Tables("TESTA").Rows(0).Item("codditt")), "ORD", strTimestamp)
 
             Return True
 
