@@ -90,9 +90,7 @@ Partial Public Class CLDLBBASE
             If CLN__STD.NTSCStr(rowSelected("pa_darave")) = "A" Then dPasegno = -1 Else dPasegno = 1
 
             'chiamo LegTaskGr che mi torna i valori di lavoro esecutivo e quindi anche il fatto che sia nuovo
-            If Not LegTaskGr(strDitta, CLN__STD.NTSCInt(rowSelected("pa_commeca")).ToString, CLN__STD.NTSCInt(rowSelected("pa_pmtaskid")).ToString, "TASKS", 0, False, strDestask, strDarave, strTipoTask, strGestcost, strPrevGrup, strSummary, Nothing) Then
-
-            End If
+            LegTaskGr(strDitta, CLN__STD.NTSCInt(rowSelected("pa_commeca")).ToString, CLN__STD.NTSCInt(rowSelected("pa_pmtaskid")).ToString, "TASKS", 0, False, strDestask, strDarave, strTipoTask, strGestcost, strPrevGrup, strSummary, Nothing)
 
             ' scrive solo quantità o importo in base all'origine dati
 
@@ -179,9 +177,6 @@ Partial Public Class CLDLBBASE
         Dim strListaSenzaProgr As String = ""
 
         Try
-
-            If strChiamante = "BSCIPRIA" Then
-            End If
 
             ' On delete, no row is compared. "0" keeps the NOT IN list below valid and non-empty.
             If strState = "D" Then

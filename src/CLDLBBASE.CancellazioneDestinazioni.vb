@@ -229,7 +229,7 @@ Partial Public Class CLDLBBASE
       dtRS.Clear() : dtRS.Dispose()
 
 
-      ' Reached only when none of the eleven tables has a row for this company, account and
+      ' Reached only when none of the twelve tables has a row for this company, account and
       ' destination.
       Return True
 

@@ -289,11 +289,11 @@ ControlloOK:
                     & " pes_remcostdop,  pes_note,  pes_opnome,  pes_segno,  pes_tipork,  pes_ortipork, " _
                     & " pes_oranno,  pes_orserie,  pes_ornum,  pes_orriga,  pes_mmtipork,  pes_mmanno, " _
                     & " pes_mmserie,  pes_mmnum,  pes_mmriga,  pes_paprogr,  pes_olprogr, pes_elabor  " _
-                    & " FROM " & "PROESEB" _
-                    & " inner join " & "TASKS" _
-                    & " ON (" & "TASKS" & ".codditt = " & "PROESEB" & ".codditt)" _
-                    & " AND (" & "TASKS" & ".tsk_commeca = " & "PROESEB" & ".pes_commeca)" _
-                    & " And (" & "TASKS" & ".tsk_taskid" & " = " & "PROESEB" & ".pes_taskid) " _
+                    & " FROM PROESEB" _
+                    & " inner join TASKS" _
+                    & " ON (TASKS.codditt = PROESEB.codditt)" _
+                    & " AND (TASKS.tsk_commeca = PROESEB.pes_commeca)" _
+                    & " And (TASKS.tsk_taskid = PROESEB.pes_taskid) " _
                     & " WHERE proeseb.codditt = " + CStrSQL(strDitta) _
                     & " And pes_commeca = " & lCommeca _
                     & " and tsk_uidpadre = " & ntsk_uidpadre _

@@ -63,7 +63,7 @@ Partial Public Class CLDLBBASE
                             " AND ke_anno = " & nAnno.ToString & _
                             " AND ke_serie = " & CStrSQL(strSerie) & _
                             " AND ke_numdoc = " & lNumdoc.ToString & _
-                            " AND NOT (ke_datreg = " & CDataOraSQL(dtControllaConcorrenzaOggettiDataLock) & "" & _
+                            " AND NOT (ke_datreg = " & CDataOraSQL(dtControllaConcorrenzaOggettiDataLock) & _
                             " AND ke_codart = " & CStrSQL(oApp.User.Nome) & ")"
 
          adoRs = oCldBase.OpenRecordset(strSQLQuery, CLE__APP.DBTIPO.DBAZI, Nothing)
@@ -110,7 +110,7 @@ Partial Public Class CLDLBBASE
                             " AND mo_serie = " & CStrSQL(strSerie) & _
                             " AND mo_numord = " & lNumdoc.ToString & _
                             " AND mo_oanum <> 0 " & _
-                            " AND NOT (ke_datreg = " & CDataOraSQL(dtControllaConcorrenzaOggettiDataLock) & "" & _
+                            " AND NOT (ke_datreg = " & CDataOraSQL(dtControllaConcorrenzaOggettiDataLock) & _
                             " AND ke_codart = " & CStrSQL(oApp.User.Nome) & ")"
 
                adoRs = oCldBase.OpenRecordset(strSQLQuery, CLE__APP.DBTIPO.DBAZI, Nothing)
@@ -149,7 +149,7 @@ Partial Public Class CLDLBBASE
                             " AND mo_serie = " & CStrSQL(strSerie) & _
                             " AND mo_numord = " & lNumdoc.ToString & _
                             " AND mo_oqnum <> 0 " & _
-                            " AND NOT (ke_datreg = " & CDataOraSQL(dtControllaConcorrenzaOggettiDataLock) & "" & _
+                            " AND NOT (ke_datreg = " & CDataOraSQL(dtControllaConcorrenzaOggettiDataLock) & _
                             " AND ke_codart = " & CStrSQL(oApp.User.Nome) & ")"
 
                   adoRs = oCldBase.OpenRecordset(strSQLQuery, CLE__APP.DBTIPO.DBAZI, Nothing)
@@ -190,7 +190,7 @@ Partial Public Class CLDLBBASE
                             " AND mm_serie = " & CStrSQL(strSerie) & _
                             " AND mm_numdoc = " & lNumdoc.ToString & _
                             " AND mm_ornum <> 0 " & _
-                            " AND NOT (ke_datreg = " & CDataOraSQL(dtControllaConcorrenzaOggettiDataLock) & "" & _
+                            " AND NOT (ke_datreg = " & CDataOraSQL(dtControllaConcorrenzaOggettiDataLock) & _
                             " AND ke_codart = " & CStrSQL(oApp.User.Nome) & ")"
 
                ' For warehouse document types, the first linked document comes from the mm_or*
@@ -227,7 +227,7 @@ Partial Public Class CLDLBBASE
                             " AND mm_serie = " & CStrSQL(strSerie) & _
                             " AND mm_numdoc = " & lNumdoc.ToString & _
                             " AND mm_npnum <> 0 " & _
-                            " AND NOT (ke_datreg = " & CDataOraSQL(dtControllaConcorrenzaOggettiDataLock) & "" & _
+                            " AND NOT (ke_datreg = " & CDataOraSQL(dtControllaConcorrenzaOggettiDataLock) & _
                             " AND ke_codart = " & CStrSQL(oApp.User.Nome) & ")"
 
                ' The second link uses the mm_np* fields, limited to rows where mm_npnum <> 0.
@@ -270,7 +270,7 @@ Partial Public Class CLDLBBASE
                             " AND mm_serie = " & CStrSQL(strSerie) & _
                             " AND mm_numdoc = " & lNumdoc.ToString & _
                             " AND mm_ornum <> 0 " & _
-                            " AND NOT (ke_datreg = " & CDataOraSQL(dtControllaConcorrenzaOggettiDataLock) & "" & _
+                            " AND NOT (ke_datreg = " & CDataOraSQL(dtControllaConcorrenzaOggettiDataLock) & _
                             " AND ke_codart = " & CStrSQL(oApp.User.Nome) & ")"
 
                adoRs = oCldBase.OpenRecordset(strSQLQuery, CLE__APP.DBTIPO.DBAZI, Nothing)

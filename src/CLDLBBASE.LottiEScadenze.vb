@@ -84,11 +84,10 @@ Partial Public Class CLDLBBASE
             '***********************************************************
             'Lettura TASKMOD
             '***********************************************************
-            If Not Me.LegTaskGr(strDitta, CLN__STD.NTSCStr(dtrLavcent!lce_commeca), _
+            Me.LegTaskGr(strDitta, CLN__STD.NTSCStr(dtrLavcent!lce_commeca), _
                                               CLN__STD.NTSCStr(dtrLavcent!lce_pmtaskid), "TASKS", 0, False, _
                                               strDestask, strDarave, strTipoTask, strGestcost, _
-                                              strPrevGrup, strSummary, Nothing) Then
-            End If
+                                              strPrevGrup, strSummary, Nothing)
 
             'metto in append i valori delle +2
             Select Case strGestcost

@@ -203,7 +203,7 @@ Partial Public Class CLDLBBASE
                 strSQL = "UPDATE tabnuma SET tb_numprog = " & _
                                 nPrimoProgrPX + nNumRigaScritte & _
                             " WHERE codditt = " & CStrSQL(strDitta) & _
-                                " AND tb_numtipo = '" & "PX" & "'"
+                                " AND tb_numtipo = 'PX'"
                 oCldBase.Execute(strSQL, DBTIPO.DBAZI, dbConn)
 
                 '***

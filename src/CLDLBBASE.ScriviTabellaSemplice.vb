@@ -95,7 +95,7 @@ Partial Public Class CLDLBBASE
             strPrefisso = drDalconf(0).Item("dl_prefisso").ToString
             ' Only "S" marks the table as per company. For the generic TAB row, IsPerDitta decides
             ' instead.
-            bPerDitta = IIf(drDalconf(0).Item("dl_perditta").ToString = "S", True, False)
+            bPerDitta = (drDalconf(0).Item("dl_perditta").ToString = "S")
 
             If drDalconf(0).Item("dl_nometab").ToString.ToLower = "tab" Then
                 bPerDitta = IsPerDitta(True, strNomeTabella, Nothing)
@@ -144,7 +144,7 @@ Partial Public Class CLDLBBASE
                     ' giving "k1,k2".
                     If bPerDitta = False Then strNomeOggLog = strNomeOggLog.Substring(1)
 
-                    Me.ScriviActLog(strDitta, strActLogProg, strActLogNomOggLog, strNomeTabella, strNomeOggLog, "A", "D", "DELETE: " & strActLogDesLog & " (" & IIf(bPerDitta, strNomeOggLog.Substring(strNomeOggLog.IndexOf(",") + 1), strNomeOggLog).ToString & ")", IIf(strLetteraDb = "D", False, True))
+                    Me.ScriviActLog(strDitta, strActLogProg, strActLogNomOggLog, strNomeTabella, strNomeOggLog, "A", "D", "DELETE: " & strActLogDesLog & " (" & IIf(bPerDitta, strNomeOggLog.Substring(strNomeOggLog.IndexOf(",") + 1), strNomeOggLog).ToString & ")", strLetteraDb <> "D")
 
                 End If
 
@@ -227,7 +227,7 @@ Partial Public Class CLDLBBASE
                     Next
                     If bPerDitta = False Then strNomeOggLog = strNomeOggLog.Substring(1)
 
-                    Me.ScriviActLog(strDitta, strActLogProg, strActLogNomOggLog, strNomeTabella, strNomeOggLog, "M", "D", "UPDATE: " & strActLogDesLog & " (" & IIf(bPerDitta, strNomeOggLog.Substring(strNomeOggLog.IndexOf(",") + 1), strNomeOggLog).ToString & ")", IIf(strLetteraDb = "D", False, True))
+                    Me.ScriviActLog(strDitta, strActLogProg, strActLogNomOggLog, strNomeTabella, strNomeOggLog, "M", "D", "UPDATE: " & strActLogDesLog & " (" & IIf(bPerDitta, strNomeOggLog.Substring(strNomeOggLog.IndexOf(",") + 1), strNomeOggLog).ToString & ")", strLetteraDb <> "D")
 
                 End If
 

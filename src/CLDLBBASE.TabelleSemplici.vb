@@ -69,7 +69,7 @@ Partial Public Class CLDLBBASE
                         Case "ts" 'Essendo una timestamp non è inserible.
                         Case Else
                             If Not .AutoIncrement _
-                                AndAlso IIf(.ExtendedProperties.Count > 0 AndAlso EsclusioneDefault(NTSCStr(.ExtendedProperties("NTSDefault"))), 1, 0) = 0 _
+                                AndAlso Not (.ExtendedProperties.Count > 0 AndAlso EsclusioneDefault(NTSCStr(.ExtendedProperties("NTSDefault")))) _
                                 AndAlso strCurrentColumn <> strColonnaCounter _
                                 AndAlso Not (.ColumnName.Length < nAliasPrefissoCampoLen) _
                                 Then

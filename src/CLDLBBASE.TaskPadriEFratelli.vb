@@ -463,9 +463,6 @@ Partial Public Class CLDLBBASE
                         If bDaordini = False And (NTSCStr(dtsTasksTTTasks.Rows(0).Item("tsk_flevas")) <> "Q" And NTSCStr(dtsTasksTTTasks.Rows(0).Item("tsk_flevas")) <> "S") Then
                             strFlevasTask = strFlevasTask & " task n. " & rowFratello("tsk_taskid").ToString()
                         End If
-                    Else
-
-
                     End If
                     ' The table is emptied before the next task is read.
                     dtsTasksTTTasks.Clear()
